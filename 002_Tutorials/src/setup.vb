@@ -1,0 +1,6 @@
+''' <summary>
+''' Guide text is loaded from this form's resources under the key RichTextBox1.Text.
+''' </summary>
+Public Class setup
+
+End Class

@@ -1,0 +1,10 @@
+Imports HHT.Functions
+Imports HHT.RawMode
+
+Partial Public Class frmMain
+    Inherits System.Windows.Forms.Form
+
+#Region " Windows Form Designer generated code "
+#End Region
+
+End Class
