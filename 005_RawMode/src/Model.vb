@@ -16,7 +16,7 @@ Public Class Model
 
     End Sub
 
-    Private Map As Functions.HaloMapStruct
+    Private Map As HaloMapStruct
     Dim Mode As Encloser
     Dim MetaOffset As Integer
     Structure Encloser
@@ -41,7 +41,7 @@ Public Class Model
         Dim Offset As Integer                                    'Offset of Reflexive from beginning of Master Meta Data
     End Structure
 
-    Public Sub New(ByVal halomap As Functions.HaloMapStruct, ByVal TagNumber As Integer)
+    Public Sub New(ByVal halomap As HaloMapStruct, ByVal TagNumber As Integer)
 
         Map = halomap
         MetaOffset = Map.Tags(TagNumber).MetaOffset
@@ -49,13 +49,13 @@ Public Class Model
         Call ReadHeader()
     End Sub
 
-    Public Sub SelectModel(ByVal halomap As Functions.HaloMapStruct, ByVal TagNumber As Integer)
+    Public Sub SelectModel(ByVal halomap As HaloMapStruct, ByVal TagNumber As Integer)
         Map = halomap
         MetaOffset = Map.Tags(TagNumber).MetaOffset
         Me.Visible = True
         Call ReadHeader()
     End Sub
-    Public Sub SelectModel2(ByVal halomap As Functions.HaloMapStruct, ByVal TagNumber As Integer, ByVal BR As BinaryReader)
+    Public Sub SelectModel2(ByVal halomap As HaloMapStruct, ByVal TagNumber As Integer, ByVal BR As BinaryReader)
         Map = halomap
         MetaOffset = Map.Tags(TagNumber).MetaOffset
         Me.Visible = True
@@ -284,7 +284,7 @@ Public Class Model
             MsgBox("Extract Successful")
         End If
     End Sub
-    Function AddModel(ByVal Filename As String, ByVal Map As Functions.HaloMapStruct, ByVal TagNumber As Integer)
+    Function AddModel(ByVal Filename As String, ByVal Map As HaloMapStruct, ByVal TagNumber As Integer)
         Me.Map = Map
         MetaOffset = Map.Tags(TagNumber).MetaOffset
         Call ReadFileStruct()
