@@ -120,3 +120,26 @@ Public Class Boxes
         Ticker.Dispose()
     End Sub
 End Class
+
+Public Module Bytes
+    Public Function Zeros(ByVal n As Integer) As Byte()
+        Dim b(n - 1) As Byte
+        Return b
+    End Function
+
+    Public Sub PokeBytes(ByVal path As String, ByVal offset As Long, ByVal data() As Byte)
+        Using fs As New IO.FileStream(path, IO.FileMode.Open)
+            fs.Seek(offset, 0)
+            fs.Write(data, 0, data.Length)
+        End Using
+    End Sub
+
+    ''' <summary>A writer over a buffer of n zero bytes, for laying out meta at fixed offsets.</summary>
+    Public Function Layout(ByVal n As Integer) As IO.BinaryWriter
+        Return New IO.BinaryWriter(New IO.MemoryStream(Zeros(n)))
+    End Function
+
+    Public Function Done(ByVal w As IO.BinaryWriter) As Byte()
+        Return CType(w.BaseStream, IO.MemoryStream).ToArray
+    End Function
+End Module

@@ -310,7 +310,7 @@ Public Class ModeGUI
                 For j = 0 To data_entries(i).subobj_count - 1
                     index_start(i, j) = temp_indices
                     If map.MapVersion = 7 Then
-                        BR.BaseStream.Seek(data_entry_data(i, j).index_offset + map.IndicesStart.Offset + map.IndicesStart.Offset, SeekOrigin.Begin)
+                        BR.BaseStream.Seek(data_entry_data(i, j).index_offset + map.IndicesStart.Offset + map.VerticesStart.Offset, SeekOrigin.Begin)
                         If BR.BaseStream.Position < IminOffset Then IminOffset = BR.BaseStream.Position
                         If BR.BaseStream.Position > ImaxOffset Then ImaxOffset = BR.BaseStream.Position
                     Else
@@ -457,7 +457,7 @@ Public Class ModeGUI
             For k = 0 To j
                 temps += vert_count(k)
             Next k
-            For i = 0 To vert_count(j + 1) - 2
+            For i = 0 To vert_count(j + 1) - 1
                 If map.MapVersion = 7 Then
                     vertex_data(model, i + temps).writestructpc(BW)
                 Else
@@ -528,6 +528,7 @@ Public Class ModeGUI
         Dim subobjs As Integer
         subobjs = data_entries(model).subobj_count
         Dim sw As New StreamWriter(New FileStream(strFileName, FileMode.Create))
+        sw.NewLine = vbCrLf
         Dim vn1, vn2, vn3 As Single
         Dim index As Integer
         sw.WriteLine("#HME OBJ exporter.")
@@ -923,7 +924,7 @@ Public Class ModeGUI
         Dim indices(lastTri, 2) As Integer
         Dim used(lastTri) As Boolean
         ReDim tristrip((lastTri + 1) * 3)
-        ReDim objstart(lastTri)
+        ReDim objstart(lastTri + 2)
         Dim totIndi As Integer
         Dim MaxIndex As Integer
 

@@ -265,7 +265,7 @@ Public Class ModelLib
                 ReDim Submesh(i).Index(Submesh(i).header.SubmeshHeaders.count)
                 ' The stored offset is reduced by map.Magic before it serves as a seek position in
                 ' the map file.
-                Submesh(i).header.SubmeshHeaders.offset = UMath(OperandEnum.Subtraction, Submesh(i).header.SubmeshHeaders.offset, map.Magic)
+                Submesh(i).header.SubmeshHeaders.offset = UMath(OperandEnum.Subtract, Submesh(i).header.SubmeshHeaders.offset, map.Magic)
                 ReDim Submesh(i).Submeshes(Submesh(i).header.SubmeshHeaders.count)
                 br.BaseStream.Seek(Submesh(i).header.SubmeshHeaders.offset, 0)
                 For j As Integer = 1 To Submesh(i).header.SubmeshHeaders.count
@@ -284,8 +284,8 @@ Public Class ModelLib
     ''' </summary>
     Public Sub LoadSubMeshes(ByRef pMesh As STRUCT_MODEL_SUBMESH_INFO)
         For i As Integer = 1 To pMesh.header.SubmeshHeaders.count
-            pMesh.Submeshes(i).IndexOffset = UMath(OperandEnum.Addition, pMesh.Submeshes(i).IndexOffset, m_IndexOffset)
-            pMesh.Submeshes(i).VertexRefOffset = UMath(OperandEnum.Addition, pMesh.Submeshes(i).VertexRefOffset, m_VertexOffset)
+            pMesh.Submeshes(i).IndexOffset = UMath(OperandEnum.Add, pMesh.Submeshes(i).IndexOffset, m_IndexOffset)
+            pMesh.Submeshes(i).VertexRefOffset = UMath(OperandEnum.Add, pMesh.Submeshes(i).VertexRefOffset, m_VertexOffset)
 
             If pMesh.Submeshes(i).VertexCount > 0 Then
             End If
