@@ -88,20 +88,28 @@ Public Module TestMaps
         End Using
     End Sub
 
+    ''' <summary>A control inside c by its name, private ones included.</summary>
+    Public Function Part(ByVal c As Control, ByVal name As String) As Control
+        Return c.Controls.Find(name, True).Single
+    End Function
+
     Public Function Peek(ByVal path As String, ByVal offset As Long) As Integer
         Return BitConverter.ToInt32(IO.File.ReadAllBytes(path), offset)
     End Function
 End Module
 
 ''' <summary>
-''' While alive, answers every message box the code under test shows with Answer, and keeps
-''' their texts in Shown.
+''' While alive, answers the dialogs that the code under test shows and keeps the texts of its
+''' message boxes in Shown. A message box takes the next DialogResult in Answers, else Answer; a
+''' file or folder dialog takes the next String in Answers as its file or folder, and is
+''' cancelled when there is none.
 ''' </summary>
 Public Class Boxes
     Implements IDisposable
     Private WithEvents Ticker As New Timer With {.Interval = 50}
     Public Shown As New List(Of String)
     Public Answer As DialogResult = DialogResult.OK
+    Public Answers As New Queue(Of Object)
 
     Sub New()
         Ticker.Start()
@@ -111,7 +119,15 @@ Public Class Boxes
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
             If f.GetType.Name = "MessageBoxForm" Then
                 Shown.Add(f.GetType.GetProperty("UIAMessage", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))
-                f.DialogResult = Answer
+                f.DialogResult = If(Answers.Count > 0 AndAlso TypeOf Answers.Peek Is DialogResult, Answers.Dequeue, Answer)
+            ElseIf f.GetType.Name = "DialogForm" Then
+                Dim owner As Object = f.GetType.GetField("owner", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
+                If Answers.Count > 0 AndAlso TypeOf Answers.Peek Is String Then
+                    If TypeOf owner Is FolderBrowserDialog Then owner.SelectedPath = Answers.Dequeue Else owner.FileName = Answers.Dequeue
+                    f.DialogResult = DialogResult.OK
+                Else
+                    f.DialogResult = DialogResult.Cancel
+                End If
             End If
         Next
     End Sub

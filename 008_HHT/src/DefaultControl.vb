@@ -15,7 +15,7 @@ Partial Public Class DefaultControl
     End Sub
 
     Private ShowMe As Boolean
-    Private Map As HaloMapStruct
+    Private Map As Functions.Functions.HaloMapStruct
     Private myModel As model
     Private myTag As Integer
 
@@ -72,7 +72,7 @@ Partial Public Class DefaultControl
     ''' <summary>
     ''' This must run before TagChanged or export, since both read MapFile and Tags from Map.
     ''' </summary>
-    Public Overridable Sub LibraryLoad(ByRef iMap As HaloMapStruct)
+    Public Overridable Sub LibraryLoad(ByRef iMap As Functions.Functions.HaloMapStruct)
         Me.Map = iMap
     End Sub
 

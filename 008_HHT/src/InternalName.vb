@@ -14,12 +14,12 @@ Public Class InternalName
 
     End Sub
 
-    Dim HaloMap As HaloMapStruct
+    Dim HaloMap As Functions.Functions.HaloMapStruct
     ''' <summary>
     ''' The parameter hides the field, so Me.HaloMap is needed. Each call appends the 30 pairs
     ''' again.
     ''' </summary>
-    Public Function LoadMeNow(ByVal HaloMap As HaloMapStruct)
+    Public Function LoadMeNow(ByVal HaloMap As Functions.Functions.HaloMapStruct)
         Me.Show()
         Me.HaloMap = HaloMap
         Me.Label2.Text = "Current Internal Name: " & HaloMap.DefineMapName(HaloMap.MapName)

@@ -401,4 +401,34 @@ Partial Public Class frmMain
         End If
     End Function
 
+    ''' <summary>
+    ''' Shows the editor of the selected tag in the panels at the right: p holds a model editor,
+    ''' BSPPanel is the BSP editor, and Panel4 says the tag is not supported. The editor shown
+    ''' before, GUI, is unloaded first.
+    ''' </summary>
+    Public Sub OpenTagEditor()
+        If Not GUI Is Nothing Then GUI.Unload() : GUI.Dispose() : GUI = Nothing
+        p.Controls.Clear()
+        Dim Tag As Integer = TagInfo.TagNumber
+        Dim TagClass As String = If(HaloMap.MapFile <> "" And Tag > 0, HaloMap.Tags(Tag).TagType1, "")
+        If TagClass = IIf(HaloMap.MapVersion = 5, "mode", "mod2") And HaloMap.MapVersion <> 8 Then
+            GUI = New ModeLib.ModeGUI(HaloMap, Tag)
+            GUI.Dock = DockStyle.Fill
+            p.Controls.Add(GUI)
+        ElseIf TagClass = "mode" And HaloMap.MapVersion = 8 Then
+            If H2Model Is Nothing Then H2Model = New DefaultControl
+            H2Model.LibraryLoad(HaloMap)
+            H2Model.TagChanged(Tag)
+            If H2Model.IsVisible Then p.Controls.Add(H2Model)
+        ElseIf TagClass = "sbsp" Then
+            For Each BSP As BSPInfoStruct In BSPS
+                If BSP.TagID = HaloMap.Tags(Tag).Identifier Then SelectedBSP = BSP
+            Next
+            LoadLoneIDS()
+        End If
+        p.Visible = p.Controls.Count > 0
+        BSPPanel.Visible = TagClass = "sbsp"
+        Panel4.Visible = Not p.Visible And Not BSPPanel.Visible
+    End Sub
+
 End Class

@@ -54,8 +54,8 @@ Partial Public Class frmMain
 
 #Region "Wrapper Variables"
     Public EditingMode As Boolean
-    Public HaloMap As HaloMapStruct
-    Public TagInfo As TagInfoStruct
+    Public HaloMap As Functions.Functions.HaloMapStruct
+    Public TagInfo As Functions.Functions.TagInfoStruct
     ''' <summary>
     ''' Declared without a type, so it is Object and every use of it is late-bound.
     ''' </summary>
