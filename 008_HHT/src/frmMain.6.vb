@@ -436,4 +436,95 @@ Partial Public Class frmMain
         btnSwapDepend.Enabled = False
     End Sub
 
+    ''' <summary>
+    ''' Set as Default Editor registers the program as "<exe> %1" for .map files, so a map named on
+    ''' the command line is opened at start.
+    ''' </summary>
+    Private Sub frmMain_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        If Not IO.File.Exists(Command()) Then Exit Sub
+        HaloMap.MapFile = Command()
+        LoadMap(True)
+    End Sub
+
+    Private Sub mnuExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuExit.Click
+        Me.Close()
+    End Sub
+
+    ''' <summary>
+    ''' A tag node's Tag holds the tag's number; a class node, at the root, changes nothing.
+    ''' </summary>
+    Private Sub trwTags_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles trwTags.AfterSelect
+        If e.Node.Parent Is Nothing Then Exit Sub
+        Dim n As Integer = e.Node.Tag
+        TagInfo.TagNumber = n
+        TagInfo.MetaOffset = HaloMap.Tags(n).MetaOffset
+        TagInfo.MetaSize = HaloMap.Tags(n).MetaSize
+        TagInfo.Identifier = HaloMap.Tags(n).Identifier
+        TagInfo.Filename = HaloMap.Tags(n).Filename
+        TagInfo.TagType1 = HaloMap.Tags(n).TagType1
+        TagInfo.TagType2 = HaloMap.Tags(n).TagType2
+        TagInfo.TagType3 = HaloMap.Tags(n).TagType3
+        TagInfo.Offset = HaloMap.Tags(n).Offset
+        Dim BR As New IO.BinaryReader(New IO.FileStream(HaloMap.MapFile, IO.FileMode.Open))
+        TagInfo.Value = GetSwapValue(n, BR)
+        BR.Close()
+        lblOffset.Text = "Offset - 0x" & Hex(CLng(TagInfo.Offset))
+        lblValue.Text = "Value - 0x" & Hex(CInt(TagInfo.Value))
+        lblMetaOffset.Text = "Meta Offset - 0x" & Hex(CLng(TagInfo.MetaOffset))
+        lblMetaSize.Text = "Meta Size - " & TagInfo.MetaSize
+        lblIdent.Text = "Identifier - 0x" & Hex(CInt(TagInfo.Identifier))
+        txtFilename.Text = TagInfo.Filename
+        FindTag1(TagInfo.TagType1)
+        FindTag2(TagInfo.TagType2)
+        FindTag3(TagInfo.TagType3)
+        If Not EditingMode Then
+            GetMeta(Application.StartupPath & "\temp.meta")
+            ScanMeta(Application.StartupPath & "\temp.meta")
+            Application.DoEvents()
+        Else
+            OpenTagEditor()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Lists the file names of the chosen class's tags, and their identifiers in the same order, which
+    ''' lstDependencies_Click relies on.
+    ''' </summary>
+    Private Sub SwapTags_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles SwapTags.SelectedIndexChanged
+        cmbDependToSwap.Items.Clear()
+        cmbDependIdents.Items.Clear()
+        For I As Integer = 1 To HaloMap.NOTS
+            If HaloMap.Tags(I).TagType1 = SwapTags.Text Then
+                cmbDependToSwap.Items.Add(HaloMap.Tags(I).Filename)
+                cmbDependIdents.Items.Add(HaloMap.Tags(I).Identifier)
+            End If
+        Next
+    End Sub
+
+    Private Sub cmbDependToSwap_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbDependToSwap.SelectedIndexChanged
+        cmbDependIdents.SelectedIndex = cmbDependToSwap.SelectedIndex
+    End Sub
+
+    ''' <summary>
+    ''' Points the selected dependency at the chosen tag: its identifier at the offset in field 0 of
+    ''' the matching lstDependInfo item, its name pointer 8 bytes before and its class 12 bytes before,
+    ''' as Null Out and RecursiveFix write them.
+    ''' </summary>
+    Private Sub btnSwapDepend_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSwapDepend.Click
+        Dim iDepend As Integer = lstDependencies.SelectedIndex
+        If iDepend = -1 Or cmbDependIdents.SelectedIndex = -1 Then MsgBox("Select a dependency and the tag to swap it with.") : Exit Sub
+        Dim iTag As Integer = LocateByID(cmbDependIdents.Text)
+        Dim Info() As String = Split(lstDependInfo.Items(iDepend), "|")
+        Dim bw As New IO.BinaryWriter(New IO.FileStream(HaloMap.MapFile, IO.FileMode.Open))
+        bw.BaseStream.Seek(Val(Info(0)), IO.SeekOrigin.Begin)
+        bw.Write(CInt(HaloMap.Tags(iTag).Identifier))
+        bw.BaseStream.Seek(Val(Info(0)) - 8, IO.SeekOrigin.Begin)
+        bw.Write(CInt(HaloMap.Tags(iTag).FileOffset + HaloMap.Magic))
+        HHT_Functions.WriteString(Val(Info(0)) - 12, StrReverse(HaloMap.Tags(iTag).TagType1), bw)
+        bw.Close()
+        lstDependInfo.Items(iDepend) = Info(0) & "|" & HaloMap.Tags(iTag).TagType1 & "|" & Hex(CInt(HaloMap.Tags(iTag).Identifier)) & "|" & Info(3)
+        lstDependencies.Items(iDepend) = HaloMap.Tags(iTag).TagType1 & " - " & HaloMap.Tags(iTag).Filename
+        MsgBox("Swapping dependencies done!")
+    End Sub
+
 End Class

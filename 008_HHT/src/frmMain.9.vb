@@ -167,6 +167,7 @@ Partial Public Class frmMain
                 LoadTags(comT1)
                 LoadTags(comT2)
                 LoadTags(comT3)
+                LoadTags(SwapTags)
 
                 'Enable buttons
                 cmbSave.Enabled = True
