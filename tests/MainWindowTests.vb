@@ -1,13 +1,16 @@
 Public Class MainWindowTests
     ''' <summary>
-    ''' A weapon whose meta holds one bitmap dependency (class at 0, identifier at 12), two
-    ''' bitmaps and a sound.
+    ''' A weapon whose meta holds one bitmap dependency (class at 0, identifier at 12) and a
+    ''' reflexive (count at 20, pointer at 24 to meta + 16), two bitmaps and a sound.
     ''' </summary>
     Public Shared Function DependencyMap() As String
         Dim path As String = TempFile("dep.map")
         Dim weapon As IO.BinaryWriter = Layout(32)
         weapon.Write(Text.Encoding.ASCII.GetBytes("mtib")) : weapon.Seek(12, 0) : weapon.Write(Ident(1))
-        WriteMap(path, 7, New MapTag("weap", "weapons\gun", Done(weapon)), New MapTag("bitm", "bitmaps\one", Zeros(16)), New MapTag("bitm", "bitmaps\two", Zeros(16)), New MapTag("snd!", "sounds\three", Zeros(16)))
+        WriteMap(path, 7, New MapTag("weap", "weapons\gun", Done(weapon)), New MapTag("bitm", "bitmaps\one", Zeros(128)), New MapTag("bitm", "bitmaps\two", Zeros(128)), New MapTag("snd!", "sounds\three", Zeros(256)))
+        Dim map As HaloMapStruct = LoadMap(path)
+        Poke(path, map.Tags(1).MetaOffset + 20, 1)
+        Poke(path, map.Tags(1).MetaOffset + 24, map.Tags(1).MetaOffset + 16 + map.Magic)
         Return path
     End Function
 
@@ -85,5 +88,90 @@ Public Class MainWindowTests
             Assert.Single(boxes.Shown)
         End Using
         Assert.Equal(before, IO.File.ReadAllBytes(path))
+    End Sub
+
+    Private Shared Function SavedMeta(ByVal main As HHT.frmMain) As String
+        Dim file As String = TempFile("gun[weap].meta")
+        Using boxes As New Boxes
+            boxes.Answers.Enqueue(file)
+            main.cmbSave.PerformClick()
+        End Using
+        Return file
+    End Function
+
+    <Fact>
+    Public Sub SaveMetaWritesTheMetaAndItsData()
+        Dim path As String = DependencyMap()
+        Dim main As HHT.frmMain = Opened(path)
+        SelectTag(main, 1)
+        Dim file As String = SavedMeta(main)
+        Assert.Equal(IO.File.ReadAllBytes(path).Skip(main.TagInfo.MetaOffset).Take(32), IO.File.ReadAllBytes(file))
+        Assert.Equal({"Filename|weapons\gun", "Tags|weapnullnull", "Dependency|12|bitmaps\one|bitm", "Reflexive|24|16"}, IO.File.ReadAllLines(file & ".data"))
+    End Sub
+
+    <Fact>
+    Public Sub RecursiveSaveMetaAlsoSavesTheDependencies()
+        Dim main As HHT.frmMain = Opened(DependencyMap())
+        SelectTag(main, 1)
+        main.chkRecursive.Checked = True
+        Dim folder As String = IO.Path.GetDirectoryName(TempFile("x"))
+        Using boxes As New Boxes
+            boxes.Answers.Enqueue(folder)
+            main.cmbSave.PerformClick()
+        End Using
+        Assert.True(IO.File.Exists(IO.Path.Combine(folder, "weapons", "gun[weap].meta.data")))
+        Assert.True(IO.File.Exists(IO.Path.Combine(folder, "bitmaps", "one[bitm].meta")))
+    End Sub
+
+    <Fact>
+    Public Sub InjectMetaPutsAnEditedMetaBackAndRefusesALargerOne()
+        Dim path As String = DependencyMap()
+        Dim main As HHT.frmMain = Opened(path)
+        SelectTag(main, 1)
+        Dim file As String = SavedMeta(main)
+        Dim meta As Integer = main.TagInfo.MetaOffset, pointer As Integer = Peek(path, meta + 24)
+        Poke(file, 24, 0)
+        Poke(file, 28, &H1234)
+        Using boxes As New Boxes
+            boxes.Answers.Enqueue(file)
+            main.cmbInject.PerformClick()
+            Assert.Equal({"Injecting Meta Done."}, boxes.Shown)
+        End Using
+        Assert.Equal(&H1234, Peek(path, meta + 28))
+        Assert.Equal(pointer, Peek(path, meta + 24))
+        Dim before As Byte() = IO.File.ReadAllBytes(path)
+        IO.File.WriteAllBytes(file, IO.File.ReadAllBytes(file).Concat(Zeros(4)).ToArray)
+        Using boxes As New Boxes
+            boxes.Answers.Enqueue(file)
+            main.cmbInject.PerformClick()
+            Assert.Contains("larger", boxes.Shown.Single)
+        End Using
+        Assert.Equal(before, IO.File.ReadAllBytes(path))
+    End Sub
+
+    <Fact>
+    Public Sub RecursiveInjectOpensTheInjectorWithTheMapsTags()
+        Dim main As HHT.frmMain = Opened(DependencyMap())
+        main.chkRecursive.Checked = True
+        main.cmbInject.PerformClick()
+        Dim injector As HHT.Injector = Application.OpenForms.OfType(Of HHT.Injector).Single
+        Assert.Equal(main.trwTags.Nodes.Count, injector.trwfiles.Nodes.Count)
+        Assert.False(main.Visible)
+        injector.Close()
+        Assert.True(main.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub SaveChangesWritesTypesAndName()
+        Dim path As String = DependencyMap()
+        Dim main As HHT.frmMain = Opened(path)
+        SelectTag(main, 1)
+        main.comT1.SelectedIndex = main.comT1.FindStringExact("bipd")
+        main.comT2.SelectedIndex = main.comT2.FindStringExact("unit")
+        main.txtFilename.Text = "weapons\ax"
+        main.cmbSaveTag.PerformClick()
+        Dim map As HaloMapStruct = LoadMap(path)
+        Assert.Equal({"bipd", "unit", "weapons\ax"}, {map.Tags(1).TagType1, map.Tags(1).TagType2, map.Tags(1).Filename})
+        Assert.Equal("weapons\ax", main.txtFilename.Text)
     End Sub
 End Class

@@ -122,15 +122,22 @@ Public Class Boxes
                 f.DialogResult = If(Answers.Count > 0 AndAlso TypeOf Answers.Peek Is DialogResult, Answers.Dequeue, Answer)
             ElseIf f.GetType.Name = "DialogForm" Then
                 Dim owner As Object = f.GetType.GetField("owner", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
-                If Answers.Count > 0 AndAlso TypeOf Answers.Peek Is String Then
-                    If TypeOf owner Is FolderBrowserDialog Then owner.SelectedPath = Answers.Dequeue Else owner.FileName = Answers.Dequeue
+                If Answers.Count > 0 AndAlso TypeOf Answers.Peek Is String AndAlso TypeOf owner Is FolderBrowserDialog Then
+                    owner.SelectedPath = Answers.Dequeue
                     f.DialogResult = DialogResult.OK
+                ElseIf Answers.Count > 0 AndAlso TypeOf Answers.Peek Is String Then
+                    CType(Hidden(owner, "fileNameComboBox"), ComboBox).Text = Answers.Dequeue
+                    CType(Hidden(owner, "openSaveButton"), Button).PerformClick()
                 Else
                     f.DialogResult = DialogResult.Cancel
                 End If
             End If
         Next
     End Sub
+
+    Private Shared Function Hidden(ByVal dialog As Object, ByVal name As String) As Object
+        Return GetType(FileDialog).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(dialog)
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Ticker.Dispose()

@@ -25,6 +25,67 @@ Partial Public Class frmMain
         ' This only drops the variable. The shown form stays open.
         frm = Nothing
     End Sub
+    ''' <summary>
+    ''' Saves the selected tag's meta: to a file named as SaveMeta names them, or, with Recursive
+    ''' checked, with every dependency and the raw data under a folder.
+    ''' </summary>
+    Private Sub cmbSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbSave.Click
+        Dim Target As String
+        If chkRecursive.Checked Then
+            If FBD.ShowDialog = DialogResult.Cancel Then Exit Sub
+            Target = FBD.SelectedPath
+        Else
+            sfdSave.Filter = "Metadata File (*.meta)|*.meta"
+            sfdSave.FileName = Split(TagInfo.Filename, "\")(UBound(Split(TagInfo.Filename, "\"))) & "[" & TagInfo.TagType1 & "].meta"
+            If sfdSave.ShowDialog = DialogResult.Cancel Then Exit Sub
+            Target = sfdSave.FileName
+        End If
+        Dim BR As New BinaryReader(New FileStream(HaloMap.MapFile, FileMode.Open))
+        SaveMeta(TagInfo.TagNumber, Target, BR, chkRecursive.Checked)
+        BR.Close()
+    End Sub
+
+    ''' <summary>
+    ''' Puts a saved meta back in place of the selected tag's and fixes its reflexives; with Recursive
+    ''' checked it opens the recursive injector, which hands the map back when it closes.
+    ''' </summary>
+    Private Sub cmbInject_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbInject.Click
+        If chkRecursive.Checked Then
+            Dim inj As New Injector
+            Call inj.LoadMeNow(HaloMap)
+            HHT_Functions.fmain = Me
+            HHT_Functions.fmain.Hide()
+            Exit Sub
+        End If
+        ofdOpen.FileName = ""
+        ofdOpen.Filter = "Metadata File (*.meta)|*.meta"
+        If ofdOpen.ShowDialog() = DialogResult.Cancel Then Exit Sub
+        If ofdOpen.FileName = "" Then Exit Sub
+        If InjectMeta(ofdOpen.FileName) Then
+            FixReflexives(ofdOpen.FileName & ".data")
+            LoadMap(False)
+            MsgBox("Injecting Meta Done.")
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Writes the three types and the file name of the selected tag, the name in place and never
+    ''' longer, then reloads the map and selects the tag again.
+    ''' </summary>
+    Private Sub cmbSaveTag_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbSaveTag.Click
+        Dim Tag As Integer = TagInfo.TagNumber
+        SetTagType1(Tag, comT1.Text)
+        SetTagType2(Tag, comT2.Text)
+        SetTagType3(Tag, comT3.Text)
+        SetFilename(Tag, txtFilename.Text, Len(txtFilename.Text), Len(HaloMap.Tags(Tag).Filename))
+        LoadMap(True)
+        For Each TN As TreeNode In trwTags.Nodes
+            For Each Child As TreeNode In TN.Nodes
+                If Child.Tag = Tag Then trwTags.SelectedNode = Child
+            Next
+        Next
+    End Sub
+
     Private Sub MenuItem9_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem9.Click
         Dim iTag As Integer
         Dim sTagType As String
@@ -201,7 +262,7 @@ Partial Public Class frmMain
             Dim bwrite As StreamWriter
             ' DirPath ends in a backslash, so the doubled separator is collapsed. "C:\FoundTags\"
             ' gives "C:\FoundTags\UI Tags[tagc].meta.data".
-            bwrite = New System.IO.StreamWriter((DirPath & "\UI Tags[tagc].meta.data").Replace("\\", "\"))
+            bwrite = New System.IO.StreamWriter((DirPath & "\UI Tags[tagc].meta.data").Replace("\\", "\")) : bwrite.NewLine = vbCrLf
             bwrite.WriteLine("Filename|ui\other\root tags\")
             bwrite.WriteLine("Tags|tagcnullnull")
             Dim i2 As Integer

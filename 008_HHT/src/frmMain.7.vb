@@ -191,9 +191,9 @@ Partial Public Class frmMain
     ''' "C:\out", while the folder itself does. The comparison ignores case, as Windows paths do.
     ''' </summary>
     Private Function IsInsideFolder(ByVal Folder As String, ByVal Target As String) As Boolean
-        Dim root As String = IO.Path.GetFullPath(Replace(Folder & "\", "\\", "\"))
+        Dim root As String = IO.Path.GetFullPath(Replace(Folder & "\", "\\", "\").Replace("\", IO.Path.DirectorySeparatorChar))
         If Not root.EndsWith(IO.Path.DirectorySeparatorChar.ToString()) Then root = root & IO.Path.DirectorySeparatorChar
-        Dim full As String = IO.Path.GetFullPath(Target)
+        Dim full As String = IO.Path.GetFullPath(Target.Replace("\", IO.Path.DirectorySeparatorChar))
         If Not full.EndsWith(IO.Path.DirectorySeparatorChar.ToString()) Then full = full & IO.Path.DirectorySeparatorChar
         Return full.StartsWith(root, StringComparison.OrdinalIgnoreCase)
     End Function
@@ -201,7 +201,7 @@ Partial Public Class frmMain
         Dim GetPath As String()
         Dim FolderName As String
         Dim I As Integer
-        GetPath = Split(Path, "\")
+        GetPath = Split(Replace(Path, "/", "\"), "\")
         For I = LBound(GetPath) To UBound(GetPath) - 1
             FolderName = FolderName & "\" & GetPath(I)
         Next

@@ -36,7 +36,7 @@ Partial Public Class frmMain
 
             Dim Magic As Long, MetaOffset As Long
 
-            OutData = New StreamWriter(MetaID & ".data") : OutData.AutoFlush = True
+            OutData = New StreamWriter(MetaID & ".data") : OutData.AutoFlush = True : OutData.NewLine = vbCrLf
             OutData.WriteLine("Filename|" & HaloMap.Tags(intID).Filename)
             OutData.WriteLine("Tags|" & IIf(HaloMap.Tags(intID).TagType1 = Chr(255) & Chr(255) & Chr(255) & Chr(255), "null", HaloMap.Tags(intID).TagType1) & IIf(HaloMap.Tags(intID).TagType2 = Chr(255) & Chr(255) & Chr(255) & Chr(255), "null", HaloMap.Tags(intID).TagType2) & IIf(HaloMap.Tags(intID).TagType3 = Chr(255) & Chr(255) & Chr(255) & Chr(255), "null", HaloMap.Tags(intID).TagType3))
             If HaloMap.Tags(intID).TagType1 = "sbsp" Then OutData.WriteLine("BSPMagic|" & SelectedBSP.Magic)
@@ -109,7 +109,7 @@ Partial Public Class frmMain
 
                 BReader.Close() : BReader = Nothing
 
-                OutData = New StreamWriter(MetaID & ".data") : OutData.AutoFlush = True
+                OutData = New StreamWriter(MetaID & ".data") : OutData.AutoFlush = True : OutData.NewLine = vbCrLf
                 OutData.WriteLine("Filename|" & HaloMap.Tags(intID).Filename)
                 OutData.WriteLine("Tags|" & IIf(HaloMap.Tags(intID).TagType1 = Chr(255) & Chr(255) & Chr(255) & Chr(255), "null", HaloMap.Tags(intID).TagType1) & IIf(HaloMap.Tags(intID).TagType2 = Chr(255) & Chr(255) & Chr(255) & Chr(255), "null", HaloMap.Tags(intID).TagType2) & IIf(HaloMap.Tags(intID).TagType3 = Chr(255) & Chr(255) & Chr(255) & Chr(255), "null", HaloMap.Tags(intID).TagType3))
 
@@ -304,7 +304,7 @@ Partial Public Class frmMain
 
         Dim Reader As New BinaryReader(New FileStream(Filename, FileMode.Open))
         Dim Data() As String : GetInts(0, Reader.BaseStream.Length / 4, Data, Reader)
-        Dim OutData As New StreamWriter(Filename & ".data") : OutData.AutoFlush = True
+        Dim OutData As New StreamWriter(Filename & ".data") : OutData.AutoFlush = True : OutData.NewLine = vbCrLf
 
         OutData.WriteLine("Filename|" & HaloMap.Tags(intID).Filename)
         OutData.WriteLine("Tags|" & "modenullnull")
