@@ -3,11 +3,11 @@ Public Class MainWindowTests
     ''' A weapon whose meta holds one bitmap dependency (class at 0, identifier at 12) and a
     ''' reflexive (count at 20, pointer at 24 to meta + 16), two bitmaps and a sound.
     ''' </summary>
-    Public Shared Function DependencyMap() As String
+    Public Shared Function DependencyMap(Optional ByVal version As Byte = 7) As String
         Dim path As String = TempFile("dep.map")
         Dim weapon As IO.BinaryWriter = Layout(32)
         weapon.Write(Text.Encoding.ASCII.GetBytes("mtib")) : weapon.Seek(12, 0) : weapon.Write(Ident(1))
-        WriteMap(path, 7, New MapTag("weap", "weapons\gun", Done(weapon)), New MapTag("bitm", "bitmaps\one", Zeros(128)), New MapTag("bitm", "bitmaps\two", Zeros(128)), New MapTag("snd!", "sounds\three", Zeros(256)))
+        WriteMap(path, version, New MapTag("weap", "weapons\gun", Done(weapon)), New MapTag("bitm", "bitmaps\one", Zeros(128)), New MapTag("bitm", "bitmaps\two", Zeros(128)), New MapTag("snd!", "sounds\three", Zeros(256)))
         Dim map As HaloMapStruct = LoadMap(path)
         Poke(path, map.Tags(1).MetaOffset + 20, 1)
         Poke(path, map.Tags(1).MetaOffset + 24, map.Tags(1).MetaOffset + 16 + map.Magic)

@@ -6,7 +6,6 @@
 ''' </summary>
 Public Module TestMaps
     Public Const IndexHeader As Integer = &H800
-    Public Const IndexPointer As Integer = &H40440000
 
     Public Structure MapTag
         Dim Cls As String
@@ -37,7 +36,7 @@ Public Module TestMaps
 
     ''' <summary>Writes the map and returns its Magic.</summary>
     Public Function WriteMap(ByVal path As String, ByVal version As Byte, ByVal ParamArray tags() As MapTag) As Integer
-        Dim magic As Integer = IndexPointer - HeaderLength(version) - IndexHeader
+        Dim magic As Integer = &H40440000 - IndexHeader
         Dim indexOffset As Integer = IndexHeader + HeaderLength(version)
         Dim pos As Integer = indexOffset + tags.Length * 32
         Dim nameAt(tags.Length - 1) As Integer, metaAt(tags.Length - 1) As Integer
@@ -55,7 +54,7 @@ Public Module TestMaps
         BitConverter.GetBytes(IndexHeader).CopyTo(data, 16)
         Text.Encoding.ASCII.GetBytes("testmap").CopyTo(data, 32)
         data(96) = 1
-        BitConverter.GetBytes(IndexPointer).CopyTo(data, IndexHeader)
+        BitConverter.GetBytes(magic + HeaderLength(version) + IndexHeader).CopyTo(data, IndexHeader)
         BitConverter.GetBytes(Ident(0)).CopyTo(data, IndexHeader + 4)
         BitConverter.GetBytes(tags.Length).CopyTo(data, IndexHeader + 12)
         For i As Integer = 0 To tags.Length - 1
@@ -102,7 +101,7 @@ End Module
 ''' While alive, answers the dialogs that the code under test shows and keeps the texts of its
 ''' message boxes in Shown. A message box takes the next DialogResult in Answers, else Answer; a
 ''' file or folder dialog takes the next String in Answers as its file or folder, and is
-''' cancelled when there is none.
+''' cancelled when there is none; an input box takes the next String or DialogResult.
 ''' </summary>
 Public Class Boxes
     Implements IDisposable
@@ -131,6 +130,8 @@ Public Class Boxes
                 Else
                     f.DialogResult = DialogResult.Cancel
                 End If
+            ElseIf f.GetType Is GetType(Form) AndAlso f.Modal AndAlso Answers.Count > 0 Then
+                If TypeOf Answers.Peek Is String Then f.Controls.OfType(Of TextBox).Single.Text = Answers.Dequeue : f.DialogResult = DialogResult.OK Else f.DialogResult = Answers.Dequeue
             End If
         Next
     End Sub

@@ -197,9 +197,9 @@ Partial Public Class frmMain
 
     Private Function IsWithinFolder(ByVal Folder As String, ByVal Candidate As String) As Boolean
         Try
-            Dim baseFull As String = System.IO.Path.GetFullPath(Replace(Folder & "\", "\\", "\"))
-            If Not baseFull.EndsWith("\") Then baseFull = baseFull & "\"
-            Dim candFull As String = System.IO.Path.GetFullPath(Candidate)
+            Dim baseFull As String = System.IO.Path.GetFullPath(Replace(Folder & "\", "\\", "\").Replace("\", IO.Path.DirectorySeparatorChar))
+            If Not baseFull.EndsWith(IO.Path.DirectorySeparatorChar) Then baseFull = baseFull & IO.Path.DirectorySeparatorChar
+            Dim candFull As String = System.IO.Path.GetFullPath(Candidate.Replace("\", IO.Path.DirectorySeparatorChar))
             Return candFull.Length > baseFull.Length AndAlso String.Compare(candFull, 0, baseFull, 0, baseFull.Length, True) = 0
         Catch
             Return False

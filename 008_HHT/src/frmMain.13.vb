@@ -86,6 +86,38 @@ Partial Public Class frmMain
         Next
     End Sub
 
+    ''' <summary>
+    ''' Asks for the map's new size in megabytes, proposing the present one; an empty or non-numeric
+    ''' answer changes nothing.
+    ''' </summary>
+    Private Sub itmAdjust_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles itmAdjust.Click
+        If HaloMap.MapFile = "" Then MsgBox("File Not Loaded") : Exit Sub
+        Dim Size As String = InputBox("New size of the map in megabytes:", "Adjust Map Size", Round(FileLen(HaloMap.MapFile) / 1048576, 2))
+        If Not IsNumeric(Size) Then Exit Sub
+        AdjustSize(Size)
+        LoadMap(True)
+    End Sub
+
+    ''' <summary>
+    ''' Saves every tag of the map under a folder, as Save Meta does with Recursive checked.
+    ''' </summary>
+    Private Sub itmBE_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles itmBE.Click
+        If HaloMap.MapFile = "" Then MsgBox("File Not Loaded") : Exit Sub
+        If FBD.ShowDialog = DialogResult.Cancel Then Exit Sub
+        Dim BR As New BinaryReader(New FileStream(HaloMap.MapFile, FileMode.Open))
+        For Tag As Integer = 1 To HaloMap.NOTS
+            SaveMeta(Tag, FBD.SelectedPath, BR, True)
+            Application.DoEvents()
+        Next
+        BR.Close()
+        MsgBox("Done Extracting Tags.")
+    End Sub
+
+    Private Sub MenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem2.Click
+        If HaloMap.MapFile = "" Then MsgBox("File Not Loaded") : Exit Sub
+        StartRecursive()
+    End Sub
+
     Private Sub MenuItem9_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem9.Click
         Dim iTag As Integer
         Dim sTagType As String
