@@ -20,7 +20,7 @@ Public Class HHTTests
     End Sub
 
     <Fact>
-    Public Sub CompressedMapDecompressesToTheSameBytes()
+    Public Sub CompressedCopyOpensDecompressedWithTheSameBytes()
         Dim path As String = TempFile("c.map")
         WriteMap(path, 7, New MapTag("bitm", "a", Enumerable.Range(0, 20000).Select(Function(i) CByte(i Mod 7)).ToArray))
         Dim padded As Byte() = IO.File.ReadAllBytes(path)
@@ -30,14 +30,18 @@ Public Class HHTTests
         Dim main As HHT.frmMain = Opened(path)
         Dim packed As String = TempFile("packed.map"), unpacked As String = TempFile("unpacked.map")
         Using boxes As New Boxes
-            main.CompressMap(packed)
+            boxes.Answers.Enqueue(packed)
+            main.MenuItem4.PerformClick()
             Assert.True(New IO.FileInfo(packed).Length < padded.Length)
-            main.HaloMap.MapFile = packed
-            main.DecompressMap(unpacked)
-            Assert.Equal({"Done", "Done"}, boxes.Shown)
+            For Each answer As Object In {packed, DialogResult.OK, DialogResult.Yes, unpacked}
+                boxes.Answers.Enqueue(answer)
+            Next
+            main.mnuOpen.PerformClick()
+            Assert.Equal({"Done", "Map is compressed.", "Would you like to decompress the map?", "Done"}, boxes.Shown)
         End Using
         Assert.Equal(padded, IO.File.ReadAllBytes(unpacked))
         Assert.Equal(unpacked, main.HaloMap.MapFile)
+        Assert.Equal("[bitm] Bitmap (1 Items)", main.trwTags.Nodes(0).Text)
     End Sub
 
     ''' <summary>

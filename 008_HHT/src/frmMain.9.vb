@@ -142,7 +142,7 @@ Partial Public Class frmMain
                     'LoadBitmaps
                     HaloMap.BitmapCE.FilePath = GetPath()
 
-                    IIf(Not (HaloMap.BitmapCE.FilePath = "WRONG MAP FILE"), HaloMap.BitmapCE.Load, Nothing)
+                    If Not (HaloMap.BitmapCE.FilePath = "WRONG MAP FILE") Then HaloMap.BitmapCE.Load()
 
                 End If
 

@@ -1,0 +1,119 @@
+Public Class JobsTests
+    Private Shared Function OpenedByMenu(ByVal path As String, Optional ByVal main As HHT.frmMain = Nothing) As HHT.frmMain
+        If main Is Nothing Then main = New HHT.frmMain : main.Show()
+        Using boxes As New Boxes
+            boxes.Answers.Enqueue(path)
+            main.mnuOpen.PerformClick()
+        End Using
+        Return main
+    End Function
+
+    <Fact>
+    Public Sub FileOpenShowsEachVersionAndRefusesOtherFiles()
+        HHT.HHT_Functions.SetPath("WRONG MAP FILE")
+        For Each version As Byte In {5, 7, 97}
+            Dim main As HHT.frmMain = OpenedByMenu(MainWindowTests.DependencyMap(version))
+            Dim system As String = If(version = 5, "Xbox Halo", If(version = 7, "PC", "CE"))
+            Assert.Equal("Halo Hacker Tools v5 - " & system & " Multiplayer Map : Custom Map (testmap)", main.Text)
+            Assert.Equal({"[bitm] Bitmap (2 Items)", "[snd!] Sound (1 Items)", "[weap] Weapon (1 Items)"}, main.trwTags.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
+            Assert.Equal({"Magic - 4043F800", "Number of Tags - 4", "Index Offset - 0x" & Hex(IndexHeader + HeaderLength(version))}, {main.lblMagic.Text, main.lblNOTS.Text, main.lblIndexOffset.Text})
+        Next
+        Dim empty As String = TempFile("empty.map"), other As String = TempFile("other.map")
+        IO.File.WriteAllBytes(empty, New Byte() {})
+        IO.File.WriteAllBytes(other, Zeros(4096))
+        For Each path As String In {empty, other}
+            Dim main As HHT.frmMain = OpenedByMenu(path)
+            Assert.Equal("Halo Hacker Tools v5", main.Text)
+            Assert.Empty(main.trwTags.Nodes)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub RecentEntriesOpenTheirMapAndCloseEmptiesTheWindow()
+        Dim first As String = MainWindowTests.DependencyMap(), second As String = MainWindowTests.DependencyMap()
+        Dim main As HHT.frmMain = OpenedByMenu(second, OpenedByMenu(first))
+        main.mnuFile.MenuItems.Cast(Of MenuItem).First(Function(m) m.Text = first).PerformClick()
+        Assert.Equal(first, main.HaloMap.MapFile)
+        Assert.Equal(3, main.trwTags.Nodes.Count)
+        main.mnuClose.PerformClick()
+        Assert.Equal({"Halo Hacker Tools v5", "Number of Tags - "}, {main.Text, main.lblNOTS.Text})
+        Assert.Empty(main.trwTags.Nodes)
+    End Sub
+
+    <Fact>
+    Public Sub ChangeInternalNameWritesTheNameAndTheWindowComesBack()
+        Dim path As String = MainWindowTests.DependencyMap()
+        Dim main As HHT.frmMain = MainWindowTests.Opened(path)
+        main.MenuItem6.PerformClick()
+        Assert.False(main.Visible)
+        Dim names As HHT.InternalName = Application.OpenForms.OfType(Of HHT.InternalName).Single
+        names.RealName.SelectedIndex = names.RealName.FindStringExact("Blood Gulch")
+        names.Button1.PerformClick()
+        Assert.True(main.Visible)
+        Assert.EndsWith(" : Blood Gulch", main.Text)
+        Assert.Equal("bloodgulch", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(path), 32, 10))
+    End Sub
+
+    <Fact>
+    Public Sub OptionsSavesTheBitmapsFileThatCEMapsUse()
+        Dim bitmaps As String = TempFile("bitmaps.map")
+        IO.File.WriteAllBytes(bitmaps, New Byte() {1, 0, 0, 0, 16, 0, 0, 0, 16, 0, 0, 0, 0, 0, 0, 0})
+        Dim main As New HHT.frmMain
+        main.Show()
+        main.MenuItem7.PerformClick()
+        Dim options As HHT.Options = Application.OpenForms.OfType(Of HHT.Options).Single
+        Using boxes As New Boxes
+            boxes.Answers.Enqueue(bitmaps)
+            options.btnBrowse.PerformClick()
+        End Using
+        options.btnSave.PerformClick()
+        Assert.Equal(bitmaps, OpenedByMenu(MainWindowTests.DependencyMap(97), main).HaloMap.BitmapCE.FilePath)
+    End Sub
+
+    <Fact>
+    Public Sub FixNamesNamesTagsThatShareTheFirstName()
+        Dim path As String = TempFile("names.map")
+        WriteMap(path, 7, New MapTag("bitm", "x", Zeros(64)), New MapTag("bitm", "x", Zeros(64)), New MapTag("snd!", "x", Zeros(64)))
+        MainWindowTests.Opened(path).MenuItem13.PerformClick()
+        Assert.Equal({"levels\test\testmap\1", "levels\test\testmap\2", "levels\test\testmap\3"}, LoadMap(path).Tags.Skip(1).Select(Function(t) t.Filename))
+    End Sub
+
+    <Fact>
+    Public Sub SetAsDefaultEditorRegistersTheProgramForMaps()
+        Dim main As New HHT.frmMain
+        main.Show()
+        Using boxes As New Boxes With {.Answer = DialogResult.Yes}
+            main.itmDefault.PerformClick()
+            Assert.Equal("HHT is now your default map editor.", boxes.Shown.Last)
+        End Using
+        Assert.Equal("Halo Hacker Tools", Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(".map").GetValue(""))
+        Assert.EndsWith(" %1", Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("Halo Hacker Tools\shell\open\command").GetValue(""))
+    End Sub
+
+    <Fact>
+    Public Sub AboutShowsTheProgramsName()
+        Dim main As New HHT.frmMain
+        main.Show()
+        main.itmAbout.PerformClick()
+        Assert.Equal(main.Text, Application.OpenForms.OfType(Of HHT.frmABout).Single.lblName.Text)
+    End Sub
+
+    <Fact>
+    Public Sub DependencyMenuGoesToTheTagAndNullsItOut()
+        Dim path As String = MainWindowTests.DependencyMap()
+        Dim main As HHT.frmMain = MainWindowTests.Opened(path)
+        MainWindowTests.SelectTag(main, 1)
+        Dim meta As Integer = main.TagInfo.MetaOffset
+        main.lstDependencies.SelectedIndex = 0
+        Using boxes As New Boxes
+            main.MenuItem11.PerformClick()
+            Assert.Equal({"Swapping dependencies done!"}, boxes.Shown)
+        End Using
+        Assert.Equal({-1, -1}, {Peek(path, meta + 12), Peek(path, meta + 4)})
+        Assert.Equal("bitm - Nulled Out", main.lstDependencies.Items(0))
+        MainWindowTests.SelectTag(main, 1)
+        main.lstDependencies.SelectedIndex = 0
+        main.MenuItem9.PerformClick()
+        Assert.Null(main.trwTags.SelectedNode.Parent.Parent)
+    End Sub
+End Class
