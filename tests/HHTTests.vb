@@ -72,25 +72,27 @@ Public Class HHTTests
     End Function
 
     <Fact>
-    Public Sub H2ModelExportsObj()
-        Dim map As HaloMapStruct = LoadMap(H2ModelMap())
-        Dim editor As New HHT.DefaultControl
-        editor.LibraryLoad(map)
-        editor.TagChanged(1)
-        Assert.True(editor.IsVisible)
+    Public Sub H2ModelEditorExportsXAndObj()
+        Dim main As HHT.frmMain = Opened(H2ModelMap())
+        EditorTests.Arrow(main)
+        MainWindowTests.SelectTag(main, 1)
+        Dim editor As HHT.DefaultControl = main.p.Controls.OfType(Of HHT.DefaultControl).Single
         Assert.Equal("1", Part(editor, "lblPiecesVal").Text)
         Assert.Equal("0 - 2", Part(editor, "lblBoundZVal").Text)
         Dim folder As String = IO.Path.GetDirectoryName(TempFile("x"))
         CType(Part(editor, "chkObj"), CheckBox).Checked = True
-        CType(Part(editor, "chkX"), CheckBox).Checked = False
-        editor.Show()
+        CType(Part(editor, "chkX"), CheckBox).Checked = True
         Using boxes As New Boxes
             boxes.Answers.Enqueue(folder)
             CType(Part(editor, "btnExport"), Button).PerformClick()
         End Using
         Dim obj As String() = IO.File.ReadAllLines(IO.Directory.GetFiles(folder, "box.obj", IO.SearchOption.AllDirectories).Single)
         Assert.Equal({"v -1 -1 0", "v 1 -1 2", "v -1 1 2"}, obj.Where(Function(l) l.StartsWith("v ")))
+        Assert.Equal({"vt 0 0", "vt 1 0", "vt 0 1"}, obj.Where(Function(l) l.StartsWith("vt ")))
         Assert.Equal({"f 1/1 2/2 3/3"}, obj.Where(Function(l) l.StartsWith("f ")))
+        Dim x As String = String.Join(" ", IO.File.ReadAllLines(IO.Directory.GetFiles(folder, "box.x", IO.SearchOption.AllDirectories).Single))
+        Assert.StartsWith("xof 0303txt 0032", x)
+        Assert.Contains("3; -1;-1;0;, 1;-1;2;, -1;1;2;; 1; 3;0,1,2;; MeshTextureCoords { 3; 0;0;, 1;0;, 0;1;; }", x)
     End Sub
 
     <Fact>

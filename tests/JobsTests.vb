@@ -116,4 +116,48 @@ Public Class JobsTests
         main.MenuItem9.PerformClick()
         Assert.Null(main.trwTags.SelectedNode.Parent.Parent)
     End Sub
+
+    Private Shared Sub AddTag(ByVal main As HHT.frmMain, ByVal meta As String, ByVal ParamArray answers() As Object)
+        Using boxes As New Boxes
+            boxes.Answers.Enqueue(meta)
+            For Each answer As Object In answers
+                boxes.Answers.Enqueue(answer)
+            Next
+            main.MenuItem8.PerformClick()
+            Assert.Equal("Done Adding Tag.", boxes.Shown.Last)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AddTagAddsASavedTagWithItsRawDataAndDependencies()
+        Dim source As String = MainWindowTests.DependencyMap(5)
+        Dim map As HaloMapStruct = LoadMap(source)
+        Dim bitmap As Integer = map.Tags(2).MetaOffset
+        Poke(source, bitmap + 96, 1)
+        Poke(source, bitmap + 100, bitmap + 104 + map.Magic)
+        Poke(source, bitmap + 104 + 24, bitmap + 152)
+        Poke(source, bitmap + 104 + 28, 8)
+        PokeBytes(source, bitmap + 152, {1, 2, 3, 4, 5, 6, 7, 8})
+        Dim main As HHT.frmMain = MainWindowTests.Opened(source)
+        Dim folder As String = IO.Path.GetDirectoryName(TempFile("x"))
+        For Each tag As Integer In {1, 2}
+            MainWindowTests.SelectTag(main, tag)
+            Using boxes As New Boxes
+                boxes.Answers.Enqueue(IO.Path.Combine(folder, {"gun[weap].meta", "one[bitm].meta"}(tag - 1)))
+                main.cmbSave.PerformClick()
+            End Using
+        Next
+        Dim target As String = TempFile("b.map")
+        WriteMap(target, 5, New MapTag("scnr", "levels\b", Zeros(16)), New MapTag("snd!", "sounds\b", Zeros(256)))
+        main = MainWindowTests.Opened(target)
+        AddTag(main, IO.Path.Combine(folder, "one[bitm].meta"), DialogResult.Yes)
+        AddTag(main, IO.Path.Combine(folder, "gun[weap].meta"))
+        Assert.Equal({"[bitm] Bitmap (1 Items)", "[scnr] Scenario (1 Items)", "[snd!] Sound (1 Items)", "[weap] Weapon (1 Items)"}, main.trwTags.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
+        map = LoadMap(target)
+        Dim gun As Integer = map.Tags(4).MetaOffset
+        bitmap = map.Tags(3).MetaOffset
+        Assert.Equal({"bitmaps\one", "weapons\gun"}, {map.Tags(3).Filename, map.Tags(4).Filename})
+        Assert.Equal(CInt(map.Tags(3).Identifier), Peek(target, gun + 12))
+        Assert.Equal(New Byte() {1, 2, 3, 4, 5, 6, 7, 8}, IO.File.ReadAllBytes(target).Skip(Peek(target, bitmap + 104 + 24)).Take(8))
+    End Sub
 End Class

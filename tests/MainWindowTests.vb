@@ -7,7 +7,7 @@ Public Class MainWindowTests
         Dim path As String = TempFile("dep.map")
         Dim weapon As IO.BinaryWriter = Layout(32)
         weapon.Write(Text.Encoding.ASCII.GetBytes("mtib")) : weapon.Seek(12, 0) : weapon.Write(Ident(1))
-        WriteMap(path, version, New MapTag("weap", "weapons\gun", Done(weapon)), New MapTag("bitm", "bitmaps\one", Zeros(128)), New MapTag("bitm", "bitmaps\two", Zeros(128)), New MapTag("snd!", "sounds\three", Zeros(256)))
+        WriteMap(path, version, New MapTag("weap", "weapons\gun", Done(weapon)), New MapTag("bitm", "bitmaps\one", Zeros(160)), New MapTag("bitm", "bitmaps\two", Zeros(160)), New MapTag("snd!", "sounds\three", Zeros(256)))
         Dim map As HaloMapStruct = LoadMap(path)
         Poke(path, map.Tags(1).MetaOffset + 20, 1)
         Poke(path, map.Tags(1).MetaOffset + 24, map.Tags(1).MetaOffset + 16 + map.Magic)

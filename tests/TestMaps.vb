@@ -36,6 +36,12 @@ Public Module TestMaps
 
     ''' <summary>Writes the map and returns its Magic.</summary>
     Public Function WriteMap(ByVal path As String, ByVal version As Byte, ByVal ParamArray tags() As MapTag) As Integer
+        Return WriteMap(path, version, New Byte() {}, tags)
+    End Function
+
+    ''' <summary>The same, with data (a length that is a multiple of 4) between the header and the index.</summary>
+    Public Function WriteMap(ByVal path As String, ByVal version As Byte, ByVal before() As Byte, ByVal ParamArray tags() As MapTag) As Integer
+        Dim IndexHeader As Integer = TestMaps.IndexHeader + before.Length
         Dim magic As Integer = &H40440000 - IndexHeader
         Dim indexOffset As Integer = IndexHeader + HeaderLength(version)
         Dim pos As Integer = indexOffset + tags.Length * 32
@@ -49,6 +55,7 @@ Public Module TestMaps
         Next
         Dim data(pos - 1) As Byte
         Text.Encoding.ASCII.GetBytes("daeh").CopyTo(data, 0)
+        before.CopyTo(data, TestMaps.IndexHeader)
         data(4) = version
         BitConverter.GetBytes(pos).CopyTo(data, 8)
         BitConverter.GetBytes(IndexHeader).CopyTo(data, 16)

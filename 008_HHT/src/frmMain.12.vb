@@ -405,7 +405,7 @@ Partial Public Class frmMain
                     If s(i).EndsWith(".meta") Then
                         If File.Exists(s(i)) And File.Exists(s(i) + ".data") Then
                             s1 = GetInfo(s(i) + ".data")
-                            s2 = s(i).Replace(Split(s1, "|")(0) + "[" + Split(s1, "|")(1) + "].meta", "")
+                            s2 = Replace(s(i), "/", "\").Replace(Split(s1, "|")(0) + "[" + Split(s1, "|")(1) + "].meta", "")
                             Me.Hide()
                             StartRecursive(s(i), s2)
                         End If

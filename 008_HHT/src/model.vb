@@ -180,15 +180,20 @@ Public Class model
         Dim sw As New StreamWriter(IO.Path.Combine(Path, Name & ".x"))
         sw.WriteLine("xof 0303txt 0032")
         sw.WriteLine("Mesh " & Name & " {")
-        sw.WriteLine(Points.Count & ";")
-        sw.WriteLine(String.Join("," & vbCrLf, Points) & ";")
-        sw.WriteLine(Faces.Count & ";")
-        sw.WriteLine(String.Join("," & vbCrLf, Faces) & ";")
+        WriteList(sw, Points)
+        WriteList(sw, Faces)
         sw.WriteLine("MeshTextureCoords {")
-        sw.WriteLine(Coords.Count & ";")
-        sw.WriteLine(String.Join("," & vbCrLf, Coords) & ";")
+        WriteList(sw, Coords)
         sw.WriteLine("}")
         sw.WriteLine("}")
         sw.Close()
+    End Sub
+
+    ''' <summary>A count, then the items parted by commas and closed by a semicolon, as .x lists are.</summary>
+    Private Shared Sub WriteList(ByVal sw As StreamWriter, ByVal Items As List(Of String))
+        sw.WriteLine(Items.Count & ";")
+        For k As Integer = 0 To Items.Count - 1
+            sw.WriteLine(Items(k) & IIf(k = Items.Count - 1, ";", ","))
+        Next
     End Sub
 End Class
