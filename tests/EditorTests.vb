@@ -11,7 +11,7 @@ Public Class EditorTests
         Assert.Equal("Tag Editor", main.lblMetaEditorTitle.Text)
         MainWindowTests.SelectTag(main, 1)
         Dim gui As ModeLib.ModeGUI = main.p.Controls.OfType(Of ModeLib.ModeGUI).Single
-        Dim obj As String = TempFile("box.obj"), folder As String = IO.Path.GetDirectoryName(TempFile("x"))
+        Dim obj As String = TempFile("box.obj"), folder As String = TempFolder()
         Using boxes As New Boxes With {.Answer = DialogResult.Yes}
             boxes.Answers.Enqueue(obj)
             gui.btnExportSingle.PerformClick()
@@ -80,17 +80,10 @@ Public Class EditorTests
 
     <Fact>
     Public Sub DroppedRecursiveSaveAddsItsTags()
-        Dim main As HHT.frmMain = MainWindowTests.Opened(MainWindowTests.DependencyMap(5))
-        MainWindowTests.SelectTag(main, 1)
-        main.chkRecursive.Checked = True
-        Dim folder As String = IO.Path.GetDirectoryName(TempFile("x"))
-        Using boxes As New Boxes
-            boxes.Answers.Enqueue(folder)
-            main.cmbSave.PerformClick()
-        End Using
+        Dim folder As String = MainWindowTests.RecursiveSave(5)
         Dim target As String = TempFile("b.map")
         WriteMap(target, 5, New MapTag("scnr", "levels\b", Zeros(16)))
-        main = MainWindowTests.Opened(target)
+        Dim main As HHT.frmMain = MainWindowTests.Opened(target)
         Dim drop As New DragEventArgs(New DataObject(DataFormats.FileDrop, {IO.Path.Combine(folder, "weapons", "gun[weap].meta")}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)
         Using boxes As New Boxes
             main.GetType.GetMethod("trwTags_DragDrop", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(main, {main.trwTags, drop})

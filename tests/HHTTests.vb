@@ -79,7 +79,7 @@ Public Class HHTTests
         Dim editor As HHT.DefaultControl = main.p.Controls.OfType(Of HHT.DefaultControl).Single
         Assert.Equal("1", Part(editor, "lblPiecesVal").Text)
         Assert.Equal("0 - 2", Part(editor, "lblBoundZVal").Text)
-        Dim folder As String = IO.Path.GetDirectoryName(TempFile("x"))
+        Dim folder As String = TempFolder()
         CType(Part(editor, "chkObj"), CheckBox).Checked = True
         CType(Part(editor, "chkX"), CheckBox).Checked = True
         Using boxes As New Boxes

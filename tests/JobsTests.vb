@@ -139,7 +139,7 @@ Public Class JobsTests
         Poke(source, bitmap + 104 + 28, 8)
         PokeBytes(source, bitmap + 152, {1, 2, 3, 4, 5, 6, 7, 8})
         Dim main As HHT.frmMain = MainWindowTests.Opened(source)
-        Dim folder As String = IO.Path.GetDirectoryName(TempFile("x"))
+        Dim folder As String = TempFolder()
         For Each tag As Integer In {1, 2}
             MainWindowTests.SelectTag(main, tag)
             Using boxes As New Boxes

@@ -109,16 +109,21 @@ Public Class MainWindowTests
         Assert.Equal({"Filename|weapons\gun", "Tags|weapnullnull", "Dependency|12|bitmaps\one|bitm", "Reflexive|24|16"}, IO.File.ReadAllLines(file & ".data"))
     End Sub
 
-    <Fact>
-    Public Sub RecursiveSaveMetaAlsoSavesTheDependencies()
-        Dim main As HHT.frmMain = Opened(DependencyMap())
+    ''' <summary>Saves the weapon of a DependencyMap recursively and returns the folder.</summary>
+    Public Shared Function RecursiveSave(ByVal version As Byte) As String
+        Dim main As HHT.frmMain = Opened(DependencyMap(version))
         SelectTag(main, 1)
         main.chkRecursive.Checked = True
-        Dim folder As String = IO.Path.GetDirectoryName(TempFile("x"))
+        RecursiveSave = TempFolder()
         Using boxes As New Boxes
-            boxes.Answers.Enqueue(folder)
+            boxes.Answers.Enqueue(RecursiveSave)
             main.cmbSave.PerformClick()
         End Using
+    End Function
+
+    <Fact>
+    Public Sub RecursiveSaveMetaAlsoSavesTheDependencies()
+        Dim folder As String = RecursiveSave(7)
         Assert.True(IO.File.Exists(IO.Path.Combine(folder, "weapons", "gun[weap].meta.data")))
         Assert.True(IO.File.Exists(IO.Path.Combine(folder, "bitmaps", "one[bitm].meta")))
     End Sub

@@ -34,6 +34,10 @@ Public Module TestMaps
         Return IO.Path.Combine(dir, name)
     End Function
 
+    Public Function TempFolder() As String
+        Return IO.Path.GetDirectoryName(TempFile("x"))
+    End Function
+
     ''' <summary>Writes the map and returns its Magic.</summary>
     Public Function WriteMap(ByVal path As String, ByVal version As Byte, ByVal ParamArray tags() As MapTag) As Integer
         Return WriteMap(path, version, New Byte() {}, tags)

@@ -15,7 +15,7 @@ Public Class ToolsTests
     <Fact>
     Public Sub BatchExtractSavesEveryTag()
         Dim main As HHT.frmMain = MainWindowTests.Opened(MainWindowTests.DependencyMap())
-        Dim folder As String = IO.Path.GetDirectoryName(TempFile("x"))
+        Dim folder As String = TempFolder()
         Using boxes As New Boxes
             boxes.Answers.Enqueue(folder)
             main.itmBE.PerformClick()
@@ -29,18 +29,10 @@ Public Class ToolsTests
 
     <Fact>
     Public Sub RebuildAddsASavedTagAndItsMissingDependency()
-        Dim source As String = MainWindowTests.DependencyMap(5)
-        Dim main As HHT.frmMain = MainWindowTests.Opened(source)
-        MainWindowTests.SelectTag(main, 1)
-        main.chkRecursive.Checked = True
-        Dim folder As String = IO.Path.GetDirectoryName(TempFile("x"))
-        Using boxes As New Boxes
-            boxes.Answers.Enqueue(folder)
-            main.cmbSave.PerformClick()
-        End Using
+        Dim folder As String = MainWindowTests.RecursiveSave(5)
         Dim target As String = TempFile("b.map")
         WriteMap(target, 5, New MapTag("scnr", "levels\b", Zeros(16)), New MapTag("bitm", "bitmaps\two", Zeros(128)))
-        main = MainWindowTests.Opened(target)
+        Dim main As HHT.frmMain = MainWindowTests.Opened(target)
         Using boxes As New Boxes
             boxes.Answers.Enqueue(folder)
             boxes.Answers.Enqueue(IO.Path.Combine(folder, "weapons", "gun[weap].meta"))
