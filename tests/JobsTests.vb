@@ -103,6 +103,10 @@ Public Class JobsTests
         Dim path As String = MainWindowTests.DependencyMap()
         Dim main As HHT.frmMain = MainWindowTests.Opened(path)
         MainWindowTests.SelectTag(main, 1)
+        main.lstDependencies.SelectedIndex = 0
+        main.MenuItem9.PerformClick()
+        Assert.Equal("bitmaps\one", main.trwTags.SelectedNode.Text)
+        MainWindowTests.SelectTag(main, 1)
         Dim meta As Integer = main.TagInfo.MetaOffset
         main.lstDependencies.SelectedIndex = 0
         Using boxes As New Boxes
@@ -111,10 +115,6 @@ Public Class JobsTests
         End Using
         Assert.Equal({-1, -1}, {Peek(path, meta + 12), Peek(path, meta + 4)})
         Assert.Equal("bitm - Nulled Out", main.lstDependencies.Items(0))
-        MainWindowTests.SelectTag(main, 1)
-        main.lstDependencies.SelectedIndex = 0
-        main.MenuItem9.PerformClick()
-        Assert.Null(main.trwTags.SelectedNode.Parent.Parent)
     End Sub
 
     Private Shared Sub AddTag(ByVal main As HHT.frmMain, ByVal meta As String, ByVal ParamArray answers() As Object)
