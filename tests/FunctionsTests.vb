@@ -30,9 +30,11 @@ Public Class FunctionsTests
         Dim other As String = TempFile("other.map")
         IO.File.WriteAllBytes(other, Bytes(4096))
         Using boxes As New Boxes
-            Assert.Equal("", LoadMap(empty).MapFile)
-            Assert.Equal("", LoadMap(other).MapFile)
-            Assert.Equal({"File is empty.", "Invalid map."}, boxes.Shown)
+            For i As Integer = 1 To 2
+                Assert.Equal("", LoadMap(empty).MapFile)
+                Assert.Equal("", LoadMap(other).MapFile)
+            Next
+            Assert.Equal({"File is empty.", "Invalid map.", "File is empty.", "Invalid map."}, boxes.Shown)
         End Using
     End Sub
 

@@ -28,9 +28,10 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub MapNamedOnTheCommandLineOpensAtStart()
-        Dim path As String = DependencyMap()
+        Dim path As String = TempFile("my map.map")
+        IO.File.Move(DependencyMap(), path)
         Dim registry As String = IO.Path.GetDirectoryName(path)
-        Dim start As New ProcessStartInfo("mono", """" & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HHT.exe") & """ " & path) With {.UseShellExecute = False}
+        Dim start As New ProcessStartInfo("mono", """" & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HHT.exe") & """ """ & path & """") With {.UseShellExecute = False}
         start.EnvironmentVariables("HOME") = registry
         Using program As Process = Process.Start(start)
             Dim saved As Boolean = False

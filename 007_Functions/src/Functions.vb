@@ -203,6 +203,8 @@ Public Class Functions
                 MsgBox("File is empty.")
                 ' Clearing MapFile is how a failed load is signalled to the caller.
                 MapFile = ""
+                BR.Close()
+                FsR.Close()
                 Exit Function
             End If
             BR.BaseStream.Seek(0, 0)
@@ -213,6 +215,8 @@ Public Class Functions
             If StrReverse(Valid) <> "head" Then
                 MsgBox("Invalid map.")
                 MapFile = ""
+                BR.Close()
+                FsR.Close()
                 Exit Function
             End If
             BR.BaseStream.Seek(8, 0)

@@ -441,8 +441,9 @@ Partial Public Class frmMain
     ''' the command line is opened at start.
     ''' </summary>
     Private Sub frmMain_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        If Not IO.File.Exists(Command()) Then Exit Sub
-        HaloMap.MapFile = Command()
+        Dim path As String = Replace(Command(), """", "")
+        If Not IO.File.Exists(path) Then Exit Sub
+        HaloMap.MapFile = path
         LoadMap(True)
     End Sub
 
