@@ -31,19 +31,19 @@ Public Class EditorTests
     ''' <summary>
     ''' A PC map whose 64-byte BSP sits before the index: a reflexive at 8 to BSP + 32 and the
     ''' identifier of bitmaps\one at 20. The scenario's BSP block (at +1444) gives its offset, size,
-    ''' magic and the sbsp tag's identifier.
+    ''' magic (&H4E000000, not its offset plus the map's Magic) and the sbsp tag's identifier.
     ''' </summary>
     Private Shared Function BspMap() As String
         Dim path As String = TempFile("bsp.map")
         Dim magic As Integer = &H40440000 - IndexHeader - 64
         Dim bsp As IO.BinaryWriter = Layout(64)
-        bsp.Seek(8, 0) : bsp.Write(magic + IndexHeader + 32)
+        bsp.Seek(8, 0) : bsp.Write(&H4E000020)
         bsp.Seek(20, 0) : bsp.Write(Ident(2))
         WriteMap(path, 7, Done(bsp), New MapTag("scnr", "levels\a", Zeros(1488)), New MapTag("sbsp", "levels\a_bsp", Zeros(16)), New MapTag("bitm", "bitmaps\one", Zeros(160)), New MapTag("bitm", "bitmaps\two", Zeros(160)), New MapTag("snd!", "sounds\s", Zeros(256)))
         Dim scenario As Integer = LoadMap(path).Tags(1).MetaOffset
         Dim block As IO.BinaryWriter = Layout(44)
         block.Write(1) : block.Write(scenario + 1456 + magic) : block.Seek(12, 0)
-        block.Write(IndexHeader) : block.Write(64) : block.Write(magic + IndexHeader) : block.Seek(40, 0) : block.Write(Ident(1))
+        block.Write(IndexHeader) : block.Write(64) : block.Write(&H4E000000) : block.Seek(40, 0) : block.Write(Ident(1))
         PokeBytes(path, scenario + 1444, Done(block))
         Return path
     End Function
@@ -60,7 +60,7 @@ Public Class EditorTests
             boxes.Answers.Enqueue(file)
             main.cmbSave.PerformClick()
         End Using
-        Assert.Contains("BSPMagic|" & (&H40440000 - 64), IO.File.ReadAllLines(file & ".data"))
+        Assert.Contains("BSPMagic|" & &H4E000000, IO.File.ReadAllLines(file & ".data"))
         Poke(file, 40, &H55)
         IO.File.WriteAllText(file & ".data", IO.File.ReadAllText(file & ".data").Replace("bitmaps\one", "bitmaps\gone"))
         main.DBMP.SelectedIndex = main.DBMP.FindStringExact("bitmaps\two")
@@ -72,7 +72,7 @@ Public Class EditorTests
             main.InjectBSP.PerformClick()
             Assert.Equal({"Injecting Meta Done.", "Injecting Meta Done."}, boxes.Shown)
         End Using
-        Assert.Equal({&H55, &H40440000 - 64 + 32, Ident(3), &H9090909}, {40, 8, 20, 64}.Select(Function(o) Peek(path, IndexHeader + o)))
+        Assert.Equal({&H55, &H4E000020, Ident(3), &H9090909}, {40, 8, 20, 64}.Select(Function(o) Peek(path, IndexHeader + o)))
         Dim map As HaloMapStruct = LoadMap(path)
         Assert.Equal({"levels\a", "levels\a_bsp", "bitmaps\one", "bitmaps\two", "sounds\s"}, map.Tags.Skip(1).Select(Function(t) t.Filename))
         Assert.Equal(80, Peek(path, map.Tags(1).MetaOffset + 1460))

@@ -107,6 +107,11 @@ Public Class HHTTests
         main.OpenTagEditor()
         Assert.True(main.Panel4.Visible)
         Assert.False(main.p.Visible)
+        Poke(model.MapFile, 4, 97)
+        main = Opened(model.MapFile)
+        main.TagInfo.TagNumber = 1
+        main.OpenTagEditor()
+        Assert.True(main.Panel4.Visible)
         Dim path As String = TempFile("bsp.map")
         WriteMap(path, 7, New MapTag("scnr", "levels\a", Zeros(16)), New MapTag("sbsp", "levels\a_bsp", Zeros(16)), New MapTag("bitm", "b", Zeros(16)), New MapTag("snd!", "s", Zeros(16)))
         main = Opened(path)

@@ -56,8 +56,9 @@ Partial Public Class frmMain
                 varBWFixRef.BaseStream.Seek(Val(strLineData(1)) + TagInfo.MetaOffset, SeekOrigin.Begin)
                 ' Reflexive values in the data file are relative to the meta. Adding MetaOffset
                 ' and Magic turns them into map addresses. For example, value 32 with MetaOffset
-                ' 1000 and Magic 500 writes 1532 at file position offset + 1000.
-                intReflexiveCount = Val(strLineData(2)) + TagInfo.MetaOffset + HaloMap.Magic
+                ' 1000 and Magic 500 writes 1532 at file position offset + 1000. A BSP's values are
+                ' relative to its own magic, the one saved on its BSPMagic line.
+                intReflexiveCount = Val(strLineData(2)) + If(strMainTagType = "sbsp", GetMagic(Filename), TagInfo.MetaOffset + HaloMap.Magic)
                 varBWFixRef.Write(intReflexiveCount)
             ElseIf strLineData(0) = "Dependency" Or strLineData(0) = "LoneID" Then
                 ' Field 3 is the class and field 2 the filename of the referenced tag.

@@ -411,7 +411,7 @@ Partial Public Class frmMain
         p.Controls.Clear()
         Dim Tag As Integer = TagInfo.TagNumber
         Dim TagClass As String = If(HaloMap.MapFile <> "" And Tag > 0, HaloMap.Tags(Tag).TagType1, "")
-        If TagClass = IIf(HaloMap.MapVersion = 5, "mode", "mod2") And HaloMap.MapVersion <> 8 Then
+        If TagClass = "mode" And HaloMap.MapVersion = 5 Or TagClass = "mod2" And HaloMap.MapVersion = 7 Then
             GUI = New ModeLib.ModeGUI(HaloMap, Tag)
             GUI.Dock = DockStyle.Fill
             p.Controls.Add(GUI)
