@@ -80,15 +80,17 @@ Public Class EditorTests
 
     <Fact>
     Public Sub DroppedRecursiveSaveAddsItsTags()
-        Dim folder As String = MainWindowTests.RecursiveSave(5)
+        Dim folder As String = MainWindowTests.RecursiveSave(7)
         Dim target As String = TempFile("b.map")
-        WriteMap(target, 5, New MapTag("scnr", "levels\b", Zeros(16)))
+        WriteMap(target, 7, New MapTag("scnr", "levels\b", Zeros(12).Concat(Text.Encoding.ASCII.GetBytes("TTTT")).ToArray))
         Dim main As HHT.frmMain = MainWindowTests.Opened(target)
         Dim drop As New DragEventArgs(New DataObject(DataFormats.FileDrop, {IO.Path.Combine(folder, "weapons", "gun[weap].meta")}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)
         Using boxes As New Boxes
             main.GetType.GetMethod("trwTags_DragDrop", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(main, {main.trwTags, drop})
             Assert.Equal("Done Injecting Meta", boxes.Shown.Last)
         End Using
-        Assert.Equal({"levels\b", "weapons\gun", "bitmaps\one"}, LoadMap(target).Tags.Skip(1).Select(Function(t) t.Filename))
+        Dim map As HaloMapStruct = LoadMap(target)
+        Assert.Equal({"levels\b", "weapons\gun", "bitmaps\one"}, map.Tags.Skip(1).Select(Function(t) t.Filename))
+        Assert.Equal("TTTT", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(target), map.Tags(1).MetaOffset + 12, 4))
     End Sub
 End Class

@@ -148,7 +148,7 @@ Public Class JobsTests
             End Using
         Next
         Dim target As String = TempFile("b.map")
-        WriteMap(target, 5, New MapTag("scnr", "levels\b", Zeros(16)), New MapTag("snd!", "sounds\b", Zeros(256)))
+        WriteMap(target, 5, New MapTag("scnr", "levels\b", Zeros(16)), New MapTag("snd!", "sounds\b", Zeros(252).Concat(Text.Encoding.ASCII.GetBytes("TTTT")).ToArray))
         main = MainWindowTests.Opened(target)
         AddTag(main, IO.Path.Combine(folder, "one[bitm].meta"), DialogResult.Yes)
         AddTag(main, IO.Path.Combine(folder, "gun[weap].meta"))
@@ -157,6 +157,8 @@ Public Class JobsTests
         Dim gun As Integer = map.Tags(4).MetaOffset
         bitmap = map.Tags(3).MetaOffset
         Assert.Equal({"bitmaps\one", "weapons\gun"}, {map.Tags(3).Filename, map.Tags(4).Filename})
+        Assert.Equal(Enumerable.Repeat(CByte(&HFF), 8), IO.File.ReadAllBytes(target).Skip(map.IndexOffset + 2 * 32 + 4).Take(8))
+        Assert.Equal("TTTT", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(target), map.Tags(2).MetaOffset + 252, 4))
         Assert.Equal(CInt(map.Tags(3).Identifier), Peek(target, gun + 12))
         Assert.Equal(New Byte() {1, 2, 3, 4, 5, 6, 7, 8}, IO.File.ReadAllBytes(target).Skip(Peek(target, bitmap + 104 + 24)).Take(8))
     End Sub

@@ -153,18 +153,44 @@ Public Class MainWindowTests
             Assert.Contains("larger", boxes.Shown.Single)
         End Using
         Assert.Equal(before, IO.File.ReadAllBytes(path))
+        IO.File.WriteAllBytes(file, IO.File.ReadAllBytes(file).Take(28).Concat(New Byte() {&H78, &H56}).ToArray)
+        Using boxes As New Boxes
+            boxes.Answers.Enqueue(file)
+            main.cmbInject.PerformClick()
+        End Using
+        Assert.Equal(&H5678, Peek(path, meta + 28))
     End Sub
 
     <Fact>
-    Public Sub RecursiveInjectOpensTheInjectorWithTheMapsTags()
-        Dim main As HHT.frmMain = Opened(DependencyMap())
+    Public Sub RecursiveInjectPutsARecursiveSaveThroughTheInjector()
+        Dim folder As String = RecursiveSave(7)
+        Dim file As String = IO.Path.Combine(folder, "weapons", "gun[weap].meta")
+        Poke(file, 28, &H12345678)
+        Dim path As String = TempFile("target.map")
+        Dim magic As Integer = WriteMap(path, 7, New MapTag("weap", "weapons\gun", Enumerable.Repeat(CByte(&HFF), 48).ToArray), New MapTag("bitm", "bitmaps\one", Zeros(160)))
+        Dim main As HHT.frmMain = Opened(path)
         main.chkRecursive.Checked = True
         main.cmbInject.PerformClick()
         Dim injector As HHT.Injector = Application.OpenForms.OfType(Of HHT.Injector).Single
         Assert.Equal(main.trwTags.Nodes.Count, injector.trwfiles.Nodes.Count)
+        Assert.True({"Panel1", "pnlCan"}.All(Function(n) injector.ClientRectangle.Contains(Part(injector, n).Bounds)))
         Assert.False(main.Visible)
-        injector.Close()
+        Using boxes As New Boxes With {.Answer = DialogResult.Yes}
+            boxes.Answers.Enqueue(folder)
+            boxes.Answers.Enqueue(file)
+            injector.Button1.PerformClick()
+            Assert.Equal("1|l", injector.trvFiles.Nodes(0).Tag)
+            injector.trvFiles.SelectedNode = injector.trvFiles.Nodes(0)
+            injector.trwfiles.SelectedNode = injector.trwfiles.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Tag = 1)
+            injector.btInject.PerformClick()
+            Assert.Equal("You are done injecting.", boxes.Shown.Last)
+        End Using
         Assert.True(main.Visible)
+        Dim meta As Integer = LoadMap(path).Tags(1).MetaOffset
+        Dim expected As IO.BinaryWriter = Layout(48)
+        expected.Write(Text.Encoding.ASCII.GetBytes("mtib")) : expected.Seek(12, 0) : expected.Write(Ident(1))
+        expected.Seek(20, 0) : expected.Write(1) : expected.Write(meta + 16 + magic) : expected.Write(&H12345678)
+        Assert.Equal(Done(expected), IO.File.ReadAllBytes(path).Skip(meta).Take(48))
     End Sub
 
     <Fact>

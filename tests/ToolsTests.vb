@@ -29,20 +29,24 @@ Public Class ToolsTests
 
     <Fact>
     Public Sub RebuildAddsASavedTagAndItsMissingDependency()
-        Dim folder As String = MainWindowTests.RecursiveSave(5)
-        Dim target As String = TempFile("b.map")
-        WriteMap(target, 5, New MapTag("scnr", "levels\b", Zeros(16)), New MapTag("bitm", "bitmaps\two", Zeros(128)))
-        Dim main As HHT.frmMain = MainWindowTests.Opened(target)
-        Using boxes As New Boxes
-            boxes.Answers.Enqueue(folder)
-            boxes.Answers.Enqueue(IO.Path.Combine(folder, "weapons", "gun[weap].meta"))
-            main.MenuItem2.PerformClick()
-        End Using
-        Dim map As HaloMapStruct = LoadMap(target)
-        Assert.Equal({"levels\b", "bitmaps\two", "weapons\gun", "bitmaps\one"}, map.Tags.Skip(1).Select(Function(t) t.Filename))
-        Dim gun As Integer = map.Tags(3).MetaOffset
-        Assert.Equal(CInt(map.Tags(4).Identifier), Peek(target, gun + 12))
-        Assert.Equal(CInt(map.Tags(4).FileOffset + map.Magic), Peek(target, gun + 4))
-        Assert.Equal(CInt(gun + 16 + map.Magic), Peek(target, gun + 24))
+        For Each version As Byte In {5, 7}
+            Dim folder As String = MainWindowTests.RecursiveSave(version)
+            Dim target As String = TempFile("b.map")
+            WriteMap(target, version, New MapTag("scnr", "levels\b", Zeros(16)), New MapTag("bitm", "bitmaps\two", Zeros(124).Concat(Text.Encoding.ASCII.GetBytes("TTTT")).ToArray))
+            Dim main As HHT.frmMain = MainWindowTests.Opened(target)
+            Using boxes As New Boxes
+                boxes.Answers.Enqueue(folder)
+                boxes.Answers.Enqueue(IO.Path.Combine(folder, "weapons", "gun[weap].meta"))
+                main.MenuItem2.PerformClick()
+            End Using
+            Dim map As HaloMapStruct = LoadMap(target)
+            Assert.Equal({"levels\b", "bitmaps\two", "weapons\gun", "bitmaps\one"}, map.Tags.Skip(1).Select(Function(t) t.Filename))
+            Assert.Equal("TTTT", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(target), map.Tags(2).MetaOffset + 124, 4))
+            Assert.Equal(Enumerable.Repeat(CByte(&HFF), 8), IO.File.ReadAllBytes(target).Skip(map.IndexOffset + 3 * 32 + 4).Take(8))
+            Dim gun As Integer = map.Tags(3).MetaOffset
+            Assert.Equal(CInt(map.Tags(4).Identifier), Peek(target, gun + 12))
+            Assert.Equal(CInt(map.Tags(4).FileOffset + map.Magic), Peek(target, gun + 4))
+            Assert.Equal(CInt(gun + 16 + map.Magic), Peek(target, gun + 24))
+        Next
     End Sub
 End Class

@@ -387,9 +387,8 @@ Public fmain As New frmMain
         ' length prefix first. No terminator is written, and the existing bytes at Offset are
         ' overwritten in place.
         For i = 1 To Len(Value)
-            ' BinaryWriter.Write(Char) uses the writer's encoding, UTF-8 by default, so each ASCII
-            ' character takes one byte and other characters take more.
-            XBF.Write(Chr(Asc(Mid(Value, i, 1))))
+            ' One byte per character, the byte Asc gives, so a null class Chr(255) stays FF.
+            XBF.Write(CByte(Asc(Mid(Value, i, 1))))
         Next i
         XBF.Close()
         m_FileStream.Close()
@@ -401,7 +400,7 @@ Public fmain As New frmMain
         BR.BaseStream.Seek(Offset, System.IO.SeekOrigin.Begin)
         Dim i As Integer
         For i = 1 To Len(Value)
-            BR.Write(Chr(Asc(Mid(Value, i, 1))))
+            BR.Write(CByte(Asc(Mid(Value, i, 1))))
         Next i
     End Function
     Public Function Writepad(ByVal Offset As Integer, ByVal Value As String, ByVal filename As String)

@@ -188,7 +188,7 @@ Partial Class Injector
         '
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
         Me.BackColor = System.Drawing.Color.SteelBlue
-        Me.ClientSize = New System.Drawing.Size(2, 0)
+        Me.ClientSize = New System.Drawing.Size(696, 472)
         Me.Controls.Add(Me.Panel1)
         Me.Controls.Add(Me.pnlCan)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedSingle

@@ -45,7 +45,7 @@ Public Class Injector
         ' For example, "C:\x\gi\levels\multiplayer\snowbound\snowbound[sbsp].meta" with base
         ' "C:\x" is shown as "sbsp - gi\levels\multiplayer\snowbound\snowbound". Everything after
         ' the first "." is cut, and the leading backslash is dropped.
-        trvFiles.Nodes.Add(FormatLine(OFD.FileName, Path) & " - (" & GetNum(OFD.FileName & ".data") & ")")
+        trvFiles.Nodes.Add(FormatLine(Replace(OFD.FileName, "/", "\"), Replace(Path, "/", "\")) & " - (" & GetNum(OFD.FileName & ".data") & ")")
         ' The root has no parent offset, but every Tag needs a second "|" part because the
         ' handlers rebuild it with Split(Tag, "|")(1).
         trvFiles.Nodes(0).Tag = "l|l"
@@ -402,8 +402,8 @@ Public Class Injector
         If fs.Length < MetaSize Then
             ' When the new meta is shorter than the slot, zeros are written through the last byte
             ' of the slot, MetaOffset + MetaSize - 1.
-            bw.BaseStream.Seek(MetaOffset + fs.Length - 1, SeekOrigin.Begin)
-            For p As Integer = 0 To MetaSize - fs.Length
+            bw.BaseStream.Seek(MetaOffset + fs.Length, SeekOrigin.Begin)
+            For p As Integer = 1 To MetaSize - fs.Length
                 bw.BaseStream.WriteByte(0)
             Next
         End If

@@ -89,12 +89,12 @@ Partial Public Class frmMain
         HBR = New BinaryReader(NMap)
         HBW = New BinaryWriter(NMap)
         Dim Data() As Byte
-        ' The seek and the read length are both taken one byte before the end of the index. This
-        ' moves the block exactly TotalD bytes down and opens a gap for the new entries and names.
+        ' The block from one byte before the end of the index up to UncompLength moves exactly
+        ' TotalD bytes down and opens a gap for the new entries and names.
         HBR.BaseStream.Seek(HaloMap.IndexOffset + (HaloMap.NOTS * 32) - 1, 0)
         Application.DoEvents()
         FPgs.Progress(60)
-        Data = HBR.ReadBytes(CInt(HaloMap.UncompLength - (HaloMap.IndexOffset + (HaloMap.NOTS * 32)) - 1))
+        Data = HBR.ReadBytes(CInt(HaloMap.UncompLength - (HaloMap.IndexOffset + (HaloMap.NOTS * 32)) + 1))
         Application.DoEvents()
         FPgs.Progress(70)
         HBW.BaseStream.Seek(HaloMap.IndexOffset + (HaloMap.NOTS * 32) + TotalD - 1, 0)
@@ -194,7 +194,7 @@ Partial Public Class frmMain
         HBW.BaseStream.Seek(NTo, 0)
         HBW.Write(Data)
         HBW.BaseStream.Seek(NTo, 0)
-        HBW.Write(CByte(&H24))
+        HBW.Write(CByte(HaloMap.HeaderLength))
         WriteValue(&H10, NTo, HBW)
         ' The raw pass fills the free region from its start, in the same tag order as the fix
         ' pass.
@@ -225,7 +225,7 @@ Partial Public Class frmMain
         BIT = Nothing
         SND = Nothing
         HBW.BaseStream.Seek(HaloMap.IndexHeader, 0)
-        HBW.Write(CByte(&H24))
+        HBW.Write(CByte(HaloMap.HeaderLength))
         HaloMap.Load(HBR)
         Application.DoEvents()
         ' The streams are closed before the model pass, which works only from the file path and

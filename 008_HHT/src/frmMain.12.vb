@@ -70,7 +70,7 @@ Partial Public Class frmMain
 
             .Progress(60)
 
-            Dim neededbytes As Byte() = FileStuff1.ReadBytes(HaloMap.UncompLength - (HaloMap.IndexOffset + (HaloMap.NOTS * 32)) - 1)
+            Dim neededbytes As Byte() = FileStuff1.ReadBytes(HaloMap.UncompLength - (HaloMap.IndexOffset + (HaloMap.NOTS * 32)) + 1)
             Application.DoEvents()
 
             .Progress(70)
@@ -164,7 +164,7 @@ Partial Public Class frmMain
             FileStuff2.Write(somethinghere)
 
             FileStuff2.BaseStream.Seek(whaleoffset, SeekOrigin.Begin)
-            FileStuff2.Write(CByte(&H24))
+            FileStuff2.Write(CByte(HaloMap.HeaderLength))
 
             WriteValue(16, CInt(whaleoffset), FileStuff2)
 
@@ -196,7 +196,7 @@ Partial Public Class frmMain
             BIT = Nothing
             SND = Nothing
             FileStuff2.BaseStream.Seek(HaloMap.IndexHeader, SeekOrigin.Begin)
-            FileStuff2.Write(CByte(&H24))
+            FileStuff2.Write(CByte(HaloMap.HeaderLength))
             HaloMap.Load(FileStuff1)
             Application.DoEvents()
             FileStuff2.Close()

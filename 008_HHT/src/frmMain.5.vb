@@ -141,11 +141,11 @@ Partial Public Class frmMain
                 varBRTagMan.BaseStream.WriteByte(varBRMetaToInject.ReadByte)
             Next intLoop
             If varFSMetaToInject.Length < TagInfo.MetaSize Then
-                varBRTagMan.BaseStream.Seek(TagInfo.MetaOffset + varFSMetaToInject.Length - 1, SeekOrigin.Begin)
+                varBRTagMan.BaseStream.Seek(TagInfo.MetaOffset + varFSMetaToInject.Length, SeekOrigin.Begin)
                 ' When the new meta is shorter, the rest of the slot is zero-filled up to
                 ' MetaOffset + MetaSize so no old meta remains. WriteByte("0") writes byte value
                 ' 0, not the character '0'.
-                For intLoop = 0 To TagInfo.MetaSize - varFSMetaToInject.Length
+                For intLoop = 1 To TagInfo.MetaSize - varFSMetaToInject.Length
                     varBRTagMan.BaseStream.WriteByte("0")
                 Next intLoop
             Else : End If

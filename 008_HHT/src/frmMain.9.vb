@@ -501,7 +501,7 @@ Partial Public Class frmMain
         ' is held in memory. It is written back ByteCount bytes later, opening a gap for the new
         ' entry.
         brData.BaseStream.Seek(HaloMap.IndexOffset + (HaloMap.NOTS * 32) - 1, SeekOrigin.Begin)
-        Dim DataArray() As Byte = brData.ReadBytes(HaloMap.UncompLength - (HaloMap.IndexOffset + (HaloMap.NOTS * 32)) - 1)
+        Dim DataArray() As Byte = brData.ReadBytes(HaloMap.UncompLength - (HaloMap.IndexOffset + (HaloMap.NOTS * 32)) + 1)
 
         brData.Close()
         brData = Nothing
