@@ -43,6 +43,7 @@ Partial Public Class frmMain
         Dim strLineData() As String
         Dim strMainTagType, strMainFilename, strMainClass As String
         Dim intReflexiveCount As Integer
+        Dim lngBSPMagic As Long = GetMagic(Filename)
 
         ' Stops one short of the last element, which is empty when the file ends with a line
         ' break.
@@ -58,7 +59,7 @@ Partial Public Class frmMain
                 ' and Magic turns them into map addresses. For example, value 32 with MetaOffset
                 ' 1000 and Magic 500 writes 1532 at file position offset + 1000. A BSP's values are
                 ' relative to its own magic, the one saved on its BSPMagic line.
-                intReflexiveCount = Val(strLineData(2)) + If(strMainTagType = "sbsp", GetMagic(Filename), TagInfo.MetaOffset + HaloMap.Magic)
+                intReflexiveCount = Val(strLineData(2)) + If(strMainTagType = "sbsp", lngBSPMagic, TagInfo.MetaOffset + HaloMap.Magic)
                 varBWFixRef.Write(intReflexiveCount)
             ElseIf strLineData(0) = "Dependency" Or strLineData(0) = "LoneID" Then
                 ' Field 3 is the class and field 2 the filename of the referenced tag.
