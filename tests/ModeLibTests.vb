@@ -60,12 +60,25 @@ Public Class ModeLibTests
 
     <Fact>
     Public Sub ExportWritesVerticesAndFaces()
-        Dim gui As New ModeGUI(ModelMap(), 1)
+        Dim map As HaloMapStruct = ModelMap()
+        Poke(map.MapFile, map.Tags(1).MetaOffset + 556 + 16, &H400)
+        Dim gui As New ModeGUI(map, 1)
         Dim obj As String = TempFile("box.obj")
         gui.ExportModel(obj, 0)
         Dim lines As String() = IO.File.ReadAllLines(obj)
         Assert.Equal({"v 0 0 0", "v 1 0 0", "v 0 1 0", "v 1 1 2"}, lines.Where(Function(l) l.StartsWith("v ")))
         Assert.Equal({"f 1/1/1 2/2/2 3/3/3", "f 2/2/2 4/4/4 3/3/3"}, lines.Where(Function(l) l.StartsWith("f ")))
+        Assert.StartsWith("vn -1 ", lines.First(Function(l) l.StartsWith("vn ")))
+    End Sub
+
+    <Fact>
+    Public Sub SaveRawLeavesTheMapClosed()
+        Dim map As HaloMapStruct = ModelMap()
+        Dim mesh As String = TempFile("box.mesh")
+        IO.File.WriteAllText(mesh.Replace(".mesh", ".xml"), "<model/>")
+        Call New ModelLib().SaveRaw(map, Ident(0), mesh)
+        Using New IO.FileStream(map.MapFile, IO.FileMode.Open)
+        End Using
     End Sub
 
     <Fact>
@@ -74,7 +87,7 @@ Public Class ModeLibTests
         Dim gui As New ModeGUI(map, 1)
         Dim obj As String = TempFile("box.obj")
         gui.ExportModel(obj, 0)
-        IO.File.WriteAllText(obj, IO.File.ReadAllText(obj).Replace("v 1 1 2", "v 5 6 7").Replace("v 1 0 0", "v 3 0 0"))
+        IO.File.WriteAllText(obj, IO.File.ReadAllText(obj).Replace("v 1 1 2", "v 5 6 7").Replace("v 1 0 0", "v 3 0 0").Replace(vbCrLf, vbLf).TrimEnd())
         Using boxes As New Boxes With {.Answer = DialogResult.Yes}
             gui.ImportModel(obj, 0)
             Assert.StartsWith("Successfully imported", boxes.Shown.Last)

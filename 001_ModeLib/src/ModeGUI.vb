@@ -381,10 +381,10 @@ Public Class ModeGUI
         txtWriter.WriteStartElement("Asset")
         txtWriter.WriteElementString("Type", "VertexBlock")
         txtWriter.WriteElementString("Filename", strFilename & ".vertices")
-        Dim v As Long = -1
+        Dim v As Long = Long.MaxValue
         Dim i, j, k, l, m, n As Integer
         For i = 0 To header.entries(eEntryType.Entry_ModelData).count - 1
-            For k = amount - 1 To 0
+            For k = amount - 1 To 0 Step -1
                 If data_entry_data(i, k).vertex_offset < v Then
                     v = data_entry_data(i, k).vertex_offset
                 End If
@@ -403,8 +403,9 @@ Public Class ModeGUI
             txtWriter.WriteStartElement("Asset")
             txtWriter.WriteElementString("Type", "IndexBlock")
             txtWriter.WriteElementString("Filename", strFilename & ".indices")
-            For k = amount - 1 To 0
-                If data_entry_data(i, k).vertex_offset < v Then
+            v = Long.MaxValue
+            For k = amount - 1 To 0 Step -1
+                If data_entry_data(i, k).index_offset < v Then
                     v = data_entry_data(i, k).index_offset
                 End If
             Next k
@@ -421,7 +422,8 @@ Public Class ModeGUI
 
 
         Next i
-
+        bw_vertex.Close()
+        bw_index.Close()
     End Sub
     Public Sub SaveModel(ByVal model As Integer)
         Dim BW As New BinaryWriter(New FileStream(map.MapFile, FileMode.Open))
@@ -550,7 +552,7 @@ Public Class ModeGUI
         Dim temp2 As Long
         Dim temp3 As Long
         For i = 0 To num_verts(model) - 1
-            temp1 = (vertex_data(model, i).unknown(1) And &H3FF)
+            temp1 = (vertex_data(model, i).unknown(1) And &H7FF)
             temp2 = (vertex_data(model, i).unknown(1) >> 11 And &H7FF)
             temp3 = (vertex_data(model, i).unknown(1) >> 22 And &H3FF)
             If (temp1 And &H400) Then
@@ -639,9 +641,10 @@ Public Class ModeGUI
             firstChar = fR.ReadChar
             Do While firstChar <> vbCr And firstChar <> vbLf
                 fileString = fileString & firstChar
+                If fR.BaseStream.Position = fR.BaseStream.Length Then Exit Do
                 firstChar = fR.ReadChar
             Loop
-            secondChar = fR.ReadChar
+            If firstChar = vbCr AndAlso fR.PeekChar = 10 Then secondChar = fR.ReadChar
             If fileString.Length > 0 And fileString.IndexOf(" ") > -1 Then
                 splitString = Mid(fileString, 1, fileString.IndexOf(" "))
                 With splitString
@@ -744,6 +747,8 @@ Public Class ModeGUI
     End Sub
     Public Sub LoadModel(ByVal model As Integer, ByVal reCalc As Boolean)
         If preview = False Or device Is Nothing Then Return
+        If vertexBuffer IsNot Nothing Then vertexBuffer.Dispose()
+        If indexBuffer IsNot Nothing Then indexBuffer.Dispose()
         vertexBuffer = New VertexBuffer(GetType(CustomVertex.PositionNormalTextured), num_verts(model), device, 0, CustomVertex.PositionNormalTextured.Format, Pool.Default)
         indexBuffer = New IndexBuffer(GetType(Short), num_indices(model), device, 0, Pool.Default)
 
@@ -771,7 +776,7 @@ Public Class ModeGUI
                 Dim temp1 As Long
                 Dim temp2 As Long
                 Dim temp3 As Long
-                temp1 = (vertex_data(model, i).unknown(1) And &H3FF)
+                temp1 = (vertex_data(model, i).unknown(1) And &H7FF)
                 temp2 = (vertex_data(model, i).unknown(1) >> 11 And &H7FF)
                 temp3 = (vertex_data(model, i).unknown(1) >> 22 And &H3FF)
                 If (temp1 And &H400) Then
@@ -820,6 +825,7 @@ Public Class ModeGUI
         bitmExtr = New BitmMeta(map, bitmMap, IIf(map.MapVersion = 7, "bitmaps.map", ""))
         bitmExtr.ExtractDDS(map, 1, Application.StartupPath & "\temp")
         bitmExtr = Nothing
+        If texture IsNot Nothing Then texture.Dispose()
         texture = TextureLoader.FromFile(device, Application.StartupPath & "\temp.1.dds")
 
         Return
@@ -1265,7 +1271,7 @@ ContinueWhile:
             ReDim unknown(8)
             Dim i As Integer
             For i = 0 To 7
-                unknown(i) = br.ReadInt32
+                unknown(i) = br.ReadSingle
             Next i
         End Sub
 

@@ -239,42 +239,47 @@ Public Class ModelLib
         xmlDoc.Load(strModelPath)
 
         br = New BinaryReader(New FileStream(map.MapFile, FileMode.Open))
+        Try
 
-        ' ---------- Load Tag Header
-        intID = CInt(map.LocateByID(intID))
+            ' ---------- Load Tag Header
+            intID = CInt(map.LocateByID(intID))
 
-        ' 0 is SeekOrigin.Begin. The value returned by LocateByID is used as the index into
-        ' map.Tags.
-        br.BaseStream.Seek(map.Tags(intID).MetaOffset, 0)
+            ' 0 is SeekOrigin.Begin. The value returned by LocateByID is used as the index into
+            ' map.Tags.
+            br.BaseStream.Seek(map.Tags(intID).MetaOffset, 0)
 
-        modelHeader.Read(br)
+            modelHeader.Read(br)
 
-        ' ReDim makes count + 1 slots, and slot 0 stays empty because the loop starts at 1. With a
-        ' count of 0 nothing is read.
-        ReDim Submesh(modelHeader.Submeshes.count)
+            ' ReDim makes count + 1 slots, and slot 0 stays empty because the loop starts at 1.
+            ' With a count of 0 nothing is read.
+            ReDim Submesh(modelHeader.Submeshes.count)
 
-        For i As Integer = 1 To modelHeader.Submeshes.count
-            ' Entries sit 84 bytes apart, and the first one read is 84 past the chunk offset: with
-            ' offset 4096 and i = 2 the seek lands at 4264. Widening to Int64 makes the sum a
-            ' Long. Unlike the offset at the next Magic step, this offset is used as read.
-            br.BaseStream.Seek((CType(modelHeader.Submeshes.offset, Int64) + i * 84), 0)
-            Submesh(i).header.Read(br)
+            For i As Integer = 1 To modelHeader.Submeshes.count
+                ' Entries sit 84 bytes apart, and entry i is read at (i - 1) * 84 past the chunk
+                ' offset: with offset 4096 and i = 2 the seek lands at 4180. Widening to Int64
+                ' makes the sum a Long. Unlike the offset at the next Magic step, this offset is
+                ' used as read.
+                br.BaseStream.Seek((CType(modelHeader.Submeshes.offset, Int64) + (i - 1) * 84), 0)
+                Submesh(i).header.Read(br)
 
-            If Submesh(i).header.SubmeshHeaders.count > 0 Then
-                ReDim Submesh(i).CmpVert(Submesh(i).header.SubmeshHeaders.count)
-                ReDim Submesh(i).Index(Submesh(i).header.SubmeshHeaders.count)
-                ' The stored offset is reduced by map.Magic before it serves as a seek position in
-                ' the map file.
-                Submesh(i).header.SubmeshHeaders.offset = UMath(OperandEnum.Subtract, Submesh(i).header.SubmeshHeaders.offset, map.Magic)
-                ReDim Submesh(i).Submeshes(Submesh(i).header.SubmeshHeaders.count)
-                br.BaseStream.Seek(Submesh(i).header.SubmeshHeaders.offset, 0)
-                For j As Integer = 1 To Submesh(i).header.SubmeshHeaders.count
-                    Submesh(i).Submeshes(j).Read(br)
+                If Submesh(i).header.SubmeshHeaders.count > 0 Then
+                    ReDim Submesh(i).CmpVert(Submesh(i).header.SubmeshHeaders.count)
+                    ReDim Submesh(i).Index(Submesh(i).header.SubmeshHeaders.count)
+                    ' The stored offset is reduced by map.Magic before it serves as a seek position
+                    ' in the map file.
+                    Submesh(i).header.SubmeshHeaders.offset = UMath(OperandEnum.Subtract, Submesh(i).header.SubmeshHeaders.offset, map.Magic)
+                    ReDim Submesh(i).Submeshes(Submesh(i).header.SubmeshHeaders.count)
+                    br.BaseStream.Seek(Submesh(i).header.SubmeshHeaders.offset, 0)
+                    For j As Integer = 1 To Submesh(i).header.SubmeshHeaders.count
+                        Submesh(i).Submeshes(j).Read(br)
+                    Next
                     LoadSubMeshes(Submesh(i))
-                Next
-            End If
+                End If
 
-        Next
+            Next
+        Finally
+            br.Close()
+        End Try
 
     End Function
 

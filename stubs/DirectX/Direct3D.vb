@@ -98,7 +98,15 @@ Namespace Direct3D
         Public Projection As Matrix
     End Class
 
+    ''' <summary>The memory that a texture or buffer holds on the device; here nothing to free.</summary>
+    Public Class Resource
+        Implements IDisposable
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
     Public Class Texture
+        Inherits Resource
         Public ReadOnly Data() As Byte
         Friend Sub New(ByVal data() As Byte)
             Me.Data = data
@@ -112,6 +120,7 @@ Namespace Direct3D
     End Class
 
     Public Class VertexBuffer
+        Inherits Resource
         Private ReadOnly Data As Array
         Public Sub New(ByVal typeVertexType As Type, ByVal numVerts As Integer, ByVal device As Device, ByVal usage As Integer, ByVal vertexFormat As VertexFormats, ByVal pool As Pool)
             Data = Array.CreateInstance(typeVertexType, numVerts)
@@ -124,6 +133,7 @@ Namespace Direct3D
     End Class
 
     Public Class IndexBuffer
+        Inherits Resource
         Private ReadOnly Data() As Short
         Public Sub New(ByVal typeIndexType As Type, ByVal numberIndices As Integer, ByVal device As Device, ByVal usage As Integer, ByVal pool As Pool)
             ReDim Data(numberIndices - 1)
