@@ -37,6 +37,7 @@ Partial Public Class Mod2
     End Structure
 
     Public Sub New(ByVal halomap As HaloMapStruct, ByVal TagNumber As Integer)
+        InitializeComponent()
         Map = halomap
         MetaOffset = Map.Tags(TagNumber).MetaOffset
         Me.Visible = True

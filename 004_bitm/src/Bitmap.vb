@@ -210,7 +210,7 @@ Public Class Bitmap
         Map.IndexHeader += Len
         Map.UncompLength += Len
         BW.BaseStream.Seek(Map.IndexHeader, System.IO.SeekOrigin.Begin)
-        For q = 0 To ((RoundUp(Len / 2048) * 2048) - Len)
+        For q = 1 To ((RoundUp(Len / 2048) * 2048) - Len)
             BW.Write(CType(0, Byte))
         Next
         ' The chunk plus padding advances to the next multiple of 2048. For Len 3000,
@@ -226,7 +226,7 @@ Public Class Bitmap
         Rawlocation += Len
         Map.UncompLength += Len
         BW.BaseStream.Seek(Rawlocation, System.IO.SeekOrigin.Begin)
-        For q = 0 To ((RoundUp(Len / 2048) * 2048) - Len)
+        For q = 1 To ((RoundUp(Len / 2048) * 2048) - Len)
             BW.Write(CType(0, Byte))
         Next
         Rawlocation += ((RoundUp(Len / 2048) * 2048) - Len)

@@ -40,6 +40,7 @@ Public Class Sound
     Dim SoundTag As Encapsulator
 
     Sub New(ByVal Halomap As Functions.Functions.HaloMapStruct, ByVal Tag As Integer)
+        InitializeComponent()
         Map = Halomap
 
         Me.Visible = True
@@ -368,7 +369,7 @@ Public Class Sound
         ' IndexHeader already points just past the injected chunk, so the padding starts there.
         BW.BaseStream.Seek(Map.IndexHeader, 0)
         Dim qq As Integer
-        For qq = 0 To ((RoundUp(Len / 2048) * 2048) - Len)
+        For qq = 1 To ((RoundUp(Len / 2048) * 2048) - Len)
             BW.Write(CByte(0))
         Next
         'end padding
@@ -389,7 +390,7 @@ Public Class Sound
         Map.UncompLength += Len
         BW.BaseStream.Seek(Rawlocation, 0)
         Dim qq As Integer
-        For qq = 0 To ((RoundUp(Len / 2048) * 2048) - Len)
+        For qq = 1 To ((RoundUp(Len / 2048) * 2048) - Len)
             BW.Write(CByte(0))
         Next
         'end padding
