@@ -47,6 +47,10 @@ Public Class JobsTests
         main.MenuItem6.PerformClick()
         Assert.False(main.Visible)
         Dim names As HHT.InternalName = Application.OpenForms.OfType(Of HHT.InternalName).Single
+        names.Button1.PerformClick()
+        Assert.Equal("testmap" & Chr(0), Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(path), 32, 8))
+        main.MenuItem6.PerformClick()
+        names = Application.OpenForms.OfType(Of HHT.InternalName).Single
         names.RealName.SelectedIndex = names.RealName.FindStringExact("Blood Gulch")
         names.Button1.PerformClick()
         Assert.True(main.Visible)

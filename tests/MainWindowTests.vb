@@ -55,6 +55,8 @@ Public Class MainWindowTests
         Assert.Equal("weapons\gun", main.txtFilename.Text)
         Assert.Equal("weap", main.comT1.Text)
         Assert.Equal({"bitm - bitmaps\one"}, main.lstDependencies.Items.Cast(Of String))
+        main.ScanMeta2(Nothing)
+        Assert.Contains("bitm - bitmaps\one", main.lstDependencies.Items.Cast(Of String))
         main.mnuExit.PerformClick()
         Assert.True(main.IsDisposed)
     End Sub
@@ -108,6 +110,10 @@ Public Class MainWindowTests
         Dim file As String = SavedMeta(main)
         Assert.Equal(IO.File.ReadAllBytes(path).Skip(main.TagInfo.MetaOffset).Take(32), IO.File.ReadAllBytes(file))
         Assert.Equal({"Filename|weapons\gun", "Tags|weapnullnull", "Dependency|12|bitmaps\one|bitm", "Reflexive|24|16"}, IO.File.ReadAllLines(file & ".data"))
+        Poke(path, main.HaloMap.Tags(4).MetaOffset + 4, Ident(1))
+        SelectTag(main, 4)
+        file = SavedMeta(main)
+        Assert.Contains("LoneID|4|bitmaps\one|bitm", IO.File.ReadAllLines(file & ".data"))
     End Sub
 
     ''' <summary>Saves the weapon of a DependencyMap recursively and returns the folder.</summary>
@@ -191,6 +197,43 @@ Public Class MainWindowTests
         expected.Write(Text.Encoding.ASCII.GetBytes("mtib")) : expected.Seek(12, 0) : expected.Write(Ident(1))
         expected.Seek(20, 0) : expected.Write(1) : expected.Write(meta + 16 + magic) : expected.Write(&H12345678)
         Assert.Equal(Done(expected), IO.File.ReadAllBytes(path).Skip(meta).Take(48))
+    End Sub
+
+    <Fact>
+    Public Sub InjectorEndsAtACycleAndInjectsOnlyWhatFitsAndIsBound()
+        Dim main As HHT.frmMain = Opened(ToolsTests.CycleMap())
+        SelectTag(main, 2)
+        main.chkRecursive.Checked = True
+        Dim folder As String = TempFolder()
+        Using boxes As New Boxes
+            boxes.Answers.Enqueue(folder)
+            main.cmbSave.PerformClick()
+        End Using
+        Dim path As String = TempFile("target.map")
+        WriteMap(path, 7, New MapTag("weap", "weapons\gun", Zeros(8)), New MapTag("bitm", "bitmaps\one", Zeros(64)))
+        main = Opened(path)
+        main.chkRecursive.Checked = True
+        main.cmbInject.PerformClick()
+        Dim injector As HHT.Injector = Application.OpenForms.OfType(Of HHT.Injector).Single
+        Using boxes As New Boxes
+            boxes.Answers.Enqueue(folder)
+            boxes.Answers.Enqueue(IO.Path.Combine(folder, "weapons", "gun[weap].meta"))
+            boxes.Answers.Enqueue(DialogResult.No)
+            injector.Button1.PerformClick()
+        End Using
+        Dim root As TreeNode = injector.trvFiles.Nodes(0), leaf As TreeNode = root.Nodes(0).Nodes(0)
+        Assert.Equal("weap - weapons\gun - (1)", leaf.Text)
+        Assert.Empty(leaf.Nodes)
+        Dim tags As TreeNode() = injector.trwfiles.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).ToArray
+        injector.trvFiles.SelectedNode = root
+        injector.trwfiles.SelectedNode = tags.First(Function(n) n.Tag = 2)
+        Assert.False(injector.btInject.Enabled)
+        injector.trwfiles.SelectedNode = tags.First(Function(n) n.Tag = 1)
+        injector.trvFiles.SelectedNode = leaf
+        Assert.False(injector.btInject.Enabled)
+        injector.trwfiles.SelectedNode = tags.First(Function(n) n.Tag = 2)
+        Assert.True(injector.btInject.Enabled)
+        injector.Close()
     End Sub
 
     <Fact>

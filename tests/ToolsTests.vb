@@ -1,4 +1,29 @@
 Public Class ToolsTests
+    ''' <summary>
+    ''' A scenario that depends on a weapon, a weapon and a bitmap that depend on each other
+    ''' (class at 0, identifier at 12), and a sound that nothing depends on.
+    ''' </summary>
+    Public Shared Function CycleMap() As String
+        Dim path As String = TempFile("cycle.map")
+        Dim meta = Function(cls As String, tag As Integer, size As Integer)
+                       Dim w As IO.BinaryWriter = Layout(size)
+                       w.Write(Text.Encoding.ASCII.GetBytes(StrReverse(cls))) : w.Seek(12, 0) : w.Write(Ident(tag))
+                       Return Done(w)
+                   End Function
+        WriteMap(path, 7, New MapTag("scnr", "levels\a", meta("weap", 1, 16)), New MapTag("weap", "weapons\gun", meta("bitm", 2, 16)), New MapTag("bitm", "bitmaps\one", meta("weap", 1, 160)), New MapTag("snd!", "sounds\three", Zeros(256)))
+        Return path
+    End Function
+
+    <Fact>
+    Public Sub FindLoneTagsSavesWhatNothingReachesAgainAndAgain()
+        Dim main As HHT.frmMain = MainWindowTests.Opened(CycleMap())
+        Dim folder As String = TempFolder()
+        main.BeginFind(folder)
+        main.BeginFind(folder)
+        Assert.Equal({"Filename|ui\other\root tags\", "Tags|tagcnullnull", "Dependency|8|sounds\three|snd!"}, IO.File.ReadAllLines(IO.Path.Combine(folder, "UI Tags[tagc].meta.data")))
+        Assert.True(IO.File.Exists(IO.Path.Combine(folder, "sounds", "three[snd!].meta")))
+    End Sub
+
     <Fact>
     Public Sub AdjustMapSizeSetsTheLengthAndCancelChangesNothing()
         Dim path As String = MainWindowTests.DependencyMap()

@@ -413,7 +413,7 @@ Public fmain As New frmMain
         ' filled out with zero bytes; for "abc" that is 3 characters and 29 zeros.
         For i As Integer = 1 To 32
             If i <= Value.Length Then
-                XBF.Write(Chr(Asc(Mid(Value, i, 1))))
+                XBF.Write(CByte(Asc(Mid(Value, i, 1))))
             Else
                 XBF.Write(pad)
             End If
@@ -521,8 +521,8 @@ Public fmain As New frmMain
     End Function
     Function AddTo(ByVal Offset As Integer, ByVal Value As Integer, ByVal filename As String)
         ' If the file is missing, the offset is past the end, or the sum overflows Integer,
-        ' control jumps to errorhandler before the write. The file keeps its old value and the
-        ' caller gets no signal.
+        ' control jumps to errorhandler before the write, which closes the file. The file keeps
+        ' its old value and the caller gets no signal.
         On Error GoTo errorhandler
         Dim m_FileStream As New System.IO.FileStream(filename, IO.FileMode.Open)
         Dim bw As New System.IO.BinaryWriter(m_FileStream)
@@ -541,6 +541,7 @@ Public fmain As New frmMain
         bw = Nothing
         m_FileStream = Nothing
 errorhandler:
+        If Not m_FileStream Is Nothing Then m_FileStream.Close()
     End Function
     ''' <summary>
     ''' This overload has no error handling, so an overflowing sum or a read past the end throws to

@@ -90,8 +90,10 @@ Public Class Injector
                 'This is a dependency
                 If File.Exists(Replace(Path & "\" & Lijn(2) & "[" & Lijn(3) & "].meta.data", "\\", "\")) Then
                     AddFile(Lijn(3) & " - " & Lijn(2) & IIf(GetNum(Replace(Path & "\" & Lijn(2) & "[" & Lijn(3) & "].meta.data", "\\", "\")) <> 0, " - (" & GetNum(Replace(Path & "\" & Lijn(2) & "[" & Lijn(3) & "].meta.data", "\\", "\")) & ")", ""), category, Lijn(1))
-                    ' snd! dependencies are listed, but their own dependencies are not scanned.
-                    If Lijn(3) <> "snd!" Then
+                    ' snd! dependencies are listed, but their own dependencies are not scanned. Nor
+                    ' are those of a file already on the path to this node, whose label has a count,
+                    ' so two files that depend on each other end the scan.
+                    If Lijn(3) <> "snd!" And InStr("|" & category & "|", "|" & Lijn(3) & " - " & Lijn(2) & " - (") = 0 Then
                         ' The category passed down must equal the FullPath of the node just added.
                         ' That is why it repeats AddFile's label and joins with "|", the tree's
                         ' PathSeparator.
@@ -169,6 +171,8 @@ Public Class Injector
         End If
         If go = True Then
             Me.btInject.Enabled = True
+            ' The map tag chosen on the right must still fit this node's meta.
+            If Not Me.trwfiles.SelectedNode Is Nothing Then trwfiles_AfterSelect(Me.trwfiles, New TreeViewEventArgs(Me.trwfiles.SelectedNode))
         Else
             Me.btInject.Enabled = False
         End If
@@ -319,7 +323,8 @@ Public Class Injector
                     Me.btInject.Enabled = False
                 ElseIf Pos <= Space Then
                     Me.lblSize.Text = "Allocated space is greater than or equal to necessary space. Can Inject"
-                    Me.btInject.Enabled = True
+                    ' Every child of the node on the left must be resolved too, as in trvFiles_AfterSelect.
+                    Me.btInject.Enabled = Me.trvFiles.SelectedNode.Nodes.Cast(Of TreeNode).All(Function(n) n.ForeColor.ToArgb = RGB(255, 0, 0))
                 End If
             End If
         Else

@@ -68,10 +68,10 @@ Public Class InternalName
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         Dim strName As String
         ' Internal is hidden and is driven only by RealName. Its text is empty if nothing was
-        ' chosen.
+        ' chosen, and then the map keeps its name.
         strName = Me.Internal.Text
 
-        HHT_Functions.Writepad(32, strName, HaloMap.MapFile)
+        If strName <> "" Then HHT_Functions.Writepad(32, strName, HaloMap.MapFile)
         Me.Close()
     End Sub
 

@@ -336,6 +336,8 @@ Partial Public Class frmMain
             fs.Close()
             MsgBox("Done")
         Else
+            br.Close()
+            fs.Close()
             MsgBox("Error while compressing map.")
         End If
         LoadMap(False)
@@ -378,6 +380,8 @@ Partial Public Class frmMain
             LoadMap(True)
             MsgBox("Done")
         Else
+            br.Close()
+            fs.Close()
             MsgBox("Error while decompressing map.")
         End If
     End Function

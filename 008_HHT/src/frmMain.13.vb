@@ -219,17 +219,18 @@ Partial Public Class frmMain
                         Dim idDependID As Long = strMeta(iMeta)
                         ' The class is read three ints before the ID. The first three entries have
                         ' no such slot, so 0 is used for them.
-                        intClass = IIf(iMeta >= 3, strMeta(iMeta - 3), 0)
+                        intClass = If(iMeta >= 3, strMeta(iMeta - 3), 0)
                         If IsTag(IntToString(intClass)) Then
 
-                            ' Dependencies inside snd! tags are neither added nor followed.
-                            If Not HaloMap.Tags(intID).TagType1 = "snd!" Then
+                            ' Dependencies inside snd! tags, and tags already in Tag2, are neither
+                            ' added nor followed, so two tags that depend on each other end the
+                            ' search.
+                            If Not HaloMap.Tags(intID).TagType1 = "snd!" AndAlso Not Tag2.Contains(HaloMap.Tags(LocateByID(idDependID)).TagType1 & "|" & HaloMap.Tags(LocateByID(idDependID)).Filename) Then
 
 
                                 Debug.WriteLine(HaloMap.Tags(LocateByID(idDependID)).TagType1 & "|" & HaloMap.Tags(LocateByID(idDependID)).Filename)
                                 Tag2.Add(HaloMap.Tags(LocateByID(idDependID)).TagType1 & "|" & HaloMap.Tags(LocateByID(idDependID)).Filename)
-                                ' Each found dependency is searched recursively. The list is not
-                                ' checked before adding, so Tag2 can hold duplicates.
+                                ' Each found dependency is searched recursively.
                                 FindLones(LocateByID(idDependID), BR, Tag2)
                             End If
                         End If
@@ -305,7 +306,7 @@ Partial Public Class frmMain
             bwrite.Close()
 
             ' Create the meta file
-            bwReader = New BinaryWriter(New FileStream((DirPath & "\UI Tags[tagc].meta").Replace("\\", "\"), FileMode.CreateNew))
+            bwReader = New BinaryWriter(New FileStream((DirPath & "\UI Tags[tagc].meta").Replace("\\", "\"), FileMode.Create))
             ' Three Int32 values, 12 bytes in all.
             bwReader.Write(1)
             bwReader.Write(2)

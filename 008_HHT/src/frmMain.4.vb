@@ -313,8 +313,8 @@ Partial Public Class frmMain
     End Function
 
     ''' <summary>
-    ''' Writes a 4-byte little-endian Integer at Offset. Any error jumps to err and the function
-    ''' returns with nothing raised.
+    ''' Writes a 4-byte little-endian Integer at Offset. Any error jumps to err, which closes the
+    ''' file, and the function returns with nothing raised.
     ''' </summary>
     Public Function WriteValue(ByVal Offset As Integer, ByVal Value As Integer, ByVal filename As String)
         On Error GoTo err
@@ -329,6 +329,7 @@ Partial Public Class frmMain
         BW = Nothing
         fsOut = Nothing
 err:
+        If Not fsOut Is Nothing Then fsOut.Close()
     End Function
     Public Function ReadFile(ByVal Filename) As String
         Dim Replayin As StreamReader = File.OpenText(Filename)

@@ -224,7 +224,7 @@ Partial Public Class frmMain
             ' A dependency keeps its class code three words (12 bytes) before its ID, so the word
             ' at intLoop - 3 is read as the class. The first three words have no such slot and use
             ' 0.
-            varOldLong = CInt(IIf(intLoop >= 3, strDependToSwap(intLoop - 3), 0))
+            varOldLong = CInt(If(intLoop >= 3, strDependToSwap(intLoop - 3), 0))
             varCurrentLong = CLng(strDependToSwap(intLoop))
             If varCurrentLong2 = -1 Then
                 lstDependencies.Items.Add(IntToString(varOldLong) & " - " & "Nulled Out")
@@ -281,7 +281,7 @@ Partial Public Class frmMain
                 If intOffsetInTagManFound > 0 Then
                     lstDependencies.Items.Add(strDependToSwap & " - " & HaloMap.Tags(intOffsetInTagManFound).Filename)
                     lstDependInfo.Items.Add(varBRDependencyScan.BaseStream.Position - 4 + TagInfo.MetaOffset & "|" & strDependToSwap & "|" & Hex(strIDFound) & "|" & HaloMap.Tags(TagInfo.TagNumber).FileOffset)
-                ElseIf Hex(strIDFound) = Hex(&HFFFFFFFFL) Then
+                ElseIf Hex(CInt(strIDFound)) = Hex(&HFFFFFFFFL) Then
                     lstDependencies.Items.Add(strDependToSwap & " - " & "Nulled Out")
                     lstDependInfo.Items.Add(varBRDependencyScan.BaseStream.Position - 4 + TagInfo.MetaOffset & "|" & strDependToSwap & "|" & Hex(strIDFound) & "|" & HaloMap.Tags(TagInfo.TagNumber).FileOffset)
                 Else

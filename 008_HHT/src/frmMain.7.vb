@@ -20,12 +20,15 @@ Partial Public Class frmMain
             Dim regKey As Microsoft.Win32.RegistryKey
             regKey = Registry.ClassesRoot.CreateSubKey("Halo Hacker Tools")
             Call regKey.SetValue("", "Halo Map File")
+            Call regKey.Close()
             regKey = Registry.ClassesRoot.CreateSubKey("Halo Hacker Tools\shell\open\command")
             ' " %1" makes Windows pass the opened file's path as the argument.
             Call regKey.SetValue("", Application.ExecutablePath & " %1")
+            Call regKey.Close()
             regKey = Registry.ClassesRoot.CreateSubKey("Halo Hacker Tools\DefaultIcon")
             ' ",0" selects the first icon in the executable.
             Call regKey.SetValue("", Application.ExecutablePath & ",0")
+            Call regKey.Close()
             regKey = Registry.ClassesRoot.CreateSubKey(".map")
             ' Points the .map extension at the class key created above.
             Call regKey.SetValue("", "Halo Hacker Tools")
@@ -110,6 +113,8 @@ Partial Public Class frmMain
 
     Private Sub ClickHandler(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Click
         On Error Resume Next
+        ' A click on the form itself is no recent file.
+        If Not TypeOf sender Is MenuItem Then Exit Sub
         Dim MI As MenuItem = sender
         ' A missing file is not opened; the menu is rebuilt from RC's list instead.
         If System.IO.File.Exists(MI.Text) = False Then Call UpdateRecentFilesOnMenu() : Exit Sub

@@ -56,7 +56,7 @@ Partial Public Class frmMain
                     End If
 
                     If IsID(Data(i)) = True Then
-                        Dim TempClass As Integer = IIf(i >= 3, Data(i - 3), 0)
+                        Dim TempClass As Integer = If(i >= 3, Data(i - 3), 0)
                         Dim TempID As Long = Data(i)
                         If IsTag(IntToString(TempClass)) = True Then
                             OutData.WriteLine("Dependency|" & i * 4 & "|" & HaloMap.Tags(LocateByID(TempID)).Filename & "|" & IIf(HaloMap.MapVersion = 97 And HaloMap.Tags(LocateByID(TempID)).TagType1 = "mod2", "mode", HaloMap.Tags(LocateByID(TempID)).TagType1))
@@ -128,7 +128,7 @@ Partial Public Class frmMain
                     If ReflexiveOffset <> 0 And ReflexiveOffset <> -1 And ReflexiveOffset <> -892679478 Then
                         ReflexiveData = ReflexiveOffset - HaloMap.Magic
                         If IsID(Data(i)) = True Then
-                            Dim TempClass As Integer = IIf(i >= 3, Data(i - 3), 0)
+                            Dim TempClass As Integer = If(i >= 3, Data(i - 3), 0)
                             Dim TempID As Long = Data(i)
                             If IsTag(IntToString(TempClass)) = False Then
                                 OutData.WriteLine("LoneID|" & i * 4 & "|" & HaloMap.BitmapCE.Bitms(HaloMap.Tags(intID).MetaOffset).Name & "|bitm")
@@ -326,7 +326,7 @@ Partial Public Class frmMain
                 Else
 
                     If IsID(Data(i)) = True Then
-                        Dim TempClass As Integer = IIf(i >= 3, Data(i - 3), 0)
+                        Dim TempClass As Integer = If(i >= 3, Data(i - 3), 0)
                         Dim TempID As Int64 = Data(i)
                         If IsTag(IntToString(TempClass)) = True Then
                             OutData.WriteLine("Dependency|" & i * 4 & "|" & HaloMap.Tags(LocateByID(TempID)).Filename & "|" & HaloMap.Tags(LocateByID(TempID)).TagType1)
