@@ -1,7 +1,7 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Writes small maps in the layout that HaloMapStruct.Load reads (007_Functions), and closes the
+''' Writes small maps in the layout that HaloMapStruct.Load reads (Functions), and closes the
 ''' message boxes that the code under test shows, keeping their texts.
 ''' </summary>
 Public Module TestMaps

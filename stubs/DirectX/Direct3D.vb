@@ -1,5 +1,5 @@
 ' Stand-in for Managed DirectX's Direct3D (Microsoft.DirectX.Direct3D): only the types and members
-' that 001_ModeLib uses. A renderer is not rebuilt here: buffers hold their data, state setters
+' that ModeLib uses. A renderer is not rebuilt here: buffers hold their data, state setters
 ' keep what they get, and draw calls draw nothing.
 Imports System.Drawing
 

@@ -1,5 +1,5 @@
 ' Stand-in for Managed DirectX (Microsoft.DirectX): only the math types and the exception that
-' 001_ModeLib uses. Vector3 and Quaternion compute their real values; Matrix builders return a
+' ModeLib uses. Vector3 and Quaternion compute their real values; Matrix builders return a
 ' plain matrix, since nothing is rendered.
 
 Public Class DirectXException
