@@ -19,7 +19,7 @@ Partial Public Class frmMain
 
 
     
-    Private Sub MenuItem7_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem7.Click
+    Private Sub itmOptions_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles itmOptions.Click
         Dim frm As New Options
         frm.Show()
         ' This only drops the variable. The shown form stays open.
@@ -29,7 +29,7 @@ Partial Public Class frmMain
     ''' Saves the selected tag's meta: to a file named as SaveMeta names them, or, with Recursive
     ''' checked, with every dependency and the raw data under a folder.
     ''' </summary>
-    Private Sub cmbSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbSave.Click
+    Private Sub btnSaveMeta_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSaveMeta.Click
         Dim Target As String
         If chkRecursive.Checked Then
             If FBD.ShowDialog = DialogResult.Cancel Then Exit Sub
@@ -49,7 +49,7 @@ Partial Public Class frmMain
     ''' Puts a saved meta back in place of the selected tag's and fixes its reflexives; with Recursive
     ''' checked it opens the recursive injector, which hands the map back when it closes.
     ''' </summary>
-    Private Sub cmbInject_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbInject.Click
+    Private Sub btnInjectMeta_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnInjectMeta.Click
         If chkRecursive.Checked Then
             Dim inj As New Injector
             Call inj.LoadMeNow(HaloMap)
@@ -72,7 +72,7 @@ Partial Public Class frmMain
     ''' Writes the three types and the file name of the selected tag, the name in place and never
     ''' longer, then reloads the map and selects the tag again.
     ''' </summary>
-    Private Sub cmbSaveTag_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbSaveTag.Click
+    Private Sub btnSaveChanges_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSaveChanges.Click
         Dim Tag As Integer = TagInfo.TagNumber
         SetTagType1(Tag, comT1.Text)
         SetTagType2(Tag, comT2.Text)
@@ -113,12 +113,12 @@ Partial Public Class frmMain
         MsgBox("Done Extracting Tags.")
     End Sub
 
-    Private Sub MenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem2.Click
+    Private Sub itmRebuild_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles itmRebuild.Click
         If HaloMap.MapFile = "" Then MsgBox("File Not Loaded") : Exit Sub
         StartRecursive()
     End Sub
 
-    Private Sub MenuItem9_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem9.Click
+    Private Sub itmGoto_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles itmGoto.Click
         Dim iTag As Integer
         Dim sTagType As String
         Dim sTagName As String
@@ -153,7 +153,7 @@ Partial Public Class frmMain
             Next
         End If
     End Sub
-    Private Sub MenuItem11_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem11.Click
+    Private Sub itmNullOut_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles itmNullOut.Click
         'This will NULL out dependencies that are selected
 
         Dim bw As BinaryWriter
@@ -317,10 +317,10 @@ Partial Public Class frmMain
             Debug.WriteLine("Done: Found " & .Count & " Items that Are Root Tags")
         End With
     End Sub
-    Private Sub MenuItem12_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem12.Click
+    Private Sub itmFindLones_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles itmFindLones.Click
         BeginFind("C:\FoundTags\")
     End Sub
-    Private Sub MenuItem13_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem13.Click
+    Private Sub itmFixNames_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles itmFixNames.Click
         Dim buff As New BinaryWriter(New FileStream(HaloMap.MapFile, FileMode.Open))
         Dim bHasWrote As Boolean = False
         For sgFill As Integer = 1 To HaloMap.NOTS

@@ -18,20 +18,20 @@ Partial Public Class frmMain
         Me.mnuExit = New System.Windows.Forms.MenuItem
         Me.mmuMain = New System.Windows.Forms.MainMenu
         Me.mnuTools = New System.Windows.Forms.MenuItem
-        Me.MenuItem4 = New System.Windows.Forms.MenuItem
+        Me.itmCompress = New System.Windows.Forms.MenuItem
         Me.itmAdjust = New System.Windows.Forms.MenuItem
-        Me.MenuItem6 = New System.Windows.Forms.MenuItem
-        Me.MenuItem5 = New System.Windows.Forms.MenuItem
-        Me.MenuItem8 = New System.Windows.Forms.MenuItem
+        Me.itmInternalName = New System.Windows.Forms.MenuItem
+        Me.mnuToolsSep1 = New System.Windows.Forms.MenuItem
+        Me.itmAddTag = New System.Windows.Forms.MenuItem
         Me.itmBE = New System.Windows.Forms.MenuItem
-        Me.MenuItem2 = New System.Windows.Forms.MenuItem
-        Me.MenuItem10 = New System.Windows.Forms.MenuItem
-        Me.MenuItem7 = New System.Windows.Forms.MenuItem
-        Me.MenuItem12 = New System.Windows.Forms.MenuItem
-        Me.MenuItem13 = New System.Windows.Forms.MenuItem
-        Me.MenuItem1 = New System.Windows.Forms.MenuItem
+        Me.itmRebuild = New System.Windows.Forms.MenuItem
+        Me.mnuToolsSep2 = New System.Windows.Forms.MenuItem
+        Me.itmOptions = New System.Windows.Forms.MenuItem
+        Me.itmFindLones = New System.Windows.Forms.MenuItem
+        Me.itmFixNames = New System.Windows.Forms.MenuItem
+        Me.mnuHelp = New System.Windows.Forms.MenuItem
         Me.itmDefault = New System.Windows.Forms.MenuItem
-        Me.MenuItem3 = New System.Windows.Forms.MenuItem
+        Me.mnuHelpSep = New System.Windows.Forms.MenuItem
         Me.itmAbout = New System.Windows.Forms.MenuItem
         Me.ofdOpen = New System.Windows.Forms.OpenFileDialog
         Me.trwTags = New System.Windows.Forms.TreeView
@@ -44,8 +44,8 @@ Partial Public Class frmMain
         Me.Label1 = New System.Windows.Forms.Label
         Me.Panel1 = New System.Windows.Forms.Panel
         Me.chkRecursive = New System.Windows.Forms.CheckBox
-        Me.cmbInject = New System.Windows.Forms.Button
-        Me.cmbSave = New System.Windows.Forms.Button
+        Me.btnInjectMeta = New System.Windows.Forms.Button
+        Me.btnSaveMeta = New System.Windows.Forms.Button
         Me.Label2 = New System.Windows.Forms.Label
         Me.Panel2 = New System.Windows.Forms.Panel
         Me.comT3 = New System.Windows.Forms.ComboBox
@@ -63,7 +63,7 @@ Partial Public Class frmMain
         Me.lblTagTypes = New System.Windows.Forms.Label
         Me.txtFilename = New System.Windows.Forms.TextBox
         Me.lblFilename = New System.Windows.Forms.Label
-        Me.cmbSaveTag = New System.Windows.Forms.Button
+        Me.btnSaveChanges = New System.Windows.Forms.Button
         Me.Panel3 = New System.Windows.Forms.Panel
         Me.FBD = New System.Windows.Forms.FolderBrowserDialog
         Me.p2 = New System.Windows.Forms.Panel
@@ -76,8 +76,8 @@ Partial Public Class frmMain
         Me.lstDependInfo = New System.Windows.Forms.ListBox
         Me.lstDependencies = New System.Windows.Forms.ListBox
         Me.RightClick = New System.Windows.Forms.ContextMenu
-        Me.MenuItem9 = New System.Windows.Forms.MenuItem
-        Me.MenuItem11 = New System.Windows.Forms.MenuItem
+        Me.itmGoto = New System.Windows.Forms.MenuItem
+        Me.itmNullOut = New System.Windows.Forms.MenuItem
         Me.lblIdentSwap = New System.Windows.Forms.Label
         Me.p = New System.Windows.Forms.Panel
         Me.PictureBox1 = New System.Windows.Forms.PictureBox
@@ -129,86 +129,86 @@ Partial Public Class frmMain
         '
         'mmuMain
         '
-        Me.mmuMain.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.mnuFile, Me.mnuTools, Me.MenuItem1})
+        Me.mmuMain.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.mnuFile, Me.mnuTools, Me.mnuHelp})
         '
         'mnuTools
         '
         Me.mnuTools.Index = 1
-        Me.mnuTools.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.MenuItem4, Me.itmAdjust, Me.MenuItem6, Me.MenuItem5, Me.MenuItem8, Me.itmBE, Me.MenuItem2, Me.MenuItem10, Me.MenuItem7, Me.MenuItem12, Me.MenuItem13})
+        Me.mnuTools.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.itmCompress, Me.itmAdjust, Me.itmInternalName, Me.mnuToolsSep1, Me.itmAddTag, Me.itmBE, Me.itmRebuild, Me.mnuToolsSep2, Me.itmOptions, Me.itmFindLones, Me.itmFixNames})
         Me.mnuTools.Text = "Tools"
         '
-        'MenuItem4
+        'itmCompress
         '
-        Me.MenuItem4.Index = 0
-        Me.MenuItem4.Text = "Compress Map"
+        Me.itmCompress.Index = 0
+        Me.itmCompress.Text = "Compress Map"
         '
         'itmAdjust
         '
         Me.itmAdjust.Index = 1
         Me.itmAdjust.Text = "Adjust Map Size"
         '
-        'MenuItem6
+        'itmInternalName
         '
-        Me.MenuItem6.Index = 2
-        Me.MenuItem6.Text = "Change Internal Name"
+        Me.itmInternalName.Index = 2
+        Me.itmInternalName.Text = "Change Internal Name"
         '
-        'MenuItem5
+        'mnuToolsSep1
         '
-        Me.MenuItem5.Index = 3
-        Me.MenuItem5.Text = "-"
+        Me.mnuToolsSep1.Index = 3
+        Me.mnuToolsSep1.Text = "-"
         '
-        'MenuItem8
+        'itmAddTag
         '
-        Me.MenuItem8.Index = 4
-        Me.MenuItem8.Text = "Add Tag"
+        Me.itmAddTag.Index = 4
+        Me.itmAddTag.Text = "Add Tag"
         '
         'itmBE
         '
         Me.itmBE.Index = 5
         Me.itmBE.Text = "Batch Extract"
         '
-        'MenuItem2
+        'itmRebuild
         '
-        Me.MenuItem2.Index = 6
-        Me.MenuItem2.Text = "Rebuild"
+        Me.itmRebuild.Index = 6
+        Me.itmRebuild.Text = "Rebuild"
         '
-        'MenuItem10
+        'mnuToolsSep2
         '
-        Me.MenuItem10.Index = 7
-        Me.MenuItem10.Text = "-"
+        Me.mnuToolsSep2.Index = 7
+        Me.mnuToolsSep2.Text = "-"
         '
-        'MenuItem7
+        'itmOptions
         '
-        Me.MenuItem7.Index = 8
-        Me.MenuItem7.Text = "Options"
+        Me.itmOptions.Index = 8
+        Me.itmOptions.Text = "Options"
         '
-        'MenuItem12
+        'itmFindLones
         '
-        Me.MenuItem12.Index = 9
-        Me.MenuItem12.Text = "Find Lone Tags"
-        Me.MenuItem12.Visible = False
+        Me.itmFindLones.Index = 9
+        Me.itmFindLones.Text = "Find Lone Tags"
+        Me.itmFindLones.Visible = False
         '
-        'MenuItem13
+        'itmFixNames
         '
-        Me.MenuItem13.Index = 10
-        Me.MenuItem13.Text = "Fix Names"
+        Me.itmFixNames.Index = 10
+        Me.itmFixNames.Text = "Fix Names"
         '
-        'MenuItem1
+        'mnuHelp
         '
-        Me.MenuItem1.Index = 2
-        Me.MenuItem1.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.itmDefault, Me.MenuItem3, Me.itmAbout})
-        Me.MenuItem1.Text = "Help"
+        Me.mnuHelp.Index = 2
+        Me.mnuHelp.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.itmDefault, Me.mnuHelpSep, Me.itmAbout})
+        Me.mnuHelp.Text = "Help"
         '
         'itmDefault
         '
         Me.itmDefault.Index = 0
         Me.itmDefault.Text = "Set as Default Editor"
         '
-        'MenuItem3
+        'mnuHelpSep
         '
-        Me.MenuItem3.Index = 1
-        Me.MenuItem3.Text = "-"
-        Me.MenuItem3.Visible = False
+        Me.mnuHelpSep.Index = 1
+        Me.mnuHelpSep.Text = "-"
+        Me.mnuHelpSep.Visible = False
         '
         'itmAbout
         '
@@ -318,8 +318,8 @@ Partial Public Class frmMain
         Me.Panel1.BackColor = System.Drawing.Color.White
         Me.Panel1.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
         Me.Panel1.Controls.Add(Me.chkRecursive)
-        Me.Panel1.Controls.Add(Me.cmbInject)
-        Me.Panel1.Controls.Add(Me.cmbSave)
+        Me.Panel1.Controls.Add(Me.btnInjectMeta)
+        Me.Panel1.Controls.Add(Me.btnSaveMeta)
         Me.Panel1.Controls.Add(Me.Label2)
         Me.Panel1.Location = New System.Drawing.Point(8, 392)
         Me.Panel1.Name = "Panel1"
@@ -335,29 +335,29 @@ Partial Public Class frmMain
         Me.chkRecursive.TabIndex = 53
         Me.chkRecursive.Text = "Recursive"
         '
-        'cmbInject
+        'btnInjectMeta
         '
-        Me.cmbInject.BackColor = System.Drawing.Color.White
-        Me.cmbInject.Enabled = False
-        Me.cmbInject.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.cmbInject.ForeColor = System.Drawing.Color.Black
-        Me.cmbInject.Location = New System.Drawing.Point(104, 24)
-        Me.cmbInject.Name = "cmbInject"
-        Me.cmbInject.Size = New System.Drawing.Size(80, 24)
-        Me.cmbInject.TabIndex = 1
-        Me.cmbInject.Text = "Inject Meta"
+        Me.btnInjectMeta.BackColor = System.Drawing.Color.White
+        Me.btnInjectMeta.Enabled = False
+        Me.btnInjectMeta.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.btnInjectMeta.ForeColor = System.Drawing.Color.Black
+        Me.btnInjectMeta.Location = New System.Drawing.Point(104, 24)
+        Me.btnInjectMeta.Name = "btnInjectMeta"
+        Me.btnInjectMeta.Size = New System.Drawing.Size(80, 24)
+        Me.btnInjectMeta.TabIndex = 1
+        Me.btnInjectMeta.Text = "Inject Meta"
         '
-        'cmbSave
+        'btnSaveMeta
         '
-        Me.cmbSave.BackColor = System.Drawing.Color.White
-        Me.cmbSave.Enabled = False
-        Me.cmbSave.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.cmbSave.ForeColor = System.Drawing.Color.Black
-        Me.cmbSave.Location = New System.Drawing.Point(8, 24)
-        Me.cmbSave.Name = "cmbSave"
-        Me.cmbSave.Size = New System.Drawing.Size(80, 24)
-        Me.cmbSave.TabIndex = 0
-        Me.cmbSave.Text = "Save Meta"
+        Me.btnSaveMeta.BackColor = System.Drawing.Color.White
+        Me.btnSaveMeta.Enabled = False
+        Me.btnSaveMeta.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.btnSaveMeta.ForeColor = System.Drawing.Color.Black
+        Me.btnSaveMeta.Location = New System.Drawing.Point(8, 24)
+        Me.btnSaveMeta.Name = "btnSaveMeta"
+        Me.btnSaveMeta.Size = New System.Drawing.Size(80, 24)
+        Me.btnSaveMeta.TabIndex = 0
+        Me.btnSaveMeta.Text = "Save Meta"
         '
         'Label2
         '
@@ -390,7 +390,7 @@ Partial Public Class frmMain
         Me.Panel2.Controls.Add(Me.lblTagTypes)
         Me.Panel2.Controls.Add(Me.txtFilename)
         Me.Panel2.Controls.Add(Me.lblFilename)
-        Me.Panel2.Controls.Add(Me.cmbSaveTag)
+        Me.Panel2.Controls.Add(Me.btnSaveChanges)
         Me.Panel2.Location = New System.Drawing.Point(8, 96)
         Me.Panel2.Name = "Panel2"
         Me.Panel2.Size = New System.Drawing.Size(192, 288)
@@ -556,17 +556,17 @@ Partial Public Class frmMain
         Me.lblFilename.Text = "Filename"
         Me.lblFilename.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
         '
-        'cmbSaveTag
+        'btnSaveChanges
         '
-        Me.cmbSaveTag.BackColor = System.Drawing.Color.White
-        Me.cmbSaveTag.Enabled = False
-        Me.cmbSaveTag.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.cmbSaveTag.ForeColor = System.Drawing.Color.Black
-        Me.cmbSaveTag.Location = New System.Drawing.Point(48, 256)
-        Me.cmbSaveTag.Name = "cmbSaveTag"
-        Me.cmbSaveTag.Size = New System.Drawing.Size(96, 24)
-        Me.cmbSaveTag.TabIndex = 0
-        Me.cmbSaveTag.Text = "Save Changes"
+        Me.btnSaveChanges.BackColor = System.Drawing.Color.White
+        Me.btnSaveChanges.Enabled = False
+        Me.btnSaveChanges.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.btnSaveChanges.ForeColor = System.Drawing.Color.Black
+        Me.btnSaveChanges.Location = New System.Drawing.Point(48, 256)
+        Me.btnSaveChanges.Name = "btnSaveChanges"
+        Me.btnSaveChanges.Size = New System.Drawing.Size(96, 24)
+        Me.btnSaveChanges.TabIndex = 0
+        Me.btnSaveChanges.Text = "Save Changes"
         '
         'Panel3
         '
@@ -689,17 +689,17 @@ Partial Public Class frmMain
         '
         'RightClick
         '
-        Me.RightClick.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.MenuItem9, Me.MenuItem11})
+        Me.RightClick.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.itmGoto, Me.itmNullOut})
         '
-        'MenuItem9
+        'itmGoto
         '
-        Me.MenuItem9.Index = 0
-        Me.MenuItem9.Text = "Goto This Tag"
+        Me.itmGoto.Index = 0
+        Me.itmGoto.Text = "Goto This Tag"
         '
-        'MenuItem11
+        'itmNullOut
         '
-        Me.MenuItem11.Index = 1
-        Me.MenuItem11.Text = "Null Out"
+        Me.itmNullOut.Index = 1
+        Me.itmNullOut.Text = "Null Out"
         '
         'lblIdentSwap
         '

@@ -170,9 +170,9 @@ Partial Public Class frmMain
                 LoadTags(SwapTags)
 
                 'Enable buttons
-                cmbSave.Enabled = True
-                cmbSaveTag.Enabled = True
-                cmbInject.Enabled = True
+                btnSaveMeta.Enabled = True
+                btnSaveChanges.Enabled = True
+                btnInjectMeta.Enabled = True
                 btnSwapDepend.Enabled = True
 
                 ' Version 8 maps take the H2 BSP reader; the rest use GetBSPInfo. A map with zero

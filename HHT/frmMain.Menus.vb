@@ -37,14 +37,14 @@ Partial Public Class frmMain
         End If
     End Sub
 
-    Private Sub MenuItem4_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles MenuItem4.Click
+    Private Sub itmCompress_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles itmCompress.Click
         sfdSave.Filter = "Halo Map Files (*.map)|*.map"
         If sfdSave.ShowDialog() = System.Windows.Forms.DialogResult.Cancel Then Exit Sub
         If sfdSave.FileName = "" Then Exit Sub
         CompressMap(sfdSave.FileName)
     End Sub
 
-    Private Sub MenuItem6_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles MenuItem6.Click
+    Private Sub itmInternalName_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles itmInternalName.Click
         If HaloMap.MapFile = "" Then MsgBox("File Not Loaded") : Exit Sub
         Dim mn As New InternalName
         Call mn.LoadMeNow(HaloMap)
@@ -122,7 +122,7 @@ Partial Public Class frmMain
         Call LoadMap(True)
     End Sub
 
-    Private Sub AddTag_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles MenuItem8.Click
+    Private Sub AddTag_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles itmAddTag.Click
         ofdOpen.FileName = ""
         ofdOpen.Filter = "Metadata File (*.meta)|*.meta"
         If ofdOpen.ShowDialog() = System.Windows.Forms.DialogResult.Cancel Then Exit Sub

@@ -430,9 +430,9 @@ Partial Public Class frmMain
         cmbDependIdents.Items.Clear()
         ' The save, inject and swap buttons are disabled so they cannot act until a map is loaded
         ' again.
-        cmbSave.Enabled = False
-        cmbSaveTag.Enabled = False
-        cmbInject.Enabled = False
+        btnSaveMeta.Enabled = False
+        btnSaveChanges.Enabled = False
+        btnInjectMeta.Enabled = False
         btnSwapDepend.Enabled = False
     End Sub
 

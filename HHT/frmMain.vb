@@ -26,16 +26,16 @@ Partial Public Class frmMain
     Friend WithEvents lblNOTS As System.Windows.Forms.Label
     Friend WithEvents lblIndexOffset As System.Windows.Forms.Label
     Friend WithEvents Label1 As System.Windows.Forms.Label
-    Friend WithEvents MenuItem1 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuHelp As System.Windows.Forms.MenuItem
     Friend WithEvents itmAbout As System.Windows.Forms.MenuItem
     Friend WithEvents Panel1 As System.Windows.Forms.Panel
     Friend WithEvents Panel2 As System.Windows.Forms.Panel
     Friend WithEvents Panel3 As System.Windows.Forms.Panel
-    Friend WithEvents cmbInject As System.Windows.Forms.Button
-    Friend WithEvents cmbSave As System.Windows.Forms.Button
+    Friend WithEvents btnInjectMeta As System.Windows.Forms.Button
+    Friend WithEvents btnSaveMeta As System.Windows.Forms.Button
     Friend WithEvents sfdSave As System.Windows.Forms.SaveFileDialog
     Friend WithEvents Label2 As System.Windows.Forms.Label
-    Friend WithEvents cmbSaveTag As System.Windows.Forms.Button
+    Friend WithEvents btnSaveChanges As System.Windows.Forms.Button
     Friend WithEvents lblMetaSize As System.Windows.Forms.Label
     Friend WithEvents lblOffset As System.Windows.Forms.Label
     Friend WithEvents lblValue As System.Windows.Forms.Label
@@ -91,28 +91,28 @@ Partial Public Class frmMain
     Friend WithEvents SwapTags As System.Windows.Forms.ComboBox
     Friend WithEvents itmAdjust As System.Windows.Forms.MenuItem
     Friend WithEvents Model As RawMode.Model
-    Friend WithEvents MenuItem2 As System.Windows.Forms.MenuItem
+    Friend WithEvents itmRebuild As System.Windows.Forms.MenuItem
     Friend WithEvents itmBE As System.Windows.Forms.MenuItem
     Friend WithEvents Label5 As System.Windows.Forms.Label
     Friend WithEvents lstDependInfo As System.Windows.Forms.ListBox
-    Friend WithEvents MenuItem13 As System.Windows.Forms.MenuItem
+    Friend WithEvents itmFixNames As System.Windows.Forms.MenuItem
     Friend WithEvents H2Model As DefaultControl
     Friend WithEvents H2Bitmap As H2Bitmap
-    Friend WithEvents MenuItem12 As System.Windows.Forms.MenuItem
-    Friend WithEvents MenuItem11 As System.Windows.Forms.MenuItem
-    Friend WithEvents MenuItem9 As System.Windows.Forms.MenuItem
+    Friend WithEvents itmFindLones As System.Windows.Forms.MenuItem
+    Friend WithEvents itmNullOut As System.Windows.Forms.MenuItem
+    Friend WithEvents itmGoto As System.Windows.Forms.MenuItem
     Friend WithEvents RightClick As System.Windows.Forms.ContextMenu
-    Friend WithEvents MenuItem10 As System.Windows.Forms.MenuItem
-    Friend WithEvents MenuItem7 As System.Windows.Forms.MenuItem
-    Friend WithEvents MenuItem8 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuToolsSep2 As System.Windows.Forms.MenuItem
+    Friend WithEvents itmOptions As System.Windows.Forms.MenuItem
+    Friend WithEvents itmAddTag As System.Windows.Forms.MenuItem
     Friend WithEvents slid As System.Windows.Forms.Label
     Friend WithEvents blid As System.Windows.Forms.Label
     Friend WithEvents DSND As System.Windows.Forms.ComboBox
     Friend WithEvents DBMP As System.Windows.Forms.ComboBox
-    Friend WithEvents MenuItem6 As System.Windows.Forms.MenuItem
+    Friend WithEvents itmInternalName As System.Windows.Forms.MenuItem
     Friend WithEvents lstDependencies As System.Windows.Forms.ListBox
-    Friend WithEvents MenuItem5 As System.Windows.Forms.MenuItem
-    Friend WithEvents MenuItem4 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuToolsSep1 As System.Windows.Forms.MenuItem
+    Friend WithEvents itmCompress As System.Windows.Forms.MenuItem
     Friend WithEvents mnuTools As System.Windows.Forms.MenuItem
     Friend WithEvents Sound As _snd.Sound
     Friend WithEvents Bitmap As bitm.Bitmap
@@ -135,7 +135,7 @@ Partial Public Class frmMain
     Friend WithEvents PictureBox1 As System.Windows.Forms.PictureBox
     Friend WithEvents Label6 As System.Windows.Forms.Label
     Friend WithEvents GroupBox1 As System.Windows.Forms.GroupBox
-    Friend WithEvents MenuItem3 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuHelpSep As System.Windows.Forms.MenuItem
 
 #End Region
 

@@ -58,7 +58,7 @@ Public Class EditorTests
         Dim file As String = TempFile("a_bsp[sbsp].meta")
         Using boxes As New Boxes
             boxes.Answers.Enqueue(file)
-            main.cmbSave.PerformClick()
+            main.btnSaveMeta.PerformClick()
         End Using
         Assert.Contains("BSPMagic|" & &H4E000000, IO.File.ReadAllLines(file & ".data"))
         Poke(file, 40, &H55)

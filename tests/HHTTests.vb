@@ -31,7 +31,7 @@ Public Class HHTTests
         Dim packed As String = TempFile("packed.map"), unpacked As String = TempFile("unpacked.map")
         Using boxes As New Boxes
             boxes.Answers.Enqueue(packed)
-            main.MenuItem4.PerformClick()
+            main.itmCompress.PerformClick()
             Assert.True(New IO.FileInfo(packed).Length < padded.Length)
             For Each answer As Object In {packed, DialogResult.OK, DialogResult.Yes, unpacked}
                 boxes.Answers.Enqueue(answer)

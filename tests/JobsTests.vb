@@ -44,12 +44,12 @@ Public Class JobsTests
     Public Sub ChangeInternalNameWritesTheNameAndTheWindowComesBack()
         Dim path As String = MainWindowTests.DependencyMap()
         Dim main As HHT.frmMain = MainWindowTests.Opened(path)
-        main.MenuItem6.PerformClick()
+        main.itmInternalName.PerformClick()
         Assert.False(main.Visible)
         Dim names As HHT.InternalName = Application.OpenForms.OfType(Of HHT.InternalName).Single
         names.Button1.PerformClick()
         Assert.Equal("testmap" & Chr(0), Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(path), 32, 8))
-        main.MenuItem6.PerformClick()
+        main.itmInternalName.PerformClick()
         names = Application.OpenForms.OfType(Of HHT.InternalName).Single
         names.RealName.SelectedIndex = names.RealName.FindStringExact("Blood Gulch")
         names.Button1.PerformClick()
@@ -64,7 +64,7 @@ Public Class JobsTests
         IO.File.WriteAllBytes(bitmaps, New Byte() {1, 0, 0, 0, 16, 0, 0, 0, 16, 0, 0, 0, 0, 0, 0, 0})
         Dim main As New HHT.frmMain
         main.Show()
-        main.MenuItem7.PerformClick()
+        main.itmOptions.PerformClick()
         Dim options As HHT.Options = Application.OpenForms.OfType(Of HHT.Options).Single
         Using boxes As New Boxes
             boxes.Answers.Enqueue(bitmaps)
@@ -78,7 +78,7 @@ Public Class JobsTests
     Public Sub FixNamesNamesTagsThatShareTheFirstName()
         Dim path As String = TempFile("names.map")
         WriteMap(path, 7, New MapTag("bitm", "x", Zeros(64)), New MapTag("bitm", "x", Zeros(64)), New MapTag("snd!", "x", Zeros(64)))
-        MainWindowTests.Opened(path).MenuItem13.PerformClick()
+        MainWindowTests.Opened(path).itmFixNames.PerformClick()
         Assert.Equal({"levels\test\testmap\1", "levels\test\testmap\2", "levels\test\testmap\3"}, LoadMap(path).Tags.Skip(1).Select(Function(t) t.Filename))
     End Sub
 
@@ -108,13 +108,13 @@ Public Class JobsTests
         Dim main As HHT.frmMain = MainWindowTests.Opened(path)
         MainWindowTests.SelectTag(main, 1)
         main.lstDependencies.SelectedIndex = 0
-        main.MenuItem9.PerformClick()
+        main.itmGoto.PerformClick()
         Assert.Equal("bitmaps\one", main.trwTags.SelectedNode.Text)
         MainWindowTests.SelectTag(main, 1)
         Dim meta As Integer = main.TagInfo.MetaOffset
         main.lstDependencies.SelectedIndex = 0
         Using boxes As New Boxes
-            main.MenuItem11.PerformClick()
+            main.itmNullOut.PerformClick()
             Assert.Equal({"Swapping dependencies done!"}, boxes.Shown)
         End Using
         Assert.Equal({-1, -1}, {Peek(path, meta + 12), Peek(path, meta + 4)})
@@ -127,7 +127,7 @@ Public Class JobsTests
             For Each answer As Object In answers
                 boxes.Answers.Enqueue(answer)
             Next
-            main.MenuItem8.PerformClick()
+            main.itmAddTag.PerformClick()
             Assert.Equal("Done Adding Tag.", boxes.Shown.Last)
         End Using
     End Sub
@@ -148,7 +148,7 @@ Public Class JobsTests
             MainWindowTests.SelectTag(main, tag)
             Using boxes As New Boxes
                 boxes.Answers.Enqueue(IO.Path.Combine(folder, {"gun[weap].meta", "one[bitm].meta"}(tag - 1)))
-                main.cmbSave.PerformClick()
+                main.btnSaveMeta.PerformClick()
             End Using
         Next
         Dim target As String = TempFile("b.map")

@@ -97,7 +97,7 @@ Public Class MainWindowTests
         Dim file As String = TempFile("gun[weap].meta")
         Using boxes As New Boxes
             boxes.Answers.Enqueue(file)
-            main.cmbSave.PerformClick()
+            main.btnSaveMeta.PerformClick()
         End Using
         Return file
     End Function
@@ -124,7 +124,7 @@ Public Class MainWindowTests
         RecursiveSave = TempFolder()
         Using boxes As New Boxes
             boxes.Answers.Enqueue(RecursiveSave)
-            main.cmbSave.PerformClick()
+            main.btnSaveMeta.PerformClick()
         End Using
     End Function
 
@@ -146,7 +146,7 @@ Public Class MainWindowTests
         Poke(file, 28, &H1234)
         Using boxes As New Boxes
             boxes.Answers.Enqueue(file)
-            main.cmbInject.PerformClick()
+            main.btnInjectMeta.PerformClick()
             Assert.Equal({"Injecting Meta Done."}, boxes.Shown)
         End Using
         Assert.Equal(&H1234, Peek(path, meta + 28))
@@ -155,14 +155,14 @@ Public Class MainWindowTests
         IO.File.WriteAllBytes(file, IO.File.ReadAllBytes(file).Concat(Zeros(4)).ToArray)
         Using boxes As New Boxes
             boxes.Answers.Enqueue(file)
-            main.cmbInject.PerformClick()
+            main.btnInjectMeta.PerformClick()
             Assert.Contains("larger", boxes.Shown.Single)
         End Using
         Assert.Equal(before, IO.File.ReadAllBytes(path))
         IO.File.WriteAllBytes(file, IO.File.ReadAllBytes(file).Take(28).Concat(New Byte() {&H78, &H56}).ToArray)
         Using boxes As New Boxes
             boxes.Answers.Enqueue(file)
-            main.cmbInject.PerformClick()
+            main.btnInjectMeta.PerformClick()
         End Using
         Assert.Equal(&H5678, Peek(path, meta + 28))
     End Sub
@@ -176,7 +176,7 @@ Public Class MainWindowTests
         Dim magic As Integer = WriteMap(path, 7, New MapTag("weap", "weapons\gun", Enumerable.Repeat(CByte(&HFF), 48).ToArray), New MapTag("bitm", "bitmaps\one", Zeros(160)))
         Dim main As HHT.frmMain = Opened(path)
         main.chkRecursive.Checked = True
-        main.cmbInject.PerformClick()
+        main.btnInjectMeta.PerformClick()
         Dim injector As HHT.Injector = Application.OpenForms.OfType(Of HHT.Injector).Single
         Assert.Equal(main.trwTags.Nodes.Count, injector.trwfiles.Nodes.Count)
         Assert.True({"Panel1", "pnlCan"}.All(Function(n) injector.ClientRectangle.Contains(Part(injector, n).Bounds)))
@@ -207,13 +207,13 @@ Public Class MainWindowTests
         Dim folder As String = TempFolder()
         Using boxes As New Boxes
             boxes.Answers.Enqueue(folder)
-            main.cmbSave.PerformClick()
+            main.btnSaveMeta.PerformClick()
         End Using
         Dim path As String = TempFile("target.map")
         WriteMap(path, 7, New MapTag("weap", "weapons\gun", Zeros(8)), New MapTag("bitm", "bitmaps\one", Zeros(64)))
         main = Opened(path)
         main.chkRecursive.Checked = True
-        main.cmbInject.PerformClick()
+        main.btnInjectMeta.PerformClick()
         Dim injector As HHT.Injector = Application.OpenForms.OfType(Of HHT.Injector).Single
         Using boxes As New Boxes
             boxes.Answers.Enqueue(folder)
@@ -244,7 +244,7 @@ Public Class MainWindowTests
         main.comT1.SelectedIndex = main.comT1.FindStringExact("bipd")
         main.comT2.SelectedIndex = main.comT2.FindStringExact("unit")
         main.txtFilename.Text = "weapons\ax"
-        main.cmbSaveTag.PerformClick()
+        main.btnSaveChanges.PerformClick()
         Dim map As HaloMapStruct = LoadMap(path)
         Assert.Equal({"bipd", "unit", "weapons\ax"}, {map.Tags(1).TagType1, map.Tags(1).TagType2, map.Tags(1).Filename})
         Assert.Equal("weapons\ax", main.txtFilename.Text)

@@ -62,7 +62,7 @@ Public Class ToolsTests
             Using boxes As New Boxes
                 boxes.Answers.Enqueue(folder)
                 boxes.Answers.Enqueue(IO.Path.Combine(folder, "weapons", "gun[weap].meta"))
-                main.MenuItem2.PerformClick()
+                main.itmRebuild.PerformClick()
             End Using
             Dim map As HaloMapStruct = LoadMap(target)
             Assert.Equal({"levels\b", "bitmaps\two", "weapons\gun", "bitmaps\one"}, map.Tags.Skip(1).Select(Function(t) t.Filename))
