@@ -218,7 +218,7 @@ Partial Public Class frmMain
 
                         MD2.ConvertMeta(BR, MetaID)
 
-                        GetModelShit(MetaID, intID)
+                        WriteDataFile(MetaID, intID)
 
                     Case "bitm"
 
@@ -266,7 +266,7 @@ Partial Public Class frmMain
 
                         MD2.ConvertMeta(BR, MetaID)
 
-                        GetModelShit(MetaID, intID)
+                        WriteDataFile(MetaID, intID)
 
                     Case "bitm"
 
@@ -300,7 +300,7 @@ Partial Public Class frmMain
         End If
     End Function
 
-    Public Sub GetModelShit(ByVal Filename As String, ByVal intID As Integer)
+    Public Sub WriteDataFile(ByVal Filename As String, ByVal intID As Integer)
 
         Dim Reader As New BinaryReader(New FileStream(Filename, FileMode.Open))
         Dim Data() As String : GetInts(0, Reader.BaseStream.Length / 4, Data, Reader)
