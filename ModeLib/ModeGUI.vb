@@ -7,7 +7,7 @@ Imports BitmLib
 Public Class ModeGUI
     Inherits System.Windows.Forms.UserControl
 
-#Region "Declerations"
+#Region "Declarations"
     Public Structure MODEL_ENTRY_T
         Dim count As Integer
         Dim offset As Integer
@@ -28,8 +28,8 @@ Public Class ModeGUI
         Dim something As Integer
         Dim unused() As Integer
         Dim coupleazeros() As Integer
-        Dim u_fux As Single
-        Dim v_fux As Single
+        Dim uScale As Single
+        Dim vScale As Single
         Dim zeros() As Integer
         Dim entries() As MODEL_ENTRY_T
         Sub readstruct(ByRef br As BinaryReader)
@@ -45,8 +45,8 @@ Public Class ModeGUI
             Next i
             coupleazeros(1) = br.ReadInt32
             coupleazeros(2) = br.ReadInt32
-            u_fux = br.ReadSingle
-            v_fux = br.ReadSingle
+            uScale = br.ReadSingle
+            vScale = br.ReadSingle
 
             For i = 0 To 28
                 zeros(i) = br.ReadInt32
@@ -64,8 +64,8 @@ Public Class ModeGUI
             Next i
             bw.Write(coupleazeros(1))
             bw.Write(coupleazeros(2))
-            bw.Write(u_fux)
-            bw.Write(v_fux)
+            bw.Write(uScale)
+            bw.Write(vScale)
             For i = 0 To 28
                 bw.Write(zeros(i))
             Next i
@@ -541,8 +541,8 @@ Public Class ModeGUI
         Next i
         Dim uTemp, vTemp As Single
         For i = 0 To num_verts(model) - 1
-            uTemp = vertex_data(model, i).u / 32767 * header.u_fux
-            vTemp = vertex_data(model, i).v / 32767 * header.v_fux
+            uTemp = vertex_data(model, i).u / 32767 * header.uScale
+            vTemp = vertex_data(model, i).v / 32767 * header.vScale
 
             sw.WriteLine("vt " & uTemp & " " & vTemp)
             sw.WriteLine("#ts " & CInt(vertex_data(model, i).u) & " " & CInt(vertex_data(model, i).v))
@@ -552,27 +552,27 @@ Public Class ModeGUI
         Dim temp2 As Long
         Dim temp3 As Long
         For i = 0 To num_verts(model) - 1
-            temp1 = (vertex_data(model, i).unknown(1) And &H7FF)
-            temp2 = (vertex_data(model, i).unknown(1) >> 11 And &H7FF)
-            temp3 = (vertex_data(model, i).unknown(1) >> 22 And &H3FF)
-            If (temp1 And &H400) Then
-                temp1 = -((Not temp1 And &H7FF) * 2 + 1)
+            temp1 = (vertex_data(model, i).unknown(1) And eMasks.Mask11)
+            temp2 = (vertex_data(model, i).unknown(1) >> eMasks.YRShift And eMasks.Mask11)
+            temp3 = (vertex_data(model, i).unknown(1) >> eMasks.ZRShift And eMasks.Mask10)
+            If (temp1 And eMasks.SignMask11) Then
+                temp1 = -((Not temp1 And eMasks.Mask11) * 2 + 1)
             Else
                 temp1 = (temp1 * 2 + 1)
             End If
-            If (temp2 And &H400) Then
-                temp2 = -((Not temp2 And &H7FF) * 2 + 1)
+            If (temp2 And eMasks.SignMask11) Then
+                temp2 = -((Not temp2 And eMasks.Mask11) * 2 + 1)
             Else
                 temp2 = (temp2 * 2 + 1)
             End If
-            If (temp3 And &H200) Then
-                temp3 = -((Not temp3 And &H3FF) * 2 + 1)
+            If (temp3 And eMasks.SignMask10) Then
+                temp3 = -((Not temp3 And eMasks.Mask10) * 2 + 1)
             Else
                 temp3 = (temp3 * 2 + 1)
             End If
-            vn1 = temp1 / 2047
-            vn2 = temp2 / 2047
-            vn3 = temp3 / 1023
+            vn1 = temp1 / eMasks.Max11
+            vn2 = temp2 / eMasks.Max11
+            vn3 = temp3 / eMasks.Max10
             sw.WriteLine("vn " & vn1 & " " & vn2 & " " & vn3)
         Next i
         Dim num_index As Integer = 1
@@ -767,8 +767,8 @@ Public Class ModeGUI
             tu = vertex_data(model, i).u
             tv = vertex_data(model, i).v
             If reCalc = True Then
-                tu = vertex_data(model, i).u / 32767 * header.u_fux
-                tv = vertex_data(model, i).v / 32767 * header.v_fux
+                tu = vertex_data(model, i).u / 32767 * header.uScale
+                tv = vertex_data(model, i).v / 32767 * header.vScale
             End If
             v(i).Tu = tu
             v(i).Tv = tv
@@ -776,27 +776,27 @@ Public Class ModeGUI
                 Dim temp1 As Long
                 Dim temp2 As Long
                 Dim temp3 As Long
-                temp1 = (vertex_data(model, i).unknown(1) And &H7FF)
-                temp2 = (vertex_data(model, i).unknown(1) >> 11 And &H7FF)
-                temp3 = (vertex_data(model, i).unknown(1) >> 22 And &H3FF)
-                If (temp1 And &H400) Then
-                    temp1 = -((Not temp1 And &H7FF) * 2 + 1)
+                temp1 = (vertex_data(model, i).unknown(1) And eMasks.Mask11)
+                temp2 = (vertex_data(model, i).unknown(1) >> eMasks.YRShift And eMasks.Mask11)
+                temp3 = (vertex_data(model, i).unknown(1) >> eMasks.ZRShift And eMasks.Mask10)
+                If (temp1 And eMasks.SignMask11) Then
+                    temp1 = -((Not temp1 And eMasks.Mask11) * 2 + 1)
                 Else
                     temp1 = (temp1 * 2 + 1)
                 End If
-                If (temp2 And &H400) Then
-                    temp2 = -((Not temp2 And &H7FF) * 2 + 1)
+                If (temp2 And eMasks.SignMask11) Then
+                    temp2 = -((Not temp2 And eMasks.Mask11) * 2 + 1)
                 Else
                     temp2 = (temp2 * 2 + 1)
                 End If
-                If (temp3 And &H200) Then
-                    temp3 = -((Not temp3 And &H3FF) * 2 + 1)
+                If (temp3 And eMasks.SignMask10) Then
+                    temp3 = -((Not temp3 And eMasks.Mask10) * 2 + 1)
                 Else
                     temp3 = (temp3 * 2 + 1)
                 End If
-                nx = temp1 / 2047
-                ny = temp2 / 2047
-                nz = temp3 / 1023
+                nx = temp1 / eMasks.Max11
+                ny = temp2 / eMasks.Max11
+                nz = temp3 / eMasks.Max10
                 v(i).Nx = nx * scaleConst
                 v(i).Ny = ny * scaleConst
                 v(i).Nz = nz * scaleConst
@@ -855,7 +855,7 @@ Public Class ModeGUI
 #End Region
 #Region "Import and Export"
 #Region "Exporting Single Model"
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExportSingle.Click
+    Private Sub btnExportSingle_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExportSingle.Click
         If MessageBox.Show("Export triangles with zero surface area?" & vbCrLf & "(This allows better importing back into" & vbCrLf & "program, but makes some editing difficult.)" & vbCrLf & "This should always be done if you plan on ever importing this model," & vbCrLf & "the only reason not to do this would be if model was only for show," & vbCrLf & "and even then, the zero surface triangles make no difference" & vbCrLf & "in the textured or solid renderings of this model.", "HMT", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
             exportZeroSA = True
         Else
@@ -885,7 +885,7 @@ Public Class ModeGUI
         End If
     End Sub
 #End Region
-    Private Sub HScrollBar1_Scroll(ByVal sender As System.Object, ByVal e As System.Windows.Forms.ScrollEventArgs) Handles XBar.Scroll
+    Private Sub XBar_Scroll(ByVal sender As System.Object, ByVal e As System.Windows.Forms.ScrollEventArgs) Handles XBar.Scroll
         If modelSelected() = True Then Render()
     End Sub
 #Region "Importing Single Model"
@@ -1022,7 +1022,7 @@ ContinueWhile:
         Return totIndi
     End Function
 #End Region
-    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnInject.Click
+    Private Sub btnInject_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnInject.Click
         Dim i As Integer
         Dim model As Integer
         For i = 0 To ListBox1.Items.Count - 1
