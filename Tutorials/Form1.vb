@@ -9,11 +9,7 @@ Public Class Form1
         pmi.Show()
     End Sub
 
-    ''' <summary>
-    ''' Despite its name, this handler is tied to cmdopenfrm3 (Rain/Snow) through its Handles
-    ''' clause.
-    ''' </summary>
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdopenfrm3.Click
+    Private Sub cmdopenfrm3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdopenfrm3.Click
         rain_snow.Show()
     End Sub
 

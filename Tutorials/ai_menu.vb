@@ -1,9 +1,6 @@
 Public Class ai_menu
 
-    ''' <summary>
-    ''' The Handles clause ties this handler to cmdOpenfrm (Adding AI), whatever its name says.
-    ''' </summary>
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOpenfrm.Click
+    Private Sub cmdOpenfrm_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOpenfrm.Click
         ' Closing a default-instance page disposes it, so the next click creates a fresh form.
         add_ai.Show()
     End Sub
