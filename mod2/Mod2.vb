@@ -245,8 +245,7 @@ Partial Public Class Mod2
     Function TestIndex(ByVal Count As Integer, ByVal RawOffset As Integer, ByVal BR As BinaryReader) As Integer
         Count = ((Count / 3) + 1) * 6
         BR.BaseStream.Seek(RawOffset + Count + 6, SeekOrigin.Begin)
-        Dim Test As Byte = BR.ReadByte
-        If Test = &HFF Then Return Count + 6 Else Return Count
+        If BR.ReadByte = &HFF Then Return Count + 6 Else Return Count
     End Function
     ''' <summary>
     ''' Packs a vector into 4 bytes with each component clamped to [-1, 1]. X goes in bits 0-10 and
@@ -343,9 +342,9 @@ Partial Public Class Mod2
             BW.Write(Node0Weight)
 
         End Function
-        Public Function WriteString(ByVal Value As String, ByVal BR As BinaryWriter)
+        Public Function WriteString(ByVal Value As String, ByVal BW As BinaryWriter)
             For K = 1 To Len(Value)
-                BR.Write(Chr(Asc(Mid(Value, K, 1))))
+                BW.Write(Chr(Asc(Mid(Value, K, 1))))
             Next
         End Function
     End Structure
