@@ -148,11 +148,11 @@ Public Class Bitmap
             ' FixReflexive advances IndexHeader past every padded chunk. The starting value is
             ' saved and restored so the chunks are written from the same place their new offsets
             ' point to.
-            Dim UncompLength As Long = Map.IndexHeader
+            Dim StartIndexHeader As Long = Map.IndexHeader
             For j = 0 To SubBitmap.First.Count - 1
                 FixReflexive(j, FileLen(Replace((Path & "\bitm[" & j & "].raw"), "\\", "\")), BW)
             Next
-            Map.IndexHeader = UncompLength
+            Map.IndexHeader = StartIndexHeader
             BR.BaseStream.Seek(Map.IndexHeader, System.IO.SeekOrigin.Begin)
             ' Everything from the index start to the end of the uncompressed data is held in
             ' memory before the chunks overwrite it. It is written back after the last padded
@@ -233,21 +233,21 @@ Public Class Bitmap
         Map.UncompLength += ((RoundUp(Len / 2048) * 2048) - Len)
         WriteValue(8, Map.UncompLength, BW)
     End Function
-    Public Function FixReflexive2(ByVal Number As Integer, ByVal Length As Integer, ByVal BR As System.IO.BinaryWriter, ByRef Rawlocation As Long)
-        WriteValue(SubBitmap.First.Offset + (48 * Number) + 24, Rawlocation, BR)
+    Public Function FixReflexive2(ByVal Number As Integer, ByVal Length As Integer, ByVal BW As System.IO.BinaryWriter, ByRef Rawlocation As Long)
+        WriteValue(SubBitmap.First.Offset + (48 * Number) + 24, Rawlocation, BW)
         Rawlocation += RoundUp(Length / 2048) * 2048
     End Function
-    Public Function FixReflexive(ByVal Number As Integer, ByVal Length As Integer, ByVal BR As System.IO.BinaryWriter)
-        WriteValue(SubBitmap.First.Offset + (48 * Number) + 24, Map.IndexHeader, BR)
+    Public Function FixReflexive(ByVal Number As Integer, ByVal Length As Integer, ByVal BW As System.IO.BinaryWriter)
+        WriteValue(SubBitmap.First.Offset + (48 * Number) + 24, Map.IndexHeader, BW)
         Map.IndexHeader += RoundUp(Length / 2048) * 2048
     End Function
     ''' <summary>
     ''' The BinaryWriter writes a 4-byte little-endian Integer. A Long argument past Integer range
     ''' raises an OverflowException when it is converted.
     ''' </summary>
-    Public Function WriteValue(ByVal Offset As Integer, ByVal Value As Integer, ByVal BR As System.IO.BinaryWriter)
-        BR.BaseStream.Seek(Offset, System.IO.SeekOrigin.Begin)
-        BR.Write(Value)
+    Public Function WriteValue(ByVal Offset As Integer, ByVal Value As Integer, ByVal BW As System.IO.BinaryWriter)
+        BW.BaseStream.Seek(Offset, System.IO.SeekOrigin.Begin)
+        BW.Write(Value)
     End Function
 #End Region
 #Region "Utility Functions"
@@ -276,12 +276,12 @@ Public Class Bitmap
     ''' <summary>
     ''' Copies the whole file, byte by byte, starting at Offset in the target stream.
     ''' </summary>
-    Public Function Inject(ByVal Filename As String, ByVal Offset As Integer, ByVal BR2 As IO.BinaryWriter) As String
+    Public Function Inject(ByVal Filename As String, ByVal Offset As Integer, ByVal BW As IO.BinaryWriter) As String
         Dim Reader As New IO.FileStream(Filename, IO.FileMode.Open)
         Dim BR As New IO.BinaryReader(Reader)  'Binary Reader
-        BR2.BaseStream.Seek(Offset, IO.SeekOrigin.Begin)
+        BW.BaseStream.Seek(Offset, IO.SeekOrigin.Begin)
         For i = 1 To BR.BaseStream.Length
-            BR2.Write(BR.ReadByte)
+            BW.Write(BR.ReadByte)
         Next
         BR.Close()
         Reader.Close()
