@@ -30,7 +30,7 @@ Public Class Sound
 
     Structure Encapsulator
         Dim Header As Reflexive
-        Dim Permuation() As SubStruct
+        Dim Permutation() As SubStruct
     End Structure
 
 
@@ -90,23 +90,23 @@ Public Class Sound
         ' Subtracting Map.Magic turns the stored pointer into a file offset.
         SoundTag.Header.Offset = BR.ReadInt32 - Map.Magic
 
-        ReDim SoundTag.Permuation(SoundTag.Header.Count - 1)
+        ReDim SoundTag.Permutation(SoundTag.Header.Count - 1)
         Dim i, f As Integer
         For i = 0 To SoundTag.Header.Count - 1
             ' The pitch table's count and pointer sit 60 bytes into each permutation entry.
             BR.BaseStream.Seek(SoundTag.Header.Offset + i * (72) + 60, 0)
-            SoundTag.Permuation(i).First.Count = EntryCount(BR.ReadInt32, 124, BR)
-            SoundTag.Permuation(i).First.Offset = BR.ReadInt32 - Map.Magic
-            ReDim SoundTag.Permuation(i).Pitch(SoundTag.Permuation(i).First.Count - 1)
+            SoundTag.Permutation(i).First.Count = EntryCount(BR.ReadInt32, 124, BR)
+            SoundTag.Permutation(i).First.Offset = BR.ReadInt32 - Map.Magic
+            ReDim SoundTag.Permutation(i).Pitch(SoundTag.Permutation(i).First.Count - 1)
         Next
         For i = 0 To SoundTag.Header.Count - 1
-            For f = 0 To (SoundTag.Permuation(i).First.Count - 1)
+            For f = 0 To (SoundTag.Permutation(i).First.Count - 1)
                 ' Pitch entries are 124 bytes long. The size is at +64 and the raw offset at +72,
                 ' which is the field FixReflexive rewrites.
-                BR.BaseStream.Seek(SoundTag.Permuation(i).First.Offset + 124 * f + 64, 0)
-                SoundTag.Permuation(i).Pitch(f).Size = BR.ReadInt32
+                BR.BaseStream.Seek(SoundTag.Permutation(i).First.Offset + 124 * f + 64, 0)
+                SoundTag.Permutation(i).Pitch(f).Size = BR.ReadInt32
                 BR.BaseStream.Position += 4
-                SoundTag.Permuation(i).Pitch(f).RawOffset = BR.ReadInt32
+                SoundTag.Permutation(i).Pitch(f).RawOffset = BR.ReadInt32
             Next
         Next
 
@@ -129,20 +129,20 @@ Public Class Sound
         SoundTag.Header.Count = EntryCount(BR.ReadInt32, 72, BR)
         SoundTag.Header.Offset = BR.ReadInt32 - Map.Magic
 
-        ReDim SoundTag.Permuation(SoundTag.Header.Count - 1)
+        ReDim SoundTag.Permutation(SoundTag.Header.Count - 1)
         Dim i, f As Integer
         For i = 0 To SoundTag.Header.Count - 1
             BR.BaseStream.Seek(SoundTag.Header.Offset + i * (72) + 60, 0)
-            SoundTag.Permuation(i).First.Count = EntryCount(BR.ReadInt32, 124, BR)
-            SoundTag.Permuation(i).First.Offset = BR.ReadInt32 - Map.Magic
-            ReDim SoundTag.Permuation(i).Pitch(SoundTag.Permuation(i).First.Count - 1)
+            SoundTag.Permutation(i).First.Count = EntryCount(BR.ReadInt32, 124, BR)
+            SoundTag.Permutation(i).First.Offset = BR.ReadInt32 - Map.Magic
+            ReDim SoundTag.Permutation(i).Pitch(SoundTag.Permutation(i).First.Count - 1)
         Next
         For i = 0 To SoundTag.Header.Count - 1
-            For f = 0 To (SoundTag.Permuation(i).First.Count - 1)
-                BR.BaseStream.Seek(SoundTag.Permuation(i).First.Offset + 124 * f + 64, 0)
-                SoundTag.Permuation(i).Pitch(f).Size = BR.ReadInt32
+            For f = 0 To (SoundTag.Permutation(i).First.Count - 1)
+                BR.BaseStream.Seek(SoundTag.Permutation(i).First.Offset + 124 * f + 64, 0)
+                SoundTag.Permutation(i).Pitch(f).Size = BR.ReadInt32
                 BR.BaseStream.Position += 4
-                SoundTag.Permuation(i).Pitch(f).RawOffset = BR.ReadInt32
+                SoundTag.Permutation(i).Pitch(f).RawOffset = BR.ReadInt32
             Next
         Next
 
@@ -159,20 +159,20 @@ Public Class Sound
         SoundTag.Header.Count = EntryCount(BR.ReadInt32, 72, BR)
         SoundTag.Header.Offset = 164
 
-        ReDim SoundTag.Permuation(SoundTag.Header.Count - 1)
+        ReDim SoundTag.Permutation(SoundTag.Header.Count - 1)
         Dim i, f As Integer
         For i = 0 To SoundTag.Header.Count - 1
             BR.BaseStream.Seek(SoundTag.Header.Offset + i * (72) + 60 + MetaOffset, 0)
-            SoundTag.Permuation(i).First.Count = EntryCount(BR.ReadInt32, 124, BR)
-            SoundTag.Permuation(i).First.Offset = BR.ReadInt32 + 164
-            ReDim SoundTag.Permuation(i).Pitch(SoundTag.Permuation(i).First.Count - 1)
+            SoundTag.Permutation(i).First.Count = EntryCount(BR.ReadInt32, 124, BR)
+            SoundTag.Permutation(i).First.Offset = BR.ReadInt32 + 164
+            ReDim SoundTag.Permutation(i).Pitch(SoundTag.Permutation(i).First.Count - 1)
         Next
         For i = 0 To SoundTag.Header.Count - 1
-            For f = 0 To (SoundTag.Permuation(i).First.Count - 1)
-                BR.BaseStream.Seek(SoundTag.Permuation(i).First.Offset + 124 * f + 64 + MetaOffset, 0)
-                SoundTag.Permuation(i).Pitch(f).Size = BR.ReadInt32
+            For f = 0 To (SoundTag.Permutation(i).First.Count - 1)
+                BR.BaseStream.Seek(SoundTag.Permutation(i).First.Offset + 124 * f + 64 + MetaOffset, 0)
+                SoundTag.Permutation(i).Pitch(f).Size = BR.ReadInt32
                 BR.BaseStream.Position += 4
-                SoundTag.Permuation(i).Pitch(f).RawOffset = BR.ReadInt32
+                SoundTag.Permutation(i).Pitch(f).RawOffset = BR.ReadInt32
             Next
         Next
 
@@ -191,15 +191,15 @@ Public Class Sound
         Dim c, o As Integer
 
         For c = 0 To SoundTag.Header.Count - 1
-            For o = 0 To SoundTag.Permuation(c).First.Count - 1
+            For o = 0 To SoundTag.Permutation(c).First.Count - 1
                 Dim FS2 As New IO.FileStream(Replace(Path & "\snd!" & "[" & c & "-" & o & "].raw", "\\", "\"), IO.FileMode.Create)
                 Dim BW As New IO.BinaryWriter(FS2)
 
 
                 ' RawLength caps the read at the end of the file, so a chunk that runs past the
                 ' end comes out short.
-                BR.BaseStream.Seek(SoundTag.Permuation(c).Pitch(o).RawOffset, 0)
-                BW.Write(BR.ReadBytes(RawLength(SoundTag.Permuation(c).Pitch(o), BR)))
+                BR.BaseStream.Seek(SoundTag.Permutation(c).Pitch(o).RawOffset, 0)
+                BW.Write(BR.ReadBytes(RawLength(SoundTag.Permutation(c).Pitch(o), BR)))
 
 
                 BW.Close()
@@ -225,13 +225,13 @@ Public Class Sound
         Dim c, o As Integer
 
         For c = 0 To SoundTag.Header.Count - 1
-            For o = 0 To SoundTag.Permuation(c).First.Count - 1
+            For o = 0 To SoundTag.Permutation(c).First.Count - 1
                 Dim FS2 As New IO.FileStream(Replace(Path & "\snd!" & "[" & c & "-" & o & "].raw", "\\", "\"), IO.FileMode.Create)
                 Dim BW As New IO.BinaryWriter(FS2)
 
 
-                BR.BaseStream.Seek(SoundTag.Permuation(c).Pitch(o).RawOffset, 0)
-                BW.Write(BR.ReadBytes(RawLength(SoundTag.Permuation(c).Pitch(o), BR)))
+                BR.BaseStream.Seek(SoundTag.Permutation(c).Pitch(o).RawOffset, 0)
+                BW.Write(BR.ReadBytes(RawLength(SoundTag.Permutation(c).Pitch(o), BR)))
 
 
                 BW.Close()
@@ -259,7 +259,7 @@ Public Class Sound
             Dim c, o As Integer
 
             For c = 0 To SoundTag.Header.Count - 1
-                For o = 0 To SoundTag.Permuation(c).First.Count - 1
+                For o = 0 To SoundTag.Permutation(c).First.Count - 1
                     FixReflexive(o, c, FileLen(Replace(Path & "\snd!" & "[" & c & "-" & o & "].raw", "\\", "\")), BW)
                 Next
             Next
@@ -272,7 +272,7 @@ Public Class Sound
             ' IndexHeader.
             Dim TempData() As Byte = BR.ReadBytes(CInt(Math.Min(CLng(Map.UncompLength - Map.IndexHeader), Math.Max(0L, BR.BaseStream.Length - Map.IndexHeader))))
             For c = 0 To SoundTag.Header.Count - 1
-                For o = 0 To SoundTag.Permuation(c).First.Count - 1
+                For o = 0 To SoundTag.Permutation(c).First.Count - 1
 
 
                     Inject(Replace(Path & "\snd![" & c & "-" & o & "].raw", "\\", "\"), Map.IndexHeader, BW)
@@ -307,7 +307,7 @@ Public Class Sound
 
             Dim c, o As Integer
             For c = 0 To SoundTag.Header.Count - 1
-                For o = 0 To SoundTag.Permuation(c).First.Count - 1
+                For o = 0 To SoundTag.Permutation(c).First.Count - 1
                     FixReflexive2(o, c, FileLen(Replace(Path & "\snd!" & "[" & c & "-" & o & "].raw", "\\", "\")), BW, RawLocation)
                 Next
             Next
@@ -324,7 +324,7 @@ Public Class Sound
 
             Dim c, o As Integer
             For c = 0 To SoundTag.Header.Count - 1
-                For o = 0 To SoundTag.Permuation(c).First.Count - 1
+                For o = 0 To SoundTag.Permutation(c).First.Count - 1
                     Inject(Replace(Path & "\snd!" & "[" & c & "-" & o & "].raw", "\\", "\"), RawLocation, BW)
                     AddBytes2(FileLen(Replace(Path & "\snd!" & "[" & c & "-" & o & "].raw", "\\", "\")), BW, RawLocation)
                 Next
@@ -400,28 +400,28 @@ Public Class Sound
         WriteValue(8, Map.UncompLength, BW)
     End Function
 
-    Function FixReflexive2(ByVal Number As Integer, ByVal x As Integer, ByVal Length As Integer, ByVal BR As IO.BinaryWriter, ByRef Rawlocation As Long)
+    Function FixReflexive2(ByVal Number As Integer, ByVal x As Integer, ByVal Length As Integer, ByVal BW As IO.BinaryWriter, ByRef Rawlocation As Long)
 
         ' +72 is the raw-offset field of pitch entry Number in permutation x.
-        WriteValue(SoundTag.Permuation(x).First.Offset + (124 * Number) + 72, Rawlocation, BR)
+        WriteValue(SoundTag.Permutation(x).First.Offset + (124 * Number) + 72, Rawlocation, BW)
 
         Rawlocation += RoundUp(Length / 2048) * 2048
 
 
     End Function
 
-    Function FixReflexive(ByVal Number As Integer, ByVal x As Integer, ByVal Length As Integer, ByVal BR As IO.BinaryWriter)
+    Function FixReflexive(ByVal Number As Integer, ByVal x As Integer, ByVal Length As Integer, ByVal BW As IO.BinaryWriter)
 
-        WriteValue(SoundTag.Permuation(x).First.Offset + (124 * Number) + 72, Map.IndexHeader, BR)
+        WriteValue(SoundTag.Permutation(x).First.Offset + (124 * Number) + 72, Map.IndexHeader, BW)
 
         Map.IndexHeader += (RoundUp(Length / 2048) * 2048)
 
 
     End Function
 
-    Function WriteValue(ByVal Offset As Integer, ByVal Value As Integer, ByVal BR As IO.BinaryWriter)
-        BR.BaseStream.Seek(Offset, 0)
-        BR.Write(Value)
+    Function WriteValue(ByVal Offset As Integer, ByVal Value As Integer, ByVal BW As IO.BinaryWriter)
+        BW.BaseStream.Seek(Offset, 0)
+        BW.Write(Value)
 
     End Function
 
@@ -429,31 +429,29 @@ Public Class Sound
     ''' Exit Function returns False at the first missing file. With no permutations it returns True.
     ''' </summary>
     Function FilesExist(ByVal Path) As Boolean
-        Dim LOL As Boolean = False
         Dim c, o As Integer
         For c = 0 To SoundTag.Header.Count - 1
-            For o = 0 To SoundTag.Permuation(c).First.Count - 1
+            For o = 0 To SoundTag.Permutation(c).First.Count - 1
                 If IO.File.Exists(Replace(Path & "\snd!" & "[" & c & "-" & o & "].raw", "\\", "\")) = False Then Exit Function
             Next
         Next
-        LOL = True
-        Return LOL
+        Return True
 
     End Function
 
     ''' <summary>
-    ''' Copies the whole file into BR2 starting at Offset, byte by byte, and moves BR2's position to
+    ''' Copies the whole file into BW starting at Offset, byte by byte, and moves BW's position to
     ''' the end of what it wrote.
     ''' </summary>
-    Function Inject(ByVal Filename As String, ByVal Offset As Integer, ByVal BR2 As IO.BinaryWriter) As String
+    Function Inject(ByVal Filename As String, ByVal Offset As Integer, ByVal BW As IO.BinaryWriter) As String
         Dim FS2 As New IO.FileStream(Filename, IO.FileMode.Open)
         Dim BR As New IO.BinaryReader(FS2)
 
-        BR2.BaseStream.Seek(Offset, 0)
+        BW.BaseStream.Seek(Offset, 0)
 
         Dim QQ As Integer
         For QQ = 1 To BR.BaseStream.Length
-            BR2.Write(BR.ReadByte)
+            BW.Write(BR.ReadByte)
         Next
 
 
