@@ -148,8 +148,7 @@ Public Class Model
         ' it is FF add six, else the index should be kept the same.
         Count = ((Count / 3) + 1) * 6
         BR.BaseStream.Seek(RawOffset + Count + 6, 0)
-        Dim total As Byte = BR.ReadByte
-        If total = 255 Then
+        If BR.ReadByte = 255 Then
             Return Count + 6
         End If
         Return Count
@@ -257,7 +256,6 @@ Public Class Model
         Return Total
     End Function
     Function FilesExist(ByVal Path As String, ByVal Enc As Encloser) As Boolean
-        Dim Answer As Boolean = False
         For i As Integer = 0 To Enc.NumSubObjects
             For j As Integer = 0 To Enc.SubModel(i).First.Count - 1
                 If File.Exists(Replace(Path & "\Index[" & i & "-" & j & "].raw", "\\", "\")) = False Then
@@ -268,12 +266,11 @@ Public Class Model
                 End If
             Next
         Next
-        Answer = True
-        Return Answer
+        Return True
     End Function
 
     Private Sub Button1_Click(ByVal sender As Object, ByVal e As System.EventArgs)
-        If FBD.ShowDialog = 2 Then
+        If FBD.ShowDialog = DialogResult.Cancel Then
             Exit Sub
         End If
         If FBD.SelectedPath = "" Then
