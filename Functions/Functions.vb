@@ -24,7 +24,7 @@ Public Class Functions
                     Return Convert.ToUInt32(NewNumberOne - NumberTwo)
             End Select
         Catch
-            Return Convert.ToUInt32(0)
+            Return 0
         End Try
     End Function
     ''' <summary>
@@ -122,17 +122,17 @@ Public Class Functions
                 MsgBox("Bitmaps file doesnt exist")
                 Exit Function
             End If
-            Dim FS As New System.IO.BinaryReader(New System.IO.FileStream(FilePath, System.IO.FileMode.Open))
-            FS.BaseStream.Seek(4, 0)
-            FilenameOffset = FS.ReadInt32
-            IndexOffset = FS.ReadInt32
-            Count = FS.ReadInt32
+            Dim BR As New System.IO.BinaryReader(New System.IO.FileStream(FilePath, System.IO.FileMode.Open))
+            BR.BaseStream.Seek(4, 0)
+            FilenameOffset = BR.ReadInt32
+            IndexOffset = BR.ReadInt32
+            Count = BR.ReadInt32
             ' Each index entry is 12 bytes, so the count is capped at Length \ 12. A count of 0
             ' gives an empty array and both loops are skipped.
-            If Count < 0 OrElse Count > FS.BaseStream.Length \ &HC Then
+            If Count < 0 OrElse Count > BR.BaseStream.Length \ &HC Then
                 MsgBox("Invalid bitmaps file.")
-                FS.Close()
-                FS = Nothing
+                BR.Close()
+                BR = Nothing
                 Exit Function
             End If
             ReDim Bitms(0 To Count - 1)
@@ -141,27 +141,27 @@ Public Class Functions
             Dim B As Byte
             Dim S As String
             For X = 0 To Count - 1
-                FS.BaseStream.Seek(IndexOffset + (X * &HC), 0)
+                BR.BaseStream.Seek(IndexOffset + (X * &HC), 0)
                 ' Name offsets are stored relative to FilenameOffset, so they are made absolute
                 ' here before the second pass seeks to them.
-                Bitms(X).NameOffset = FS.ReadInt32 + FilenameOffset
-                Bitms(X).Len = FS.ReadInt32
-                Bitms(X).Offset = FS.ReadInt32
+                Bitms(X).NameOffset = BR.ReadInt32 + FilenameOffset
+                Bitms(X).Len = BR.ReadInt32
+                Bitms(X).Offset = BR.ReadInt32
             Next
             ' Names are read in a second pass so that the index reads above stay sequential. Each
             ' name ends at the first zero byte.
             For X = 0 To Count - 1
                 S = ""
-                FS.BaseStream.Seek(Bitms(X).NameOffset, 0)
+                BR.BaseStream.Seek(Bitms(X).NameOffset, 0)
                 B = 1
                 While B <> 0
-                    B = FS.ReadByte
+                    B = BR.ReadByte
                     If B <> 0 Then S = S & Chr(B)
                 End While
                 Bitms(X).Name = S
             Next
-            FS.Close()
-            FS = Nothing
+            BR.Close()
+            BR = Nothing
         End Function
     End Structure
     Public Structure HaloMapStruct
