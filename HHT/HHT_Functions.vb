@@ -395,12 +395,12 @@ Public fmain As New frmMain
         XBF = Nothing
         m_FileStream = Nothing
     End Function
-    Public Function WriteString(ByVal Offset As Integer, ByVal Value As String, ByVal BR As System.IO.BinaryWriter)
-        ' The caller owns BR. It is left positioned just after the last character written.
-        BR.BaseStream.Seek(Offset, System.IO.SeekOrigin.Begin)
+    Public Function WriteString(ByVal Offset As Integer, ByVal Value As String, ByVal BW As System.IO.BinaryWriter)
+        ' The caller owns BW. It is left positioned just after the last character written.
+        BW.BaseStream.Seek(Offset, System.IO.SeekOrigin.Begin)
         Dim i As Integer
         For i = 1 To Len(Value)
-            BR.Write(CByte(Asc(Mid(Value, i, 1))))
+            BW.Write(CByte(Asc(Mid(Value, i, 1))))
         Next i
     End Function
     Public Function Writepad(ByVal Offset As Integer, ByVal Value As String, ByVal filename As String)

@@ -233,12 +233,12 @@ Partial Public Class frmMain
         End With
     End Sub
 
-    Public Function WriteValue(ByVal Offset As Integer, ByVal Value As Integer, ByVal BR As BinaryWriter)
-        BR.BaseStream.Seek(Offset, SeekOrigin.Begin)
-        BR.Write(Value)
+    Public Function WriteValue(ByVal Offset As Integer, ByVal Value As Integer, ByVal BW As BinaryWriter)
+        BW.BaseStream.Seek(Offset, SeekOrigin.Begin)
+        BW.Write(Value)
     End Function
 
-    Public Function RecursiveFix(ByVal Filename As String, ByVal br2 As BinaryWriter) As String
+    Public Function RecursiveFix(ByVal Filename As String, ByVal bw As BinaryWriter) As String
         Dim TagInfo As Object = GetInfo(Filename)
         Dim metaoff As Object = HaloMap.Tags(LocateByTagClassAndFilename(Split(TagInfo, "|")(1), Split(TagInfo, "|")(0))).MetaOffset
         Dim s() As String = Split(ReadFile(Filename), vbCrLf)
@@ -254,27 +254,27 @@ Partial Public Class frmMain
                 t3 = s2(1).Substring(8, 4)
             ElseIf s2(0) = "Reflexive" Then
                 Dim pos As Long = CLng(Val(s2(1)) + metaoff)
-                If FitsInStream(pos, br2.BaseStream) Then
-                    br2.BaseStream.Seek(pos, SeekOrigin.Begin)
+                If FitsInStream(pos, bw.BaseStream) Then
+                    bw.BaseStream.Seek(pos, SeekOrigin.Begin)
                     Dim temp As Integer = CInt(Val(s2(2)) + metaoff + HaloMap.Magic)
-                    br2.Write(temp)
+                    bw.Write(temp)
                 End If
             ElseIf s2(0) = "Dependency" Then
                 Dim pos As Long = CLng(Val(s2(1)) + metaoff)
-                If LocateByTagClassAndFilename(s2(3), s2(2)) > 0 AndAlso FitsInStream(pos - 8, br2.BaseStream) AndAlso FitsInStream(pos, br2.BaseStream) Then
-                    br2.BaseStream.Seek(CLng(Val(s2(1)) + metaoff - 8), SeekOrigin.Begin)
+                If LocateByTagClassAndFilename(s2(3), s2(2)) > 0 AndAlso FitsInStream(pos - 8, bw.BaseStream) AndAlso FitsInStream(pos, bw.BaseStream) Then
+                    bw.BaseStream.Seek(CLng(Val(s2(1)) + metaoff - 8), SeekOrigin.Begin)
                     Dim temp As Integer = CInt(HaloMap.Tags(LocateByTagClassAndFilename(s2(3), s2(2))).FileOffset + HaloMap.Magic)
-                    br2.Write(temp)
-                    br2.BaseStream.Seek(CLng(Val(s2(1)) + metaoff), SeekOrigin.Begin)
+                    bw.Write(temp)
+                    bw.BaseStream.Seek(CLng(Val(s2(1)) + metaoff), SeekOrigin.Begin)
                     temp = CInt(HaloMap.Tags(LocateByTagClassAndFilename(s2(3), s2(2))).Identifier)
-                    br2.Write(temp)
+                    bw.Write(temp)
                 End If
             ElseIf s2(0) = "LoneID" Then
                 Dim pos As Long = CLng(Val(s2(1)) + metaoff)
-                If LocateByTagClassAndFilename(s2(3), s2(2)) > 0 AndAlso FitsInStream(pos, br2.BaseStream) Then
-                    br2.BaseStream.Seek(CLng(Val(s2(1)) + metaoff), SeekOrigin.Begin)
+                If LocateByTagClassAndFilename(s2(3), s2(2)) > 0 AndAlso FitsInStream(pos, bw.BaseStream) Then
+                    bw.BaseStream.Seek(CLng(Val(s2(1)) + metaoff), SeekOrigin.Begin)
                     Dim temp As Integer = CInt(HaloMap.Tags(LocateByTagClassAndFilename(s2(3), s2(2))).Identifier)
-                    br2.Write(temp)
+                    bw.Write(temp)
                 End If
             End If
         Next
