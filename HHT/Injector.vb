@@ -75,29 +75,27 @@ Public Class Injector
     ''' <param name="category">Category that you are currently scanning.</param>
     ''' <remarks></remarks>
     Function ScanForFiles(ByVal Filename, ByVal category)
-        Dim Nosir As New TreeNode
-
-        Dim FileRead() As String = Split(ReadFile(Filename), vbCrLf)
+        Dim Lines() As String = Split(ReadFile(Filename), vbCrLf)
 
         Dim K As Integer
         ' The loop stops one short of UBound because the text is expected to end with CRLF, which
         ' leaves an empty last element. A last line without CRLF is skipped.
-        For K = LBound(FileRead) To UBound(FileRead) - 1
-            Dim Lijn() As String = Split(FileRead(K), "|")
+        For K = LBound(Lines) To UBound(Lines) - 1
+            Dim Fields() As String = Split(Lines(K), "|")
             ' A dependency line reads Dependency|offset|name|type. The file looked for is
             ' name[type].meta.data under the base folder, with doubled backslashes collapsed.
-            If Lijn(0) = "Dependency" Then
+            If Fields(0) = "Dependency" Then
                 'This is a dependency
-                If File.Exists(Replace(Path & "\" & Lijn(2) & "[" & Lijn(3) & "].meta.data", "\\", "\")) Then
-                    AddFile(Lijn(3) & " - " & Lijn(2) & IIf(GetNum(Replace(Path & "\" & Lijn(2) & "[" & Lijn(3) & "].meta.data", "\\", "\")) <> 0, " - (" & GetNum(Replace(Path & "\" & Lijn(2) & "[" & Lijn(3) & "].meta.data", "\\", "\")) & ")", ""), category, Lijn(1))
+                If File.Exists(Replace(Path & "\" & Fields(2) & "[" & Fields(3) & "].meta.data", "\\", "\")) Then
+                    AddFile(Fields(3) & " - " & Fields(2) & IIf(GetNum(Replace(Path & "\" & Fields(2) & "[" & Fields(3) & "].meta.data", "\\", "\")) <> 0, " - (" & GetNum(Replace(Path & "\" & Fields(2) & "[" & Fields(3) & "].meta.data", "\\", "\")) & ")", ""), category, Fields(1))
                     ' snd! dependencies are listed, but their own dependencies are not scanned. Nor
                     ' are those of a file already on the path to this node, whose label has a count,
                     ' so two files that depend on each other end the scan.
-                    If Lijn(3) <> "snd!" And InStr("|" & category & "|", "|" & Lijn(3) & " - " & Lijn(2) & " - (") = 0 Then
+                    If Fields(3) <> "snd!" And InStr("|" & category & "|", "|" & Fields(3) & " - " & Fields(2) & " - (") = 0 Then
                         ' The category passed down must equal the FullPath of the node just added.
                         ' That is why it repeats AddFile's label and joins with "|", the tree's
                         ' PathSeparator.
-                        Me.ScanForFiles(Replace(Path & "\" & Lijn(2) & "[" & Lijn(3) & "].meta.data", "\\", "\"), category & "|" & Lijn(3) & " - " & Lijn(2) & IIf(GetNum(Replace(Path & "\" & Lijn(2) & "[" & Lijn(3) & "].meta.data", "\\", "\")) <> 0, " - (" & GetNum(Replace(Path & "\" & Lijn(2) & "[" & Lijn(3) & "].meta.data", "\\", "\")) & ")", ""))
+                        Me.ScanForFiles(Replace(Path & "\" & Fields(2) & "[" & Fields(3) & "].meta.data", "\\", "\"), category & "|" & Fields(3) & " - " & Fields(2) & IIf(GetNum(Replace(Path & "\" & Fields(2) & "[" & Fields(3) & "].meta.data", "\\", "\")) <> 0, " - (" & GetNum(Replace(Path & "\" & Fields(2) & "[" & Fields(3) & "].meta.data", "\\", "\")) & ")", ""))
                     End If
 
                 End If
@@ -151,25 +149,25 @@ Public Class Injector
 #End Region
 
     Private Sub trvFiles_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles trvFiles.AfterSelect
-        Dim go As Boolean
+        Dim AllResolved As Boolean
         ' Inject is enabled only when every child is marked as resolved, because the children's
         ' identifiers are written during injection.
         If e.Node.GetNodeCount(0) = 0 Then
-            go = True
+            AllResolved = True
         Else
-            go = True
+            AllResolved = True
             Dim I As Integer
             For I = 0 To e.Node.GetNodeCount(0) - 1
-                Dim strLine As Color = e.Node.Nodes(I).ForeColor
+                Dim NodeColor As Color = e.Node.Nodes(I).ForeColor
                 ' The resolved mark is set with Color.FromArgb(RGB(255, 0, 0)) and compared
                 ' against the same RGB value, so both sides must change together.
-                If strLine.ToArgb = RGB(255, 0, 0) Then
+                If NodeColor.ToArgb = RGB(255, 0, 0) Then
                 Else
-                    go = False
+                    AllResolved = False
                 End If
             Next
         End If
-        If go = True Then
+        If AllResolved = True Then
             Me.btInject.Enabled = True
             ' The map tag chosen on the right must still fit this node's meta.
             If Not Me.trwfiles.SelectedNode Is Nothing Then trwfiles_AfterSelect(Me.trwfiles, New TreeViewEventArgs(Me.trwfiles.SelectedNode))
@@ -283,22 +281,22 @@ Public Class Injector
 
     Function LoadTreeview(ByVal Tree As TreeView)
         Dim I As Integer = 0
-        Dim nnewnode As New TreeNode
-        Dim nnnewnode As New TreeNode
+        Dim CategoryNode As New TreeNode
+        Dim TagNode As New TreeNode
         ' Copies two levels only: category nodes whose Tag is the type, and tag nodes whose Tag is
         ' the map tag number. FindFiles depends on this layout.
         For I = 0 To Tree.GetNodeCount(0) - 1
-            nnewnode = New TreeNode
-            nnewnode.Text = Tree.Nodes(I).Text
-            nnewnode.Tag = Tree.Nodes(I).Tag
+            CategoryNode = New TreeNode
+            CategoryNode.Text = Tree.Nodes(I).Text
+            CategoryNode.Tag = Tree.Nodes(I).Tag
             Dim J As Integer = 0
             For J = 0 To Tree.Nodes(I).GetNodeCount(0) - 1
-                nnnewnode = New TreeNode
-                nnnewnode.Text = Tree.Nodes(I).Nodes(J).Text
-                nnnewnode.Tag = Tree.Nodes(I).Nodes(J).Tag
-                nnewnode.Nodes.Add(nnnewnode)
+                TagNode = New TreeNode
+                TagNode.Text = Tree.Nodes(I).Nodes(J).Text
+                TagNode.Tag = Tree.Nodes(I).Nodes(J).Tag
+                CategoryNode.Nodes.Add(TagNode)
             Next
-            Me.trwfiles.Nodes.Add(nnewnode)
+            Me.trwfiles.Nodes.Add(CategoryNode)
         Next
     End Function
 
@@ -536,34 +534,34 @@ Public Class Injector
 
         Dim Buf() As String = Split(ReadFile(Filename), vbCrLf)
         Dim K As Integer
-        Dim Stringing As String, Identy, Lalala
+        Dim TagType1 As String, TagType2, TagType3
         For K = LBound(Buf) To UBound(Buf) - 1
-            Dim Metal() As String = Split(Buf(K), "|")
-            If Metal(0) = "Tags" Then
-                Stringing = Metal(1).Substring(0, 4)
-                Identy = Metal(1).Substring(4, 4)
-                Lalala = Metal(1).Substring(8, 4)
-            ElseIf Metal(0) = "Reflexive" Then
-                bw.BaseStream.Seek(Val(Metal(1)) + MetaOffset, SeekOrigin.Begin)
-                ' The value written is a map address, not a file offset. With Metal(2) = 16,
+            Dim Fields() As String = Split(Buf(K), "|")
+            If Fields(0) = "Tags" Then
+                TagType1 = Fields(1).Substring(0, 4)
+                TagType2 = Fields(1).Substring(4, 4)
+                TagType3 = Fields(1).Substring(8, 4)
+            ElseIf Fields(0) = "Reflexive" Then
+                bw.BaseStream.Seek(Val(Fields(1)) + MetaOffset, SeekOrigin.Begin)
+                ' The value written is a map address, not a file offset. With Fields(2) = 16,
                 ' MetaOffset = 1000 and Magic = 5000, the value 6016 is written at file offset
-                ' Val(Metal(1)) + 1000.
-                Dim IV As Integer = Val(Metal(2)) + MetaOffset + HaloMap.Magic
+                ' Val(Fields(1)) + 1000.
+                Dim IV As Integer = Val(Fields(2)) + MetaOffset + HaloMap.Magic
                 bw.Write(IV)
-            ElseIf Metal(0) = "LoneID" Then
+            ElseIf Fields(0) = "LoneID" Then
                 ' Only the first tag with this class and filename is used. With no match (-1) the
                 ' field keeps its injected value.
-                Dim S As String = LocateByTagClassAndFilename(Metal(3), Metal(2))
+                Dim S As String = LocateByTagClassAndFilename(Fields(3), Fields(2))
                 If S > 0 Then
-                    bw.BaseStream.Seek(Val(Metal(1)) + MetaOffset, SeekOrigin.Begin)
+                    bw.BaseStream.Seek(Val(Fields(1)) + MetaOffset, SeekOrigin.Begin)
                     Dim sValue As Integer = CInt(HaloMap.Tags(S).Identifier)
                     bw.Write(sValue)
                 End If
                 ' This relies on the Tags line coming before the LoneID lines. When both the
                 ' injected tag and the referenced tag are snd!, the target tag's own identifier is
                 ' written, replacing any value written just above.
-                If Metal(0) = "LoneID" And Stringing = "snd!" And Metal(3) = "snd!" Then
-                    bw.BaseStream.Seek(Val(Metal(1)) + MetaOffset, SeekOrigin.Begin)
+                If Fields(0) = "LoneID" And TagType1 = "snd!" And Fields(3) = "snd!" Then
+                    bw.BaseStream.Seek(Val(Fields(1)) + MetaOffset, SeekOrigin.Begin)
                     Dim sValue As Integer = CInt(HaloMap.Tags(Me.trwfiles.SelectedNode.Tag).Identifier)
                     bw.Write(sValue)
                 End If
@@ -707,14 +705,14 @@ olluso:
     ''' <remarks></remarks>
     Function GetNum(ByVal Filename) As Integer
         GetNum = 0
-        Dim FileRead() As String = Split(ReadFile(Filename), vbCrLf)
+        Dim Lines() As String = Split(ReadFile(Filename), vbCrLf)
         Dim K As Integer
         ' This uses the same existence test as ScanForFiles, so the count matches the number of
         ' children that can be added.
-        For K = LBound(FileRead) To UBound(FileRead) - 1
-            Dim Lijn() As String = Split(FileRead(K), "|")
-            If Lijn(0) = "Dependency" Then
-                If File.Exists(Replace(Path & "\" & Lijn(2) & "[" & Lijn(3) & "].meta.data", "\\", "\")) Then
+        For K = LBound(Lines) To UBound(Lines) - 1
+            Dim Fields() As String = Split(Lines(K), "|")
+            If Fields(0) = "Dependency" Then
+                If File.Exists(Replace(Path & "\" & Fields(2) & "[" & Fields(3) & "].meta.data", "\\", "\")) Then
                     GetNum += 1
                 End If
             End If
