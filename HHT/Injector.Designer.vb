@@ -11,7 +11,7 @@ Partial Class Injector
         MyBase.Dispose(disposing)
     End Sub
     Friend WithEvents OFD As System.Windows.Forms.OpenFileDialog
-    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents btnOpen As System.Windows.Forms.Button
     Friend WithEvents FBD As System.Windows.Forms.FolderBrowserDialog
     Friend WithEvents pnlCan As System.Windows.Forms.Panel
     Friend WithEvents trwfiles As System.Windows.Forms.TreeView
@@ -34,7 +34,7 @@ Partial Class Injector
     Private Sub InitializeComponent()
         Dim resources As System.Resources.ResourceManager = New System.Resources.ResourceManager(GetType(Injector))
         Me.OFD = New System.Windows.Forms.OpenFileDialog
-        Me.Button1 = New System.Windows.Forms.Button
+        Me.btnOpen = New System.Windows.Forms.Button
         Me.FBD = New System.Windows.Forms.FolderBrowserDialog
         Me.pnlCan = New System.Windows.Forms.Panel
         Me.Label3 = New System.Windows.Forms.Label
@@ -54,16 +54,16 @@ Partial Class Injector
         '
         Me.OFD.Filter = "Meta File|*.meta"
         '
-        'Button1
+        'btnOpen
         '
-        Me.Button1.BackColor = System.Drawing.Color.White
-        Me.Button1.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.Button1.ForeColor = System.Drawing.Color.Black
-        Me.Button1.Location = New System.Drawing.Point(8, 424)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(320, 24)
-        Me.Button1.TabIndex = 1
-        Me.Button1.Text = "Open Base Folder and File"
+        Me.btnOpen.BackColor = System.Drawing.Color.White
+        Me.btnOpen.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.btnOpen.ForeColor = System.Drawing.Color.Black
+        Me.btnOpen.Location = New System.Drawing.Point(8, 424)
+        Me.btnOpen.Name = "btnOpen"
+        Me.btnOpen.Size = New System.Drawing.Size(320, 24)
+        Me.btnOpen.TabIndex = 1
+        Me.btnOpen.Text = "Open Base Folder and File"
         '
         'FBD
         '
@@ -144,7 +144,7 @@ Partial Class Injector
         Me.Panel1.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
         Me.Panel1.Controls.Add(Me.lblStatus)
         Me.Panel1.Controls.Add(Me.trvFiles)
-        Me.Panel1.Controls.Add(Me.Button1)
+        Me.Panel1.Controls.Add(Me.btnOpen)
         Me.Panel1.Controls.Add(Me.Label2)
         Me.Panel1.Location = New System.Drawing.Point(8, 8)
         Me.Panel1.Name = "Panel1"

@@ -17,10 +17,10 @@ Public Class Injector
 #End Region
 
     ''' <summary>
-    ''' Path is the base folder chosen in Button1_Click, and every dependency file is resolved
+    ''' Path is the base folder chosen in btnOpen_Click, and every dependency file is resolved
     ''' against it.
     ''' </summary>
-    Dim Path, FileNombre As String
+    Dim Path, AddedFile As String
     ''' <summary>
     ''' Set by LoadMeNow, which must be called before any tree or injection step.
     ''' </summary>
@@ -32,9 +32,9 @@ Public Class Injector
     ''' <summary>
     ''' Load the injector and asks the user how he wants to inject the file.
     ''' </summary>
-    ''' <param name="Button1"></param>
+    ''' <param name="sender"></param>
     ''' <param name="e"></param>
-    Private Sub Button1_Click(ByVal Button1 As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub btnOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen.Click
         FBD.Description = "Select the folder that you saved the meta recursively."
         If FBD.ShowDialog = DialogResult.Cancel Then Exit Sub
         Path = FBD.SelectedPath
@@ -139,7 +139,7 @@ Public Class Injector
     ''' <remarks></remarks>
     Function AddFile(ByVal Filename, ByVal Category, ByVal Position)
         'We know that together the category and the filename is unique. So I just have to find the category of the parent
-        Me.FileNombre = Filename
+        Me.AddedFile = Filename
         ' CheckNodes is recursive, so the new node's label and offset travel through these fields.
         ' They must be set before the call.
         Pos = Position
@@ -192,7 +192,7 @@ Public Class Injector
                 If Val(Split(Split(iNode.Nodes(I).FullPath, "|")(UBound(Split(iNode.Nodes(I).FullPath, "|"))), " - ")(2).Replace("(", "").Replace(")", "")) > iNode.Nodes(I).GetNodeCount(0) Then
                     'meaning yes parent can handle the node
                     NewNode = New TreeNode
-                    NewNode.Text = Me.FileNombre
+                    NewNode.Text = Me.AddedFile
                     ' The blank first part means no map tag is assigned yet. The second part is
                     ' the offset in the parent's meta where this tag's identifier goes.
                     NewNode.Tag = " |" & Me.Pos
@@ -212,7 +212,7 @@ Public Class Injector
                 'This means it either a category or the file name
                 If Val(Split(Split(iNode.FullPath, "|")(UBound(Split(iNode.FullPath, "|"))), " - ")(2).Replace("(", "").Replace(")", "")) > iNode.GetNodeCount(0) Then
                     NewNode = New TreeNode
-                    NewNode.Text = Me.FileNombre
+                    NewNode.Text = Me.AddedFile
                     NewNode.Tag = " |" & Me.Pos
                     iNode.Nodes.Add(NewNode)
                 Else
@@ -221,7 +221,7 @@ Public Class Injector
             Else
                 If Val(Split(iNode.FullPath, " - ")(2).Replace("(", "").Replace(")", "")) > iNode.GetNodeCount(0) Then
                     NewNode = New TreeNode
-                    NewNode.Text = Me.FileNombre
+                    NewNode.Text = Me.AddedFile
                     NewNode.Tag = " |" & Me.Pos
                     iNode.Nodes.Add(NewNode)
                 Else

@@ -20,13 +20,13 @@ Partial Class InternalName
     Friend WithEvents Label3 As System.Windows.Forms.Label
     Friend WithEvents RealName As System.Windows.Forms.ComboBox
     Friend WithEvents Internal As System.Windows.Forms.ComboBox
-    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents btnSetName As System.Windows.Forms.Button
     'NOTE: The following procedure is required by the Windows Form Designer
     'It can be modified using the Windows Form Designer.  
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
         Me.Panel1 = New System.Windows.Forms.Panel
-        Me.Button1 = New System.Windows.Forms.Button
+        Me.btnSetName = New System.Windows.Forms.Button
         Me.RealName = New System.Windows.Forms.ComboBox
         Me.Label3 = New System.Windows.Forms.Label
         Me.Label2 = New System.Windows.Forms.Label
@@ -38,7 +38,7 @@ Partial Class InternalName
         'Panel1
         '
         Me.Panel1.BackColor = System.Drawing.Color.White
-        Me.Panel1.Controls.Add(Me.Button1)
+        Me.Panel1.Controls.Add(Me.btnSetName)
         Me.Panel1.Controls.Add(Me.RealName)
         Me.Panel1.Controls.Add(Me.Label3)
         Me.Panel1.Controls.Add(Me.Label2)
@@ -49,14 +49,14 @@ Partial Class InternalName
         Me.Panel1.Size = New System.Drawing.Size(280, 152)
         Me.Panel1.TabIndex = 0
         '
-        'Button1
+        'btnSetName
         '
-        Me.Button1.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.Button1.Location = New System.Drawing.Point(92, 120)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(96, 24)
-        Me.Button1.TabIndex = 5
-        Me.Button1.Text = "Set Name"
+        Me.btnSetName.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.btnSetName.Location = New System.Drawing.Point(92, 120)
+        Me.btnSetName.Name = "btnSetName"
+        Me.btnSetName.Size = New System.Drawing.Size(96, 24)
+        Me.btnSetName.TabIndex = 5
+        Me.btnSetName.Text = "Set Name"
         '
         'RealName
         '

@@ -65,7 +65,7 @@ Public Class InternalName
         Me.Internal.SelectedIndex = Me.RealName.SelectedIndex
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub btnSetName_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSetName.Click
         Dim strName As String
         ' Internal is hidden and is driven only by RealName. Its text is empty if nothing was
         ' chosen, and then the map keeps its name.

@@ -47,12 +47,12 @@ Public Class JobsTests
         main.itmInternalName.PerformClick()
         Assert.False(main.Visible)
         Dim names As HHT.InternalName = Application.OpenForms.OfType(Of HHT.InternalName).Single
-        names.Button1.PerformClick()
+        names.btnSetName.PerformClick()
         Assert.Equal("testmap" & Chr(0), Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(path), 32, 8))
         main.itmInternalName.PerformClick()
         names = Application.OpenForms.OfType(Of HHT.InternalName).Single
         names.RealName.SelectedIndex = names.RealName.FindStringExact("Blood Gulch")
-        names.Button1.PerformClick()
+        names.btnSetName.PerformClick()
         Assert.True(main.Visible)
         Assert.EndsWith(" : Blood Gulch", main.Text)
         Assert.Equal("bloodgulch", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(path), 32, 10))

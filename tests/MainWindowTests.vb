@@ -184,7 +184,7 @@ Public Class MainWindowTests
         Using boxes As New Boxes With {.Answer = DialogResult.Yes}
             boxes.Answers.Enqueue(folder)
             boxes.Answers.Enqueue(file)
-            injector.Button1.PerformClick()
+            injector.btnOpen.PerformClick()
             Assert.Equal("1|l", injector.trvFiles.Nodes(0).Tag)
             injector.trvFiles.SelectedNode = injector.trvFiles.Nodes(0)
             injector.trwfiles.SelectedNode = injector.trwfiles.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Tag = 1)
@@ -219,7 +219,7 @@ Public Class MainWindowTests
             boxes.Answers.Enqueue(folder)
             boxes.Answers.Enqueue(IO.Path.Combine(folder, "weapons", "gun[weap].meta"))
             boxes.Answers.Enqueue(DialogResult.No)
-            injector.Button1.PerformClick()
+            injector.btnOpen.PerformClick()
         End Using
         Dim root As TreeNode = injector.trvFiles.Nodes(0), leaf As TreeNode = root.Nodes(0).Nodes(0)
         Assert.Equal("weap - weapons\gun - (1)", leaf.Text)
