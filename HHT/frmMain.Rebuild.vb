@@ -169,17 +169,17 @@ Partial Public Class frmMain
         FPgs.Progress(0)
         BIT = New bitm.Bitmap
         SND = New _snd.Sound
-        Dim NTo As Long = HaloMap.IndexHeader
+        Dim RawLocation As Long = HaloMap.IndexHeader
         For I = 0 To RTags.Length - 1
             ' Removing the last five characters (".meta") gives the folder that holds the tag's
             ' raw data. Tags without that folder have no raw data to handle.
             If Directory.Exists(RTags(I).FilePath.Remove(Len(RTags(I).FilePath) - 5, 5) & "\") Then
                 If RTags(I).Tags.Substring(0, 4) = "bitm" Then
                     BIT.SelectBitmap2(HaloMap, LocateByTagClassAndFilename(RTags(I).Tags.Substring(0, 4), RTags(I).Filename), HBR)
-                    BIT.RebuildFix(RTags(I).FilePath.Remove(Len(RTags(I).FilePath) - 5, 5) & "\", HBW, NTo)
+                    BIT.RebuildFix(RTags(I).FilePath.Remove(Len(RTags(I).FilePath) - 5, 5) & "\", HBW, RawLocation)
                 ElseIf RTags(I).Tags.Substring(0, 4) = "snd!" Then
                     SND.SelectSound2(HaloMap, LocateByTagClassAndFilename(RTags(I).Tags.Substring(0, 4), RTags(I).Filename), HBR)
-                    SND.RebuildFix(RTags(I).FilePath.Remove(Len(RTags(I).FilePath) - 5, 5) & "\", HBW, NTo)
+                    SND.RebuildFix(RTags(I).FilePath.Remove(Len(RTags(I).FilePath) - 5, 5) & "\", HBW, RawLocation)
                 End If
                 Debug.WriteLine("Fixed raw data for " & RTags(I).Filename & "[" & RTags(I).Tags.Substring(0, 4) & "]")
             End If
@@ -187,18 +187,18 @@ Partial Public Class frmMain
             FPgs.Progress(CInt(((I + 1) / RTags.Length) * 100))
         Next
         HBR.BaseStream.Seek(HaloMap.IndexHeader, 0)
-        ' The block from IndexHeader to UncompLength is copied to NTo. The bytes between
-        ' IndexHeader and NTo are left free for raw data, and the header value at &H10 is set to
-        ' NTo.
+        ' The block from IndexHeader to UncompLength is copied to RawLocation. The bytes between
+        ' IndexHeader and RawLocation are left free for raw data, and the header value at &H10 is set to
+        ' RawLocation.
         Data = HBR.ReadBytes(CInt(HaloMap.UncompLength - HaloMap.IndexHeader))
-        HBW.BaseStream.Seek(NTo, 0)
+        HBW.BaseStream.Seek(RawLocation, 0)
         HBW.Write(Data)
-        HBW.BaseStream.Seek(NTo, 0)
+        HBW.BaseStream.Seek(RawLocation, 0)
         HBW.Write(CByte(HaloMap.HeaderLength))
-        WriteValue(&H10, NTo, HBW)
+        WriteValue(&H10, RawLocation, HBW)
         ' The raw pass fills the free region from its start, in the same tag order as the fix
         ' pass.
-        NTo = HaloMap.IndexHeader
+        RawLocation = HaloMap.IndexHeader
         HaloMap.Load(HBR)
         FPgs.State("Injecting Raw Bitmaps and Sounds.")
         FPgs.Progress(0)
@@ -208,13 +208,13 @@ Partial Public Class frmMain
                     ' Only tags found in the reloaded map are injected.
                     If LocateByTagClassAndFilename(RTags(I).Tags.Substring(0, 4), RTags(I).Filename) > 0 Then
                         BIT.SelectBitmap2(HaloMap, LocateByTagClassAndFilename(RTags(I).Tags.Substring(0, 4), RTags(I).Filename), HBR)
-                        BIT.RebuildInject(RTags(I).FilePath.Remove(Len(RTags(I).FilePath) - 5, 5) & "\", HBW, NTo)
+                        BIT.RebuildInject(RTags(I).FilePath.Remove(Len(RTags(I).FilePath) - 5, 5) & "\", HBW, RawLocation)
                         Debug.WriteLine("Injected raw data for " & RTags(I).Filename & "[" & RTags(I).Tags.Substring(0, 4) & "]")
                     End If
                 ElseIf RTags(I).Tags.Substring(0, 4) = "snd!" Then
                     If LocateByTagClassAndFilename(RTags(I).Tags.Substring(0, 4), RTags(I).Filename) > 0 Then
                         SND.SelectSound2(HaloMap, LocateByTagClassAndFilename(RTags(I).Tags.Substring(0, 4), RTags(I).Filename), HBR)
-                        SND.RebuildInject(RTags(I).FilePath.Remove(Len(RTags(I).FilePath) - 5, 5) & "\", HBW, NTo)
+                        SND.RebuildInject(RTags(I).FilePath.Remove(Len(RTags(I).FilePath) - 5, 5) & "\", HBW, RawLocation)
                         Debug.WriteLine("Injected raw data for " & RTags(I).Filename & "[" & RTags(I).Tags.Substring(0, 4) & "]")
                     End If
                 End If
@@ -254,10 +254,7 @@ Partial Public Class frmMain
             FPgs.Progress(CInt(((I + 1) / RTags.Length) * 100))
         Next
         MDL = Nothing
-        Dim T2 As TimeSpan = Now.TimeOfDay
-        Dim TC As TimeSpan = T2.Subtract(t)
-        Dim TimeTaken As String
-        TimeTaken = TC.ToString
+        Dim TimeTaken As String = Now.TimeOfDay.Subtract(t).ToString
         ' Fractional seconds are dropped, so "00:01:23.4567890" shows as "00:01:23".
         FPgs.State("Finished in " & IIf(InStr(TimeTaken, ".") <> 0, TimeTaken.Split(CChar("."))(0), TimeTaken) & ".")
         MsgBox("Done Injecting Meta")

@@ -7,19 +7,19 @@ Partial Public Class frmMain
 #End Region
 
     Public Sub StartRecursive(ByVal filename As String, ByVal path As String)
-        Dim begining As TimeSpan = Now.TimeOfDay
+        Dim beginning As TimeSpan = Now.TimeOfDay
         ReDim RTags(0)
         GetFiles(path, filename)
         Dim nextident As Long
         Dim FirstIndex As Long
-        Dim vertsize As String
-        Dim sizing As Object
+        Dim IndexSpace As String
+        Dim MetaSpace As Object
         Dim frmProgress As New frmProgress()
         With frmProgress
             Dim j As Integer
             For j = 0 To RTags.Length - 1
-                vertsize = vertsize + (Len(RTags(j).Filename) + 33)
-                If Not RTags(j).Tags.Substring(0, 4) = "sbsp" Then sizing = sizing + RTags(j).MetaLen
+                IndexSpace = IndexSpace + (Len(RTags(j).Filename) + 33)
+                If Not RTags(j).Tags.Substring(0, 4) = "sbsp" Then MetaSpace = MetaSpace + RTags(j).MetaLen
             Next
             .State("Making space for injection.")
             .Progress(0)
@@ -27,67 +27,67 @@ Partial Public Class frmMain
             .Left = Left + ((Width / 2) - (.Width / 2))
             .Top = Top + ((Height / 2) - (.Height / 2))
             .BringToFront()
-            AddTo(8, CInt(vertsize + sizing), HaloMap.MapFile)
-            AddTo(20, CInt(vertsize + sizing), HaloMap.MapFile)
+            AddTo(8, CInt(IndexSpace + MetaSpace), HaloMap.MapFile)
+            AddTo(20, CInt(IndexSpace + MetaSpace), HaloMap.MapFile)
             Application.DoEvents()
             .Progress(10)
 
             Dim i As Integer
             For i = 1 To HaloMap.NOTS
-                AddTo(CInt(HaloMap.IndexOffset + ((i - 1) * 32) + 16), CInt(vertsize), HaloMap.MapFile)
-                AddTo(CInt(HaloMap.IndexOffset + ((i - 1) * 32) + 20), CInt(vertsize), HaloMap.MapFile)
-                If HaloMap.Tags(i).TagType1 = "mode" Then FixModReflexives(i, vertsize)
+                AddTo(CInt(HaloMap.IndexOffset + ((i - 1) * 32) + 16), CInt(IndexSpace), HaloMap.MapFile)
+                AddTo(CInt(HaloMap.IndexOffset + ((i - 1) * 32) + 20), CInt(IndexSpace), HaloMap.MapFile)
+                If HaloMap.Tags(i).TagType1 = "mode" Then FixModReflexives(i, IndexSpace)
                 Application.DoEvents()
             Next
             .Progress(20)
             For i = 1 To HaloMap.VerticesStart.Count
-                AddTo(HaloMap.VerticesStart.Offset + ((i - 1) * 12) + 4, CInt(vertsize), HaloMap.MapFile)
+                AddTo(HaloMap.VerticesStart.Offset + ((i - 1) * 12) + 4, CInt(IndexSpace), HaloMap.MapFile)
                 Application.DoEvents()
             Next
             .Progress(30)
             For i = 1 To HaloMap.IndicesStart.Count
-                AddTo(HaloMap.IndicesStart.Offset + ((i - 1) * 12) + 4, CInt(vertsize), HaloMap.MapFile)
+                AddTo(HaloMap.IndicesStart.Offset + ((i - 1) * 12) + 4, CInt(IndexSpace), HaloMap.MapFile)
                 Application.DoEvents()
             Next
 
             .Progress(40)
 
-            DoReflexives(CInt(vertsize))
+            DoReflexives(CInt(IndexSpace))
             AddTo(HaloMap.IndexHeader + 12, CInt(RTags.Length), HaloMap.MapFile)
-            AddTo(HaloMap.IndexHeader + 20, CInt(vertsize), HaloMap.MapFile)
-            AddTo(HaloMap.IndexHeader + 28, CInt(vertsize), HaloMap.MapFile)
+            AddTo(HaloMap.IndexHeader + 20, CInt(IndexSpace), HaloMap.MapFile)
+            AddTo(HaloMap.IndexHeader + 28, CInt(IndexSpace), HaloMap.MapFile)
             Application.DoEvents()
 
             .Progress(50)
 
-            Dim FileStuff1 As System.IO.BinaryReader
-            Dim FileStuff2 As System.IO.BinaryWriter
+            Dim MapReader As System.IO.BinaryReader
+            Dim MapWriter As System.IO.BinaryWriter
             Dim fs As New System.IO.FileStream(HaloMap.MapFile, FileMode.Open)
-            FileStuff1 = New System.IO.BinaryReader(fs)
-            FileStuff2 = New System.IO.BinaryWriter(fs)
-            FileStuff1.BaseStream.Seek(HaloMap.IndexOffset + (HaloMap.NOTS * 32) - 1, SeekOrigin.Begin)
+            MapReader = New System.IO.BinaryReader(fs)
+            MapWriter = New System.IO.BinaryWriter(fs)
+            MapReader.BaseStream.Seek(HaloMap.IndexOffset + (HaloMap.NOTS * 32) - 1, SeekOrigin.Begin)
             Application.DoEvents()
 
             .Progress(60)
 
-            Dim neededbytes As Byte() = FileStuff1.ReadBytes(HaloMap.UncompLength - (HaloMap.IndexOffset + (HaloMap.NOTS * 32)) + 1)
+            Dim neededbytes As Byte() = MapReader.ReadBytes(HaloMap.UncompLength - (HaloMap.IndexOffset + (HaloMap.NOTS * 32)) + 1)
             Application.DoEvents()
 
             .Progress(70)
 
-            FileStuff2.BaseStream.Seek(HaloMap.IndexOffset + (HaloMap.NOTS * 32) + vertsize - 1, SeekOrigin.Begin)
+            MapWriter.BaseStream.Seek(HaloMap.IndexOffset + (HaloMap.NOTS * 32) + IndexSpace - 1, SeekOrigin.Begin)
             Application.DoEvents()
 
             .Progress(80)
 
-            FileStuff2.Write(neededbytes)
+            MapWriter.Write(neededbytes)
             neededbytes = Nothing
             Application.DoEvents()
             Debug.WriteLine("Injected bytes.")
 
             .Progress(90)
 
-            HaloMap.UncompLength += vertsize
+            HaloMap.UncompLength += IndexSpace
             nextident = IIf(HaloMap.NOTS = 0, HaloMap.FirstIdent, HaloMap.Tags(HaloMap.NOTS).Identifier + 65537)
             FirstIndex = HaloMap.IndexOffset + ((HaloMap.NOTS + RTags.Length) * 32)
 
@@ -96,29 +96,29 @@ Partial Public Class frmMain
             .State("Injecting Tags.")
             For i = 0 To RTags.Length - 1
                 If Not RTags(i).Tags.Substring(0, 4) = "sbsp" Then
-                    InjectMeta2(RTags(i).FilePath, CInt(HaloMap.UncompLength), FileStuff1)
-                    WriteString(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32), StrReverse(RTags(i).Tags.Substring(0, 4)), FileStuff2)
-                    WriteString(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 4, StrReverse(RTags(i).Tags.Substring(4, 4)), FileStuff2)
-                    WriteString(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 8, StrReverse(RTags(i).Tags.Substring(8, 4)), FileStuff2)
-                    WriteValue(CInt(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 12), CInt(nextident), FileStuff2)
-                    WriteValue(CInt(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 16), CInt(FirstIndex + HaloMap.Magic), FileStuff2)
-                    WriteValue(CInt(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 20), CInt(HaloMap.UncompLength + HaloMap.Magic), FileStuff2)
-                    WriteValue(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 24, 0, FileStuff2)
-                    WriteValue(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 28, 0, FileStuff2)
-                    WriteString(FirstIndex, RTags(i).Filename + Chr(0), FileStuff2)
+                    InjectMeta2(RTags(i).FilePath, CInt(HaloMap.UncompLength), MapReader)
+                    WriteString(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32), StrReverse(RTags(i).Tags.Substring(0, 4)), MapWriter)
+                    WriteString(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 4, StrReverse(RTags(i).Tags.Substring(4, 4)), MapWriter)
+                    WriteString(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 8, StrReverse(RTags(i).Tags.Substring(8, 4)), MapWriter)
+                    WriteValue(CInt(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 12), CInt(nextident), MapWriter)
+                    WriteValue(CInt(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 16), CInt(FirstIndex + HaloMap.Magic), MapWriter)
+                    WriteValue(CInt(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 20), CInt(HaloMap.UncompLength + HaloMap.Magic), MapWriter)
+                    WriteValue(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 24, 0, MapWriter)
+                    WriteValue(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 28, 0, MapWriter)
+                    WriteString(FirstIndex, RTags(i).Filename + Chr(0), MapWriter)
                     HaloMap.UncompLength += RTags(i).MetaLen
                     nextident += 65537
                     FirstIndex += Len(RTags(i).Filename) + 1
                 ElseIf RTags(i).Tags.Substring(0, 4) = "sbsp" Then
-                    WriteString(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32), StrReverse(RTags(i).Tags.Substring(0, 4)), FileStuff2)
-                    WriteString(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 4, StrReverse(RTags(i).Tags.Substring(4, 4)), FileStuff2)
-                    WriteString(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 8, StrReverse(RTags(i).Tags.Substring(8, 4)), FileStuff2)
-                    WriteValue(CInt(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 12), CInt(nextident), FileStuff2)
-                    WriteValue(CInt(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 16), CInt(FirstIndex + HaloMap.Magic), FileStuff2)
-                    WriteValue(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 20, 0, FileStuff2)
-                    WriteValue(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 24, 0, FileStuff2)
-                    WriteValue(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 28, 0, FileStuff2)
-                    WriteString(FirstIndex, RTags(i).Filename + Chr(0), FileStuff2)
+                    WriteString(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32), StrReverse(RTags(i).Tags.Substring(0, 4)), MapWriter)
+                    WriteString(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 4, StrReverse(RTags(i).Tags.Substring(4, 4)), MapWriter)
+                    WriteString(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 8, StrReverse(RTags(i).Tags.Substring(8, 4)), MapWriter)
+                    WriteValue(CInt(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 12), CInt(nextident), MapWriter)
+                    WriteValue(CInt(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 16), CInt(FirstIndex + HaloMap.Magic), MapWriter)
+                    WriteValue(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 20, 0, MapWriter)
+                    WriteValue(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 24, 0, MapWriter)
+                    WriteValue(HaloMap.IndexOffset + ((HaloMap.NOTS + i) * 32) + 28, 0, MapWriter)
+                    WriteString(FirstIndex, RTags(i).Filename + Chr(0), MapWriter)
                     nextident += 65537
                     FirstIndex += Len(RTags(i).Filename) + 1
                 End If
@@ -126,66 +126,66 @@ Partial Public Class frmMain
                 Debug.WriteLine("Injected " + RTags(i).Filename + "[" + RTags(i).Tags.Substring(0, 4) + "]")
                 Application.DoEvents()
             Next
-            HaloMap.Load(FileStuff1)
+            HaloMap.Load(MapReader)
             .State("Fixing Reflexives and Dependencies.")
             For i = 0 To RTags.Length - 1
-                If Not RTags(i).Tags.Substring(0, 4) = "sbsp" Then RecursiveFix(RTags(i).FilePath + ".data", FileStuff2)
+                If Not RTags(i).Tags.Substring(0, 4) = "sbsp" Then RecursiveFix(RTags(i).FilePath + ".data", MapWriter)
                 Debug.WriteLine("Fixed " + RTags(i).Filename + "[" + RTags(i).Tags.Substring(0, 4) + "]")
                 .Progress(CInt(((i + 1) / (RTags.Length)) * 100))
                 Application.DoEvents()
             Next
-            HaloMap.Load(FileStuff1)
+            HaloMap.Load(MapReader)
 
-            Dim whaleoffset As Long
-            Dim somethinghere As Byte()
+            Dim RawLocation As Long
+            Dim IndexAndMeta As Byte()
             .State("Making Space for Raw Bitmaps and Sounds.")
             .Progress(0)
             BIT = New bitm.Bitmap()
             SND = New _snd.Sound()
 
-            whaleoffset = HaloMap.IndexHeader
+            RawLocation = HaloMap.IndexHeader
             For i = 0 To RTags.Length - 1
                 If Directory.Exists(RTags(i).FilePath.Remove(Len(RTags(i).FilePath) - 5, 5) + "\") Then
                     If RTags(i).Tags.Substring(0, 4) = "bitm" Then
-                        BIT.SelectBitmap2(HaloMap, (LocateByTagClassAndFilename(RTags(i).Tags.Substring(0, 4), RTags(i).Filename)), FileStuff1)
-                        BIT.RebuildFix(RTags(i).FilePath.Remove(Len(RTags(i).FilePath) - 5, 5) + "\", FileStuff2, whaleoffset)
+                        BIT.SelectBitmap2(HaloMap, (LocateByTagClassAndFilename(RTags(i).Tags.Substring(0, 4), RTags(i).Filename)), MapReader)
+                        BIT.RebuildFix(RTags(i).FilePath.Remove(Len(RTags(i).FilePath) - 5, 5) + "\", MapWriter, RawLocation)
                     ElseIf RTags(i).Tags.Substring(0, 4) = "snd!" Then
-                        SND.SelectSound2(HaloMap, (LocateByTagClassAndFilename(RTags(i).Tags.Substring(0, 4), RTags(i).Filename)), FileStuff1)
-                        SND.RebuildFix(RTags(i).FilePath.Remove(Len(RTags(i).FilePath) - 5, 5) + "\", FileStuff2, whaleoffset)
+                        SND.SelectSound2(HaloMap, (LocateByTagClassAndFilename(RTags(i).Tags.Substring(0, 4), RTags(i).Filename)), MapReader)
+                        SND.RebuildFix(RTags(i).FilePath.Remove(Len(RTags(i).FilePath) - 5, 5) + "\", MapWriter, RawLocation)
                     End If
                     Debug.WriteLine("Fixed raw data for " + RTags(i).Filename + "[" + RTags(i).Tags.Substring(0, 4) + "]")
                 End If
                 Application.DoEvents()
                 .Progress(CInt(((i + 1) / (RTags.Length)) * 100))
             Next
-            FileStuff1.BaseStream.Seek(HaloMap.IndexHeader, SeekOrigin.Begin)
-            somethinghere = FileStuff1.ReadBytes(HaloMap.UncompLength - HaloMap.IndexHeader)
-            FileStuff2.BaseStream.Seek(whaleoffset, SeekOrigin.Begin)
-            FileStuff2.Write(somethinghere)
+            MapReader.BaseStream.Seek(HaloMap.IndexHeader, SeekOrigin.Begin)
+            IndexAndMeta = MapReader.ReadBytes(HaloMap.UncompLength - HaloMap.IndexHeader)
+            MapWriter.BaseStream.Seek(RawLocation, SeekOrigin.Begin)
+            MapWriter.Write(IndexAndMeta)
 
-            FileStuff2.BaseStream.Seek(whaleoffset, SeekOrigin.Begin)
-            FileStuff2.Write(CByte(HaloMap.HeaderLength))
+            MapWriter.BaseStream.Seek(RawLocation, SeekOrigin.Begin)
+            MapWriter.Write(CByte(HaloMap.HeaderLength))
 
-            WriteValue(16, CInt(whaleoffset), FileStuff2)
+            WriteValue(16, CInt(RawLocation), MapWriter)
 
-            whaleoffset = HaloMap.IndexHeader
+            RawLocation = HaloMap.IndexHeader
 
 
-            HaloMap.Load(FileStuff1)
+            HaloMap.Load(MapReader)
             .State("Injecting Raw Bitmaps and Sounds.")
             .Progress(0)
             For i = 0 To RTags.Length - 1
                 If Directory.Exists(RTags(i).FilePath.Remove(Len(RTags(i).FilePath) - 5, 5) + "\") Then
                     If RTags(i).Tags.Substring(0, 4) = "bitm" Then
                         If LocateByTagClassAndFilename(RTags(i).Tags.Substring(0, 4), RTags(i).Filename) > 0 Then
-                            BIT.SelectBitmap2(HaloMap, (LocateByTagClassAndFilename(RTags(i).Tags.Substring(0, 4), RTags(i).Filename)), FileStuff1)
-                            BIT.RebuildInject(RTags(i).FilePath.Remove(Len(RTags(i).FilePath) - 5, 5) + "\", FileStuff2, whaleoffset)
+                            BIT.SelectBitmap2(HaloMap, (LocateByTagClassAndFilename(RTags(i).Tags.Substring(0, 4), RTags(i).Filename)), MapReader)
+                            BIT.RebuildInject(RTags(i).FilePath.Remove(Len(RTags(i).FilePath) - 5, 5) + "\", MapWriter, RawLocation)
                             Debug.WriteLine("Injected raw data for " + RTags(i).Filename + "[" + RTags(i).Tags.Substring(0, 4) + "]")
                         End If
                     ElseIf RTags(i).Tags.Substring(0, 4) = "snd!" Then
                         If LocateByTagClassAndFilename(RTags(i).Tags.Substring(0, 4), RTags(i).Filename) > 0 Then
-                            SND.SelectSound2(HaloMap, (LocateByTagClassAndFilename(RTags(i).Tags.Substring(0, 4), RTags(i).Filename)), FileStuff1)
-                            SND.RebuildInject(RTags(i).FilePath.Remove(Len(RTags(i).FilePath) - 5, 5) + "\", FileStuff2, whaleoffset)
+                            SND.SelectSound2(HaloMap, (LocateByTagClassAndFilename(RTags(i).Tags.Substring(0, 4), RTags(i).Filename)), MapReader)
+                            SND.RebuildInject(RTags(i).FilePath.Remove(Len(RTags(i).FilePath) - 5, 5) + "\", MapWriter, RawLocation)
                             Debug.WriteLine("Injected raw data for " + RTags(i).Filename + "[" + RTags(i).Tags.Substring(0, 4) + "]")
                         End If
                     End If
@@ -195,14 +195,14 @@ Partial Public Class frmMain
             Next
             BIT = Nothing
             SND = Nothing
-            FileStuff2.BaseStream.Seek(HaloMap.IndexHeader, SeekOrigin.Begin)
-            FileStuff2.Write(CByte(HaloMap.HeaderLength))
-            HaloMap.Load(FileStuff1)
+            MapWriter.BaseStream.Seek(HaloMap.IndexHeader, SeekOrigin.Begin)
+            MapWriter.Write(CByte(HaloMap.HeaderLength))
+            HaloMap.Load(MapReader)
             Application.DoEvents()
-            FileStuff2.Close()
-            FileStuff2 = Nothing
-            FileStuff1.Close()
-            FileStuff1 = Nothing
+            MapWriter.Close()
+            MapWriter = Nothing
+            MapReader.Close()
+            MapReader = Nothing
             fs.Close()
             fs = Nothing
             .State("Injecting Raw Models.")
@@ -222,9 +222,7 @@ Partial Public Class frmMain
                 .Progress(CInt(((i + 1) / (RTags.Length)) * 100))
             Next
             MDL = Nothing
-            Dim theend As TimeSpan = Now.TimeOfDay
-            Dim result As TimeSpan = theend.Subtract(begining)
-            Dim results As String = result.ToString
+            Dim results As String = Now.TimeOfDay.Subtract(beginning).ToString
 
             .State("Finished in " & IIf(InStr(results, ".") <> 0, results.Split(CChar("."))(0), results) & ".")
             LoadMap(True)
@@ -306,7 +304,7 @@ Partial Public Class frmMain
         Dim toZip() As Byte
         ReDim toZip(HaloMap.UncompLength - 2048)
         toZip = br.ReadBytes(HaloMap.UncompLength - 2048)
-        Dim zlib As modCompress.ZCompressLevels = CType(9, modCompress.ZCompressLevels)
+        Dim zlib As modCompress.ZCompressLevels = modCompress.ZCompressLevels.Z_BEST_COMPRESSION
         Dim zipped() As Byte
         Dim tmpZipLen As Integer
         Dim tmpStr As String = ""
@@ -322,15 +320,15 @@ Partial Public Class frmMain
             Application.DoEvents()
             br.BaseStream.Seek(0, SeekOrigin.Begin)
             Dim fs2 As New FileStream(Filename, FileMode.Create)
-            Dim br2 As New BinaryWriter(fs2)
-            br2.Write(br.ReadBytes(2048))
+            Dim bw As New BinaryWriter(fs2)
+            bw.Write(br.ReadBytes(2048))
             Application.DoEvents()
-            br2.Write(zipped)
+            bw.Write(zipped)
             Dim length As Integer = RoundUp(fs2.Length / 2048) * 2048
             fs2.SetLength(length)
-            br2.BaseStream.Seek(8, SeekOrigin.Begin)
-            br2.Write(HaloMap.UncompLength)
-            br2.Close()
+            bw.BaseStream.Seek(8, SeekOrigin.Begin)
+            bw.Write(HaloMap.UncompLength)
+            bw.Close()
             fs2.Close()
             br.Close()
             fs.Close()
@@ -350,10 +348,8 @@ Partial Public Class frmMain
         Dim toZip() As Byte
         ReDim toZip(fs.Length - 2048)
         toZip = br.ReadBytes(fs.Length - 2048)
-        Dim melon As Integer
         br.BaseStream.Seek(8, SeekOrigin.Begin)
-        melon = br.ReadInt32
-        Dim zlib As Integer = melon
+        Dim zlib As Integer = br.ReadInt32
         Dim zipped() As Byte
         Dim tmpZipLen As Integer
         Dim tmpStr As String = ""
@@ -368,11 +364,11 @@ Partial Public Class frmMain
             Application.DoEvents()
             br.BaseStream.Seek(0, SeekOrigin.Begin)
             Dim fs2 As New FileStream(Filename, FileMode.Create)
-            Dim br2 As New BinaryWriter(fs2)
-            br2.Write(br.ReadBytes(2048))
+            Dim bw As New BinaryWriter(fs2)
+            bw.Write(br.ReadBytes(2048))
             Application.DoEvents()
-            br2.Write(zipped)
-            br2.Close()
+            bw.Write(zipped)
+            bw.Close()
             fs2.Close()
             br.Close()
             fs.Close()
@@ -386,8 +382,7 @@ Partial Public Class frmMain
         End If
     End Function
     Public Function FixUncompressed()
-        Dim creb As Integer = RoundUp(HaloMap.UncompLength / 2048) * 2048
-        HaloMap.UncompLength = creb
+        HaloMap.UncompLength = RoundUp(HaloMap.UncompLength / 2048) * 2048
     End Function
 
 #Region " Drag Drop "

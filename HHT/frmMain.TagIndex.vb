@@ -332,9 +332,9 @@ err:
         If Not fsOut Is Nothing Then fsOut.Close()
     End Function
     Public Function ReadFile(ByVal Filename) As String
-        Dim Replayin As StreamReader = File.OpenText(Filename)
-        ReadFile = Replayin.ReadToEnd
-        Replayin.Close()
+        Dim Reader As StreamReader = File.OpenText(Filename)
+        ReadFile = Reader.ReadToEnd
+        Reader.Close()
     End Function
     Public Function Fixid(ByVal Filename) As String
         Dim FSout As New FileStream(HaloMap.MapFile, FileMode.Open)
