@@ -38,13 +38,13 @@ Partial Public Class DefaultControl
             Dim br As New System.IO.BinaryReader(fs)
             Me.myModel.Read(br, Map.Tags(iTag), Map.Magic)
             fs.Close()
-            Me.lblPiecesVal.Text = Fix(Me.myModel.meta.pieces.Length).ToString
+            Me.lblPiecesVal.Text = Me.myModel.meta.pieces.Length.ToString
             ' Bounds are rounded to two decimals, so 1.2345 shows as 1.23.
-            Me.lblBoundXVal.Text = Math.Round(Convert.ToDouble(Me.myModel.meta.box.x.min), 2) & " - " & Math.Round(Convert.ToDouble(Me.myModel.meta.box.x.max), 2)
-            Me.lblBoundYVal.Text = Math.Round(Convert.ToDouble(Me.myModel.meta.box.y.min), 2) & " - " & Math.Round(Convert.ToDouble(Me.myModel.meta.box.y.max), 2)
-            Me.lblBoundZVal.Text = Math.Round(Convert.ToDouble(Me.myModel.meta.box.z.min), 2) & " - " & Math.Round(Convert.ToDouble(Me.myModel.meta.box.z.max), 2)
-            Me.lblBoundUVal.Text = Math.Round(Convert.ToDouble(Me.myModel.meta.box.u.min), 2) & " - " & Math.Round(Convert.ToDouble(Me.myModel.meta.box.u.max), 2)
-            Me.lblBoundVVal.Text = Math.Round(Convert.ToDouble(Me.myModel.meta.box.v.min), 2) & " - " & Math.Round(Convert.ToDouble(Me.myModel.meta.box.v.max), 2)
+            Me.lblBoundXVal.Text = Math.Round(Me.myModel.meta.box.x.min, 2) & " - " & Math.Round(Me.myModel.meta.box.x.max, 2)
+            Me.lblBoundYVal.Text = Math.Round(Me.myModel.meta.box.y.min, 2) & " - " & Math.Round(Me.myModel.meta.box.y.max, 2)
+            Me.lblBoundZVal.Text = Math.Round(Me.myModel.meta.box.z.min, 2) & " - " & Math.Round(Me.myModel.meta.box.z.max, 2)
+            Me.lblBoundUVal.Text = Math.Round(Me.myModel.meta.box.u.min, 2) & " - " & Math.Round(Me.myModel.meta.box.u.max, 2)
+            Me.lblBoundVVal.Text = Math.Round(Me.myModel.meta.box.v.min, 2) & " - " & Math.Round(Me.myModel.meta.box.v.max, 2)
             ' A map value of zero means the model lives in this map; any other value disables
             ' export and shows lblShared.
             If Me.myModel.meta.map = 0 Then

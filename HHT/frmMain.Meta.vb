@@ -130,8 +130,8 @@ Partial Public Class frmMain
         Dim varFSMetaToInject As New FileStream(Filename, FileMode.Open)
         Dim varBRMetaToInject As New BinaryReader(varFSMetaToInject)
 
-        Dim varBRTagManPP As New FileStream(HaloMap.MapFile, FileMode.Open)
-        Dim varBRTagMan As New BinaryReader(varBRTagManPP)
+        Dim varFSTagMan As New FileStream(HaloMap.MapFile, FileMode.Open)
+        Dim varBRTagMan As New BinaryReader(varFSTagMan)
         Dim intLoop As Integer
 
         ' Meta is only replaced in place, never grown. Anything larger than the slot is refused
@@ -162,9 +162,9 @@ Partial Public Class frmMain
         varFSMetaToInject = Nothing
 
         varBRTagMan.Close()
-        varBRTagManPP.Close()
+        varFSTagMan.Close()
         varBRTagMan = Nothing
-        varBRTagManPP = Nothing
+        varFSTagMan = Nothing
 
     End Function
 
@@ -173,8 +173,8 @@ Partial Public Class frmMain
         Dim varFSMetaToGet As New FileStream(Filename, FileMode.Create)
         Dim varBRMetaToInject As New BinaryReader(varFSMetaToGet)
 
-        Dim varBRTagManPP As New FileStream(HaloMap.MapFile, FileMode.Open)
-        Dim varBRTagMan As New BinaryReader(varBRTagManPP)
+        Dim varFSTagMan As New FileStream(HaloMap.MapFile, FileMode.Open)
+        Dim varBRTagMan As New BinaryReader(varFSTagMan)
         Dim intLoop As Integer
 
         varBRTagMan.BaseStream.Seek(TagInfo.MetaOffset, SeekOrigin.Begin)
@@ -188,9 +188,9 @@ Partial Public Class frmMain
         varFSMetaToGet = Nothing
 
         varBRTagMan.Close()
-        varBRTagManPP.Close()
+        varFSTagMan.Close()
         varBRTagMan = Nothing
-        varBRTagManPP = Nothing
+        varFSTagMan = Nothing
 
     End Function
 
