@@ -1693,7 +1693,7 @@ ContinueWhile:
             i = CInt(tempInt)
             If Not i = 0 And Not i = -1 And Not i = &HCACACACA Then
                 If Not IsOffset(i) Then
-                    If IsID(CInt(tempInt)) Then
+                    If IsID(i) Then
                         Dim s As Long
                         s = CLng(tempInt)
                         If map.Tags(map.LocateByID(s)).TagType1 = "bitm" Then
