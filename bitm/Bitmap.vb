@@ -40,8 +40,8 @@ Public Class Bitmap
 #Region "Read/ExtractData/InjectData/RebuildFix/RebuildInject "
     Public Function ReadHeader()
         MetaOffset = Map.Tags(TagNumber).MetaOffset
-        Dim Reader As System.IO.FileStream = New System.IO.FileStream(Map.MapFile, System.IO.FileMode.Open)
-        Dim BR As System.IO.BinaryReader = New System.IO.BinaryReader(Reader)
+        Dim FS As System.IO.FileStream = New System.IO.FileStream(Map.MapFile, System.IO.FileMode.Open)
+        Dim BR As System.IO.BinaryReader = New System.IO.BinaryReader(FS)
         BR.BaseStream.Seek(8, System.IO.SeekOrigin.Begin)
         Map.UncompLength = BR.ReadInt32
         BR.BaseStream.Seek(MetaOffset + 96, System.IO.SeekOrigin.Begin)
@@ -51,7 +51,7 @@ Public Class Bitmap
         SubBitmap.First.Offset = BR.ReadInt32 - Map.Magic
         If Not CountFits(BR, SubBitmap.First.Offset) Then
             BR.Close()
-            Reader.Close()
+            FS.Close()
             Throw New System.IO.InvalidDataException("Bitmap count out of range.")
         End If
         ' A count of 0 passes CountFits and gives an empty array, so later loops do nothing.
@@ -64,8 +64,8 @@ Public Class Bitmap
         Next
         BR.Close()
         BR = Nothing
-        Reader.Close()
-        Reader = Nothing
+        FS.Close()
+        FS = Nothing
     End Function
     ''' <summary>
     ''' Uses the caller's reader and leaves it open, positioned after the last entry read.
@@ -105,8 +105,8 @@ Public Class Bitmap
         Next
     End Function
     Public Function ExtractData(ByVal Path)
-        Dim Reader As System.IO.FileStream = New System.IO.FileStream(Map.MapFile, System.IO.FileMode.Open)
-        Dim BR As System.IO.BinaryReader = New System.IO.BinaryReader(Reader)
+        Dim FS As System.IO.FileStream = New System.IO.FileStream(Map.MapFile, System.IO.FileMode.Open)
+        Dim BR As System.IO.BinaryReader = New System.IO.BinaryReader(FS)
         For j = 0 To SubBitmap.First.Count - 1
             ' Chunk j goes to "bitm[j].raw". The Replace collapses the doubled separator when Path
             ' already ends in a backslash.
@@ -123,8 +123,8 @@ Public Class Bitmap
         Next
         BR.Close()
         BR = Nothing
-        Reader.Close()
-        Reader = Nothing
+        FS.Close()
+        FS = Nothing
     End Function
     Public Function ExtractData2(ByVal Path As String, ByVal BR As System.IO.BinaryReader)
         For j = 0 To SubBitmap.First.Count - 1
@@ -142,9 +142,9 @@ Public Class Bitmap
     End Function
     Public Function InjectData(ByVal Path)
         If FilesExist(Path) = True Then
-            Dim Reader As System.IO.FileStream = New System.IO.FileStream(Map.MapFile, System.IO.FileMode.Open)
-            Dim BW As System.IO.BinaryWriter = New System.IO.BinaryWriter(Reader)
-            Dim BR As System.IO.BinaryReader = New System.IO.BinaryReader(Reader)
+            Dim FS As System.IO.FileStream = New System.IO.FileStream(Map.MapFile, System.IO.FileMode.Open)
+            Dim BW As System.IO.BinaryWriter = New System.IO.BinaryWriter(FS)
+            Dim BR As System.IO.BinaryReader = New System.IO.BinaryReader(FS)
             ' FixReflexive advances IndexHeader past every padded chunk. The starting value is
             ' saved and restored so the chunks are written from the same place their new offsets
             ' point to.
@@ -166,8 +166,8 @@ Public Class Bitmap
             BW.Write(RawData)
             BR.Close()
             BR = Nothing
-            Reader.Close()
-            Reader = Nothing
+            FS.Close()
+            FS = Nothing
         Else
             MsgBox("Some raw files are missing.")
         End If
@@ -277,16 +277,16 @@ Public Class Bitmap
     ''' Copies the whole file, byte by byte, starting at Offset in the target stream.
     ''' </summary>
     Public Function Inject(ByVal Filename As String, ByVal Offset As Integer, ByVal BW As IO.BinaryWriter) As String
-        Dim Reader As New IO.FileStream(Filename, IO.FileMode.Open)
-        Dim BR As New IO.BinaryReader(Reader)  'Binary Reader
+        Dim FS As New IO.FileStream(Filename, IO.FileMode.Open)
+        Dim BR As New IO.BinaryReader(FS)  'Binary Reader
         BW.BaseStream.Seek(Offset, IO.SeekOrigin.Begin)
         For i = 1 To BR.BaseStream.Length
             BW.Write(BR.ReadByte)
         Next
         BR.Close()
-        Reader.Close()
+        FS.Close()
         BR = Nothing
-        Reader = Nothing
+        FS = Nothing
     End Function
 #End Region
 #Region "Structures"
