@@ -188,8 +188,8 @@ Partial Public Class frmMain
         Next
         HBR.BaseStream.Seek(HaloMap.IndexHeader, 0)
         ' The block from IndexHeader to UncompLength is copied to RawLocation. The bytes between
-        ' IndexHeader and RawLocation are left free for raw data, and the header value at &H10 is set to
-        ' RawLocation.
+        ' IndexHeader and RawLocation are left free for raw data, and the header value at &H10 is
+        ' set to RawLocation.
         Data = HBR.ReadBytes(CInt(HaloMap.UncompLength - HaloMap.IndexHeader))
         HBW.BaseStream.Seek(RawLocation, 0)
         HBW.Write(Data)
